@@ -1,0 +1,3 @@
+namespace Fentafen.Mivolor.Layers.Vector.WFS
+{
+}

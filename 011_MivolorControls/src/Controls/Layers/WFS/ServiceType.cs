@@ -1,0 +1,17 @@
+namespace Mivolor.Controls.Controls.Layers.WFS
+{
+    /// <summary>
+    /// ServiceType
+    /// </summary>
+    public enum ServiceType
+    {
+        /// <summary>
+        /// WMS
+        /// </summary>
+        WMS,
+        /// <summary>
+        /// WFS
+        /// </summary>
+        WFS
+    }
+}
