@@ -1,0 +1,31 @@
+using System;
+using System.Collections;
+using System.Configuration.Install;
+
+/// <summary>
+/// Does the installer host's part for LantaTec.Installer1: Mono's installutil never sets
+/// Installer.Context, so this builds the context from "targetdir=DIR" and calls the real class.
+/// Usage: InstallerHost.exe DIR (Install, then Commit) or InstallerHost.exe /u DIR (Uninstall).
+/// </summary>
+static class Program
+{
+    static void Main(string[] args)
+    {
+        bool uninstall = args.Length > 1 && args[0] == "/u";
+        string dir = args[args.Length - 1];
+        var installer = new LantaTec.Installer1();
+        installer.Context = new InstallContext(null, new[] { "targetdir=" + dir });
+        IDictionary state = new Hashtable();
+
+        if (uninstall)
+        {
+            installer.Uninstall(state);
+        }
+        else
+        {
+            installer.Install(state);
+            installer.Commit(state);
+        }
+        Console.WriteLine((uninstall ? "Uninstalled " : "Installed ") + dir);
+    }
+}
