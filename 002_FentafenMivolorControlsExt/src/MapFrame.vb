@@ -43,6 +43,10 @@ Public Class MapFrame
     Private _autoTransformLayers As New List(Of String)
     Private _lastMapMode As Global.Mivolor.Controls.MapMode
     Private _lastImage As Object
+    ''' <summary>
+    ''' The base length of the facade being measured.
+    ''' </summary>
+    Private _facadeBase As Double
 
     Public Sub New()
         _map = New Global.Mivolor.Controls.Map()
@@ -615,6 +619,14 @@ Public Class MapFrame
                 tool.SystemOfUnits = units
                 AddHandler tool.OnDiagonalMeasured, AddressOf Tool_DistanceMeasured
                 Return tool
+            Case "FacadeArea"
+                ' The diagonal tool's three clicks: the two base corners of the facade, then its top.
+                Dim tool As New Global.Mivolor.Controls.DiagonalMapButton(_map)
+                tool.VectorLayer = layer
+                tool.SystemOfUnits = units
+                AddHandler tool.DrawLineStringEvent, AddressOf Tool_FacadeBaseDrawn
+                AddHandler tool.OnDiagonalMeasured, AddressOf Tool_FacadeMeasured
+                Return tool
             Case "Area"
                 Dim tool As New Global.Mivolor.Controls.DrawPolygonMapButton(_map)
                 tool.VectorLayer = layer
@@ -624,30 +636,46 @@ Public Class MapFrame
         Throw New NotSupportedException("No measuring tool " & name)
     End Function
 
-    Private Sub Tool_LocationMeasured(ByVal sender As Object, ByVal e As Global.Mivolor.Controls.PointMeasuredEventArgs)
+    Friend Sub Tool_LocationMeasured(ByVal sender As Object, ByVal e As Global.Mivolor.Controls.PointMeasuredEventArgs)
         RaiseEvent LocationMeasured(e.X, e.Y, _viewIndex)
     End Sub
 
-    Private Sub Tool_DistanceMeasured(ByVal sender As Object, ByVal e As Global.Mivolor.Controls.SingleValueMeasuredEventArgs)
+    Friend Sub Tool_DistanceMeasured(ByVal sender As Object, ByVal e As Global.Mivolor.Controls.SingleValueMeasuredEventArgs)
         If e.IsMeasurementComplete Then RaiseEvent Measured("Distance", e.Value, _viewIndex)
     End Sub
 
-    Private Sub Tool_HeightMeasured(ByVal sender As Object, ByVal e As Global.Mivolor.Controls.SingleValueMeasuredEventArgs)
+    Friend Sub Tool_HeightMeasured(ByVal sender As Object, ByVal e As Global.Mivolor.Controls.SingleValueMeasuredEventArgs)
         If e.IsMeasurementComplete Then RaiseEvent Measured("Height", e.Value, _viewIndex)
     End Sub
 
-    Private Sub Tool_BearingMeasured(ByVal sender As Object, ByVal e As Global.Mivolor.Controls.SingleValueMeasuredEventArgs)
+    Friend Sub Tool_BearingMeasured(ByVal sender As Object, ByVal e As Global.Mivolor.Controls.SingleValueMeasuredEventArgs)
         If e.IsMeasurementComplete Then RaiseEvent Measured("Bearing", e.Value, _viewIndex)
     End Sub
 
-    Private Sub Tool_ElevationMeasured(ByVal sender As Object, ByVal e As Global.Mivolor.Controls.SingleValueMeasuredEventArgs)
+    Friend Sub Tool_ElevationMeasured(ByVal sender As Object, ByVal e As Global.Mivolor.Controls.SingleValueMeasuredEventArgs)
         If e.IsMeasurementComplete Then RaiseEvent Measured("Elevation", e.Value, _viewIndex)
+    End Sub
+
+    ''' <summary>
+    ''' The second click of the facade tool closes the facade's base on the ground.
+    ''' </summary>
+    Private Sub Tool_FacadeBaseDrawn(ByVal sender As Object, ByVal e As Global.Mivolor.Controls.DrawLineStringEventArgs)
+        Dim line As Global.Mivolor.Controls.Geometries.LineString = TryCast(e.Feature.Geometry, Global.Mivolor.Controls.Geometries.LineString)
+        If line IsNot Nothing AndAlso line.Vertices.Count = 2 Then _facadeBase = New Global.Mivolor.Controls.Geometries.LineString(line.Vertices.ToList()).MercatorLength
+    End Sub
+
+    ''' <summary>
+    ''' The facade's area is its base times its height, the height taken from the diagonal that the
+    ''' tool measured over base and height.
+    ''' </summary>
+    Friend Sub Tool_FacadeMeasured(ByVal sender As Object, ByVal e As Global.Mivolor.Controls.SingleValueMeasuredEventArgs)
+        If e.IsMeasurementComplete Then RaiseEvent Measured("Area", _facadeBase * Math.Sqrt(Math.Max(0, e.Value * e.Value - _facadeBase * _facadeBase)), _viewIndex)
     End Sub
 
     ''' <summary>
     ''' A finished polygon gives its area in square meters.
     ''' </summary>
-    Private Sub Tool_PolygonDrawn(ByVal sender As Object, ByVal e As Global.Mivolor.Controls.DrawPolygonEventArgs)
+    Friend Sub Tool_PolygonDrawn(ByVal sender As Object, ByVal e As Global.Mivolor.Controls.DrawPolygonEventArgs)
         If e.IsFinalPoint Then RaiseEvent Measured("Area", CType(e.Feature.Geometry, Global.Mivolor.Controls.Geometries.Polygon).MercatorArea, _viewIndex)
     End Sub
 #End Region

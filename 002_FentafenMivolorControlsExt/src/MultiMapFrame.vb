@@ -945,7 +945,7 @@ Partial Public Class MultiMapFrame
             If New Version(update.Version) > New Version(MachineSettings.ProductVersion) Then
                 Dim text As String = String.Format("A new version of {0} is available: {1} (you have {2}).", MachineSettings.ProductName, update.Version, MachineSettings.ProductVersion)
                 If Not String.IsNullOrEmpty(update.WhatsNew) Then text &= vbCrLf & vbCrLf & update.WhatsNew
-                If MessageBox.Show(text & vbCrLf & vbCrLf & "Download it now?", "Update", MessageBoxButtons.YesNo, MessageBoxIcon.Information) = DialogResult.Yes Then Process.Start(update.InstallerPath)
+                If MessageBox.Show(text & vbCrLf & vbCrLf & "Download it now?", "New version", MessageBoxButtons.YesNo, MessageBoxIcon.Information) = DialogResult.Yes Then Process.Start(update.InstallerPath)
             ElseIf verbose Then
                 MessageBox.Show(String.Format("{0} {1} is the latest version.", MachineSettings.ProductName, MachineSettings.ProductVersion), "Update", MessageBoxButtons.OK, MessageBoxIcon.Information)
             End If
