@@ -2,7 +2,7 @@ using System;
 using System.Linq;
 using System.Collections.Generic;
 using System.Globalization;
-using Fentafen.Mivolor.Projections;
+using Mivolor.Controls.Projections;
 
 namespace Fentafen.Mivolor
 {
@@ -211,7 +211,7 @@ namespace Fentafen.Mivolor
         /// </summary>
         public Bounds WGS84BoundsToMsBounds()
         {
-            ProjectionConverter proj = new ProjectionConverter(Projection.WGS84LatLon.ProjectionInfo, Projection.SphericalMercator.ProjectionInfo);
+            ProjectionConverter proj = new ProjectionConverter(ProjectionOsr.WGS84LatLon, ProjectionOsr.SphericalMercator);
             var min = proj.convert(new double[] { _left, _bottom });
             var max = proj.convert(new double[] { _right, _top });
             return new Bounds(min[0], min[1], max[0], max[1]);
@@ -223,7 +223,7 @@ namespace Fentafen.Mivolor
         /// </summary>
         public Bounds MsBoundsToWGS84()
         {
-            ProjectionConverter proj = new ProjectionConverter(Projection.SphericalMercator.ProjectionInfo, Projection.WGS84LatLon.ProjectionInfo);
+            ProjectionConverter proj = new ProjectionConverter(ProjectionOsr.SphericalMercator, ProjectionOsr.WGS84LatLon);
 
             List<double[]> points = new List<double[]>();
             points.Add(new double[] { _left, _bottom });
@@ -244,7 +244,7 @@ namespace Fentafen.Mivolor
 
         /// <summary>
         /// Accepts "EPSG:nnnn" or a bare number. If parsing fails, epsg stays 0 and is still passed
-        /// to FromEpsgCode.
+        /// to the ProjectionOsr constructor.
         /// </summary>
         public Bounds MsBoundsToLocalCRS(string crs)
         {
@@ -258,8 +258,8 @@ namespace Fentafen.Mivolor
 
             int sphericalMercator = 3785;
 
-            DotSpatial.Projections.ProjectionInfo from = DotSpatial.Projections.ProjectionInfo.FromEpsgCode(epsg);
-            DotSpatial.Projections.ProjectionInfo to = DotSpatial.Projections.ProjectionInfo.FromEpsgCode(sphericalMercator);//sph_mer
+            ProjectionOsr from = new ProjectionOsr(ProjectionOsr.DefType.EPSG, epsg.ToString());
+            ProjectionOsr to = new ProjectionOsr(ProjectionOsr.DefType.EPSG, sphericalMercator.ToString());//sph_mer
             // The variable names run opposite to the direction: this converts from spherical
             // mercator (to) into the local system (from).
             ProjectionConverter proj = new ProjectionConverter(to, from);
@@ -301,8 +301,8 @@ namespace Fentafen.Mivolor
 
             int sphericalMercator = 3785;
 
-            DotSpatial.Projections.ProjectionInfo from = DotSpatial.Projections.ProjectionInfo.FromEpsgCode(epsg);
-            DotSpatial.Projections.ProjectionInfo to = DotSpatial.Projections.ProjectionInfo.FromEpsgCode(sphericalMercator);//sph_mer
+            ProjectionOsr from = new ProjectionOsr(ProjectionOsr.DefType.EPSG, epsg.ToString());
+            ProjectionOsr to = new ProjectionOsr(ProjectionOsr.DefType.EPSG, sphericalMercator.ToString());//sph_mer
             // Here the direction is from the local system to spherical mercator.
             ProjectionConverter proj = new ProjectionConverter(from, to);
             List<double[]> points = new List<double[]>();

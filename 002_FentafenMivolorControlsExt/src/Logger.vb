@@ -109,13 +109,13 @@ Public Class Logger
 
     Public Shared Function ToLogLevel(ByVal eventType As EventType) As String
         Select Case eventType
-            Case EventType.[Test]
+            Case EventType.EVENT_TYPE_TRACE_DEBUG
                 Return "Test"
-            Case EventType.Exception
+            Case EventType.EVENT_TYPE_TRACE_ERROR
                 Return "Error"
-            Case EventType.Information
+            Case EventType.EVENT_TYPE_TRACE_INFO
                 Return "Information"
-            Case EventType.Warning
+            Case EventType.EVENT_TYPE_TRACE_WARN
                 Return "Warning"
             ' Event types without a mapping are logged as Error.
             Case Else

@@ -115,7 +115,7 @@ namespace Mivolor.Controls
 
                 if (Map != null)
                 {
-                    OnToolStateChanged(Pressed ? ToolStates.Init : ToolStates.NoMap);
+                    OnToolStateChanged(Pressed ? ToolStates.Start : ToolStates.None);
                 }
             }
         }

@@ -105,7 +105,7 @@ namespace Mivolor.Controls
 
                 if (Map != null)
                 {
-                    OnToolStateChanged(Pressed ? ToolStates.Available : ToolStates.Disable);
+                    OnToolStateChanged(Pressed ? ToolStates.Start : ToolStates.None);
                 }
             }
         }

@@ -157,7 +157,7 @@ namespace Mivolor.Controls
                 
                 System.Windows.Media.Color foreground = ConvertColor(hBrush.ForegroundColor);
                 System.Windows.Media.Color background = ConvertColor(hBrush.BackgroundColor);
-                System.Windows.Media.DrawingBrush wBrush = Mivolor.Controls.Controls.Utils.HatchBrushFactory.GetHatchBrush(hBrush.HatchStyle, foreground, background);
+                System.Windows.Media.DrawingBrush wBrush = Mivolor.Controls.HatchBrushFactory.GetHatchBrush(hBrush.HatchStyle, foreground, background);
                 wBrush.Freeze();
                 return wBrush;
             }

@@ -18,12 +18,12 @@ namespace Mivolor.Controls
             get { return base.Pressed; }
             set
             {
-                // Pressing reports Start and releasing reports End. Nothing is reported while no
+                // Pressing reports Start and releasing reports None. Nothing is reported while no
                 // Map is attached.
                 base.Pressed = value;
                 if (Map != null)
                 {
-                    OnToolStateChanged(Pressed ? ToolStates.Start : ToolStates.End);
+                    OnToolStateChanged(Pressed ? ToolStates.Start : ToolStates.None);
                 }
             }
         }

@@ -38,6 +38,21 @@ namespace Mivolor.Controls
         /// <summary>
         /// Image is to be shown rotated 360+90 = (90 Dgrees)
         /// </summary>
-        East	= 5
+        East	= 5,
+
+        /// <summary>
+        /// Image is to be shown as taken looking north-east
+        /// </summary>
+        NorthEast	= 6,
+
+        /// <summary>
+        /// Image is to be shown as taken looking south-east
+        /// </summary>
+        SouthEast	= 7,
+
+        /// <summary>
+        /// Image is to be shown in the orientation the user has chosen for the map
+        /// </summary>
+        FollowUserOrientation	= 8
     }
 }

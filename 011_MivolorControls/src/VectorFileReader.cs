@@ -15,12 +15,6 @@ using href.Utils;
 
 namespace Mivolor.Controls
 {
-    //delegate for shape loaded events
-    public delegate void ShapeLoadingEventHandler(object sender, ShapeLoadingEventArgs e);
-
-    //delegate for projection changed events
-    public delegate void ProjectionChangedEventHandler(object sender, ProjectionEventArgs e);
-
     public class VectorFileReader
     {
         /// <summary>

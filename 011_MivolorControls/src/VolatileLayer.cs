@@ -188,10 +188,10 @@ namespace Mivolor.Controls
                 else
                 {
                     // The stale cached image is stretched onto the new extent as a placeholder,
-                    // and only when both the old and the new views are continuous.
-                    if (mapMode.View == ViewType.Continuous &&
+                    // and only when both the old and the new views are mosaic.
+                    if (mapMode.View == ViewType.Mosaic &&
                         currentCachedImage != null &&
-                        currentCachedMapMode.View == ViewType.Continuous)
+                        currentCachedMapMode.View == ViewType.Mosaic)
                     {
 
                         lock (DrawCycleLock())

@@ -123,7 +123,7 @@ namespace Mivolor.Controls
                     _isdraging = true;
                     // The drag starts from the current zoom of the active view, so a press without
                     // movement releases at the same level.
-                    _tempZoom = (Map.View == MapView.Orthogonal) ? Map.OrthoZoom : Map.ObliqueZoom;
+                    _tempZoom = (Map.View == ViewType.Mosaic) ? Map.OrthoZoom : Map.ObliqueZoom;
                 }
 				return true;
 			}
@@ -141,7 +141,7 @@ namespace Mivolor.Controls
                 // The computed level can fall outside the range when the pointer leaves the bar,
                 // so it is clamped to the active view's limits before redrawing.
                 _tempZoom = GetZoomInMousePosition(e.Location);
-                if (Map.View == MapView.Orthogonal)
+                if (Map.View == ViewType.Mosaic)
                 {
                     if (_tempZoom < Map.MinimumOrthoZoom) _tempZoom = Map.MinimumOrthoZoom;
                     if (_tempZoom > Map.MaximumOrthoZoom) _tempZoom = Map.MaximumOrthoZoom;
@@ -166,7 +166,7 @@ namespace Mivolor.Controls
 			{
                 _isdraging = false;
 
-                if (Map.View == MapView.Orthogonal)
+                if (Map.View == ViewType.Mosaic)
                 {
                     Map.SetOrthoZoom(_tempZoom, true);
                 }
@@ -193,7 +193,7 @@ namespace Mivolor.Controls
                     int v = GetZoomInMousePosition(e.Location);
                     if (v != -1)
                     {
-                        if (Map.View == MapView.Orthogonal)
+                        if (Map.View == ViewType.Mosaic)
                             Map.OrthoZoom = v;
                         else
                             Map.ObliqueZoom = v;
@@ -281,7 +281,7 @@ namespace Mivolor.Controls
 			_lastZoomBarDisplayMode = GetZoomBarMode();
 			// Number of bar segments, one per zoom level inclusive: a range of 1 to 20 gives 20
 			// segments.
-			int totalPart = (Map.View == MapView.Orthogonal) ? Map.MaximumOrthoZoom - Map.MinimumOrthoZoom + 1 : Map.MaximumObliqueZoom - Map.MinimumObliqueZoom + 1;
+			int totalPart = (Map.View == ViewType.Mosaic) ? Map.MaximumOrthoZoom - Map.MinimumOrthoZoom + 1 : Map.MaximumObliqueZoom - Map.MinimumObliqueZoom + 1;
 
 			int zoomInHeight = (_backgroundImageZoomIn == null ? 0 : _backgroundImageZoomIn.Height);
 			int zoomInWidth = (_backgroundImageZoomIn == null ? 0 : _backgroundImageZoomIn.Width);
@@ -402,7 +402,7 @@ namespace Mivolor.Controls
             {
                 int y = _backgroundImageZoomIn == null ? 0 : _backgroundImageZoomIn.Height;
 
-                int z = (Map.View == MapView.Orthogonal) ? Map.MaximumOrthoZoom : Map.MaximumObliqueZoom;
+                int z = (Map.View == ViewType.Mosaic) ? Map.MaximumOrthoZoom : Map.MaximumObliqueZoom;
 
                 // The division is integer division before Floor, so it already truncates toward
                 // zero; a point just above the bar, with negative offset above -segment height,

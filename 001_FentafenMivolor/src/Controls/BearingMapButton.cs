@@ -1,7 +1,7 @@
 using System;
 
-using Fentafen.Mivolor.Geometries;
-using Fentafen.Mivolor.Projections;
+using Mivolor.Controls.Geometries;
+using Mivolor.Controls.Projections;
 
 namespace Fentafen.Mivolor.Controls
 {
@@ -49,8 +49,8 @@ namespace Fentafen.Mivolor.Controls
             LineString myLineString = e.Feature.Geometry as LineString;
             // Only the first two vertices are used, so the drawn line needs at least two; they are
             // converted from spherical Mercator to latitude and longitude in degrees.
-            XY startPoint = Projection.SphericalMercator.ToLatLon(myLineString.Vertices[0].XY);
-            XY endPoint = Projection.SphericalMercator.ToLatLon(myLineString.Vertices[1].XY);
+            XY startPoint = ProjectionOsr.SphericalMercator.ToLatLon(myLineString.Vertices[0].XY);
+            XY endPoint = ProjectionOsr.SphericalMercator.ToLatLon(myLineString.Vertices[1].XY);
             // X is longitude and Y is latitude; the trigonometry below needs radians.
             startPoint.X *= Math.PI / 180.0;
             startPoint.Y *= Math.PI / 180.0;
@@ -83,7 +83,7 @@ namespace Fentafen.Mivolor.Controls
             
             // Update final point of draw event
             e.IsFinalPoint = true;
-            e.Feature.Attributes.SetAttributte("Type", Layers.Vector.ParameterType.STRINGTYPE, "BearingMeasurement");
+            e.Feature.Attributes.SetAttributte("Type", global::Mivolor.Controls.Vector.ParameterType.STRINGTYPE, "BearingMeasurement");
             CurrentFeatures.Clear();
         }
 

@@ -3,8 +3,8 @@ using System.Linq;
 using System.Collections.Generic;
 
 using Fentafen.Mivolor;
-using Fentafen.Mivolor.Geometries;
-using Fentafen.Mivolor.Layers.Vector;
+using Mivolor.Controls.Geometries;
+using Mivolor.Controls.Vector;
 
 namespace Fentafen.Mivolor.Controls
 {
@@ -58,7 +58,7 @@ namespace Fentafen.Mivolor.Controls
             double measure = double.NaN;
             Point point = e.Point;
             _currentFeatures.Add(e.Feature);
-            if (this.Map.View == ViewType.Ortho)
+            if (this.Map.View == ViewType.Mosaic)
             {
                 // Starts at 0, so without a DataLoader the label reads zero rather than being
                 // skipped.
@@ -110,7 +110,7 @@ namespace Fentafen.Mivolor.Controls
                 }
                 else if (feature.Geometry is Point)
                 {
-                    Geometries.Point newPoint = new Point(feature.Geometry as Point);
+                    global::Mivolor.Controls.Geometries.Point newPoint = new Point(feature.Geometry as Point);
                     Feature newFeature = new Feature(newPoint);
 
                     if (Symbols != null && Symbols.Count > 0)

@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
-using Fentafen.Mivolor.Geometries;
-using Fentafen.Mivolor.Layers.Vector;
+using Mivolor.Controls.Geometries;
+using Mivolor.Controls.Vector;
 
 namespace Fentafen.Mivolor.Controls
 {

@@ -3,9 +3,8 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Drawing;
 using System.Windows.Forms;
-using Fentafen.Mivolor.Geometries;
-using Fentafen.Mivolor.Layers;
-using Fentafen.Mivolor.Layers.Vector;
+using Mivolor.Controls.Geometries;
+using Mivolor.Controls.Vector;
 
 namespace Fentafen.Mivolor.Controls
 {
@@ -27,7 +26,7 @@ namespace Fentafen.Mivolor.Controls
 
         private bool _pressed;
         private Map _map;
-        private Fentafen.Mivolor.Layers.Vector.VectorLayer _layer;
+        private VectorLayer _layer;
         private double _angleVerticalDirection;
         private System.Drawing.Point _lastPoint;
         /// <summary>
@@ -139,7 +138,7 @@ namespace Fentafen.Mivolor.Controls
         /// <summary>
         /// Gets or sets the VectorLayer where tool operations are stored.
         /// </summary>
-        public Fentafen.Mivolor.Layers.Vector.VectorLayer VectorLayer
+        public VectorLayer VectorLayer
         {
             get { return _layer; }
             set
@@ -184,10 +183,10 @@ namespace Fentafen.Mivolor.Controls
                 System.Drawing.Point point2 = BlockPoint(e.X, e.Y);
                 int diffX = point2.X;
                 int diffY = point2.Y;
-                Fentafen.Mivolor.Geometries.Point p = TransformPoint(_layer, diffX, diffY, false);
+                global::Mivolor.Controls.Geometries.Point p = TransformPoint(_layer, diffX, diffY, false);
                 if (p != null) AddPoint(_layer, p, false);
 
-                Fentafen.Mivolor.Geometries.LineString measuringLine = (Fentafen.Mivolor.Geometries.LineString)_layer[_lastLineStringIndex].Geometry;
+                global::Mivolor.Controls.Geometries.LineString measuringLine = (global::Mivolor.Controls.Geometries.LineString)_layer[_lastLineStringIndex].Geometry;
                 // Height comes from vertices 0 and 1, which are the first click and the position
                 // left by the last move. It uses their oblique image coordinates, not world X/Y.
                 // The vertex appended just above only anchors the label.
@@ -217,7 +216,7 @@ namespace Fentafen.Mivolor.Controls
                 // finishing click.
                 _lastPoint = new System.Drawing.Point(e.X, e.Y);
 
-                Fentafen.Mivolor.Geometries.Point p = TransformPoint(_layer, e.X, e.Y, false);
+                global::Mivolor.Controls.Geometries.Point p = TransformPoint(_layer, e.X, e.Y, false);
                 if (p != null) AddPoint(_layer, p, false);
 
                 UpdateAngleVerticalDirection(e.X, e.Y);
@@ -238,7 +237,7 @@ namespace Fentafen.Mivolor.Controls
             int diffX = point2.X;
             int diffY = point2.Y;
 
-            Fentafen.Mivolor.Geometries.Point p = TransformPoint(_layer, diffX, diffY, true);
+            global::Mivolor.Controls.Geometries.Point p = TransformPoint(_layer, diffX, diffY, true);
             if (p != null) AddPoint(_layer, p, true);
             _layer.Draw();
         }
@@ -252,10 +251,10 @@ namespace Fentafen.Mivolor.Controls
             return Point2;
         }
 
-        private Fentafen.Mivolor.Geometries.Point TransformPoint(Fentafen.Mivolor.Layers.Vector.VectorLayer layerM, int x, int y, bool useTrick)
+        private global::Mivolor.Controls.Geometries.Point TransformPoint(VectorLayer layerM, int x, int y, bool useTrick)
         {
             System.Drawing.Point Point2 = new System.Drawing.Point(x, y);
-            Fentafen.Mivolor.Geometries.Point point = _map.TransformFromScreenToPixelPoint(Point2);
+            global::Mivolor.Controls.Geometries.Point point = _map.TransformFromScreenToPixelPoint(Point2);
 
             if (IsToolAvailable())
             {
@@ -265,8 +264,8 @@ namespace Fentafen.Mivolor.Controls
                         layerM[_lastLineStringIndex].Geometry is
                             LineString)
                     {
-                        Fentafen.Mivolor.Geometries.LineString measurementLine =
-                            (Fentafen.Mivolor.Geometries.LineString)layerM[_lastLineStringIndex].Geometry;
+                        global::Mivolor.Controls.Geometries.LineString measurementLine =
+                            (global::Mivolor.Controls.Geometries.LineString)layerM[_lastLineStringIndex].Geometry;
 
                         // A moving vertex takes the world X/Y of the line's last vertex, which
                         // traces back to the first click. Its oblique coordinates still follow the
@@ -280,7 +279,7 @@ namespace Fentafen.Mivolor.Controls
                 else
                 {
                     XY double_world_point = new XY(point.ObliqueX, point.ObliqueY);
-                    Fentafen.Mivolor.Layers.Vector.XY world_point = _map.DiscreteImageInfo.TransformPointToWorld(double_world_point, _map.Projection.Name);
+                    XY world_point = _map.DiscreteImageInfo.TransformPointToWorld(double_world_point, _map.Projection.Name);
 
                     // A failed world transform yields null, so the caller adds no vertex.
                     if (world_point == null) return null;
@@ -292,23 +291,23 @@ namespace Fentafen.Mivolor.Controls
             return point;
         }
 
-        private void AddPoint(Fentafen.Mivolor.Layers.Vector.VectorLayer layerM, Fentafen.Mivolor.Geometries.Point point,
+        private void AddPoint(VectorLayer layerM, global::Mivolor.Controls.Geometries.Point point,
                               bool removePrevious)
         {
-            Fentafen.Mivolor.Geometries.LineString measurementLineString = null;
+            global::Mivolor.Controls.Geometries.LineString measurementLineString = null;
             bool newLineString = false;
             if (_lastLineStringIndex == -1)
             {
-                measurementLineString = new Fentafen.Mivolor.Geometries.LineString();
+                measurementLineString = new global::Mivolor.Controls.Geometries.LineString();
                 // The index is the current count, which is the position the feature takes if
                 // AddFeature appends it.
                 _lastLineStringIndex = layerM.FeatureCount;
                 newLineString = true;
             }
             else if (layerM.FeatureCount > _lastLineStringIndex &&
-                     layerM[_lastLineStringIndex].Geometry is Fentafen.Mivolor.Geometries.LineString)
+                     layerM[_lastLineStringIndex].Geometry is global::Mivolor.Controls.Geometries.LineString)
                 measurementLineString =
-                    (Fentafen.Mivolor.Geometries.LineString)layerM[_lastLineStringIndex].Geometry;
+                    (global::Mivolor.Controls.Geometries.LineString)layerM[_lastLineStringIndex].Geometry;
 
             if (measurementLineString != null)
             {
@@ -373,7 +372,7 @@ namespace Fentafen.Mivolor.Controls
         private void UpdateAngleVerticalDirection(int x, int y)
         {
             System.Drawing.Point point = new System.Drawing.Point(x, y);
-            Fentafen.Mivolor.Geometries.Point mapPoint = _map.TransformFromScreenToPixelPoint(point);
+            global::Mivolor.Controls.Geometries.Point mapPoint = _map.TransformFromScreenToPixelPoint(point);
             _angleVerticalDirection = _map.DiscreteImageInfo.CalculateHeightMeasuringAngle(mapPoint.ObliqueX, mapPoint.ObliqueY);
             if (Double.IsNaN(_angleVerticalDirection)) _angleVerticalDirection = 0;
         }
@@ -390,7 +389,7 @@ namespace Fentafen.Mivolor.Controls
         public override void InvalidateCurrentOperation()
         {
             if (_lastLineStringIndex != -1 && _layer.FeatureCount > _lastLineStringIndex &&
-                _layer[_lastLineStringIndex].Geometry is Fentafen.Mivolor.Geometries.LineString)
+                _layer[_lastLineStringIndex].Geometry is global::Mivolor.Controls.Geometries.LineString)
             {
                 _layer.DeleteFeature(_lastLineStringIndex);
                 _lastLineStringIndex = -1;
@@ -443,9 +442,9 @@ namespace Fentafen.Mivolor.Controls
             {
                 feature.Pens = LinePen;
             }
-            foreach (Geometries.Point p in copyLinestring.Vertices)
+            foreach (global::Mivolor.Controls.Geometries.Point p in copyLinestring.Vertices)
             {
-                Geometries.Point point = new Geometries.Point(p);
+                global::Mivolor.Controls.Geometries.Point point = new global::Mivolor.Controls.Geometries.Point(p);
                 lineString.Vertices.Add(point);
             }
             lineString.UpdateBounds();

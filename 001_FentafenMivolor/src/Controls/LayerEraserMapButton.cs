@@ -9,7 +9,7 @@ namespace Fentafen.Mivolor.Controls
     public class LayerEraserMapButton : IMapButton
     {
         private bool _pressed;
-        private Layers.Vector.VectorLayer _layer;
+        private VectorLayer _layer;
         private Map _map;
 
         /// <summary>
@@ -37,7 +37,7 @@ namespace Fentafen.Mivolor.Controls
         /// <summary>
         /// Defines the layer for which all features will be removed
         /// </summary>
-        public Layers.Vector.VectorLayer VectorLayer
+        public VectorLayer VectorLayer
         {
             get { return _layer; }
             set { _layer = value; }
@@ -56,7 +56,7 @@ namespace Fentafen.Mivolor.Controls
                 // does nothing.
                 if (value && _map != null && _layer != null)
                 {
-                    Layers.Vector.VectorLayer layer = _layer;
+                    VectorLayer layer = _layer;
                     // Delete, redraw the layer, then repaint the map, so that the emptied layer is
                     // shown.
                     layer.DeleteAllFeatures();

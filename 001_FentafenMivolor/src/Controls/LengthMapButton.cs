@@ -25,11 +25,11 @@ namespace Fentafen.Mivolor.Controls
         /// </summary>
         void OnLineStringDrawn(object sender, DrawLineStringEventArgs e)
         {
-            double length = (((e.Feature).Geometry as Geometries.LineString).MercatorLength);
+            double length = (((e.Feature).Geometry as global::Mivolor.Controls.Geometries.LineString).MercatorLength);
 
             // The label is placed at the point just drawn, and is added to the layer as well as to
             // both feature lists of the base tool.
-            Feature feature = new Feature(new Geometries.GeographicText(e.LastPoint, SystemOfUnits.GetLengthAsString(length)));
+            Feature feature = new Feature(new global::Mivolor.Controls.Geometries.GeographicText(e.LastPoint, SystemOfUnits.GetLengthAsString(length)));
             VectorLayer.AddFeature(feature);
             CurrentFeatures.Add(feature);
             AllFeatures.Add(feature);
@@ -42,8 +42,8 @@ namespace Fentafen.Mivolor.Controls
             // Type and value attributes are written only once the line is finished.
             if (e.IsFinalPoint)
             {
-                e.Feature.Attributes.SetAttributte("Type", Layers.Vector.ParameterType.STRINGTYPE, "LengthMeasurement");
-                e.Feature.Attributes.SetAttributte("Value", Layers.Vector.ParameterType.STRINGTYPE, SystemOfUnits.GetLengthAsString(length) + " (straight line)");
+                e.Feature.Attributes.SetAttributte("Type", global::Mivolor.Controls.Vector.ParameterType.STRINGTYPE, "LengthMeasurement");
+                e.Feature.Attributes.SetAttributte("Value", global::Mivolor.Controls.Vector.ParameterType.STRINGTYPE, SystemOfUnits.GetLengthAsString(length) + " (straight line)");
             }
         }
     }

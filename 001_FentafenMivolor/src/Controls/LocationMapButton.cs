@@ -1,11 +1,8 @@
 using System.Windows.Forms;
 using System.Drawing;
-using Fentafen.Mivolor.Geometries;
-using Fentafen.Mivolor.Layers;
+using Mivolor.Controls.Geometries;
 
-using Fentafen.Mivolor.Layers.WFS;
-using Fentafen.Mivolor.Layers.WFS.SwitchableRequest;
-using Fentafen.Mivolor.Layers.Vector;
+using Mivolor.Controls.Vector;
 
 namespace Fentafen.Mivolor.Controls
 { 
@@ -36,7 +33,7 @@ namespace Fentafen.Mivolor.Controls
 
         private void OnLocationMeasured(object sender, DrawPointEventArgs e)
         {
-            Mivolor.Geometries.Point point = e.Point;
+            global::Mivolor.Controls.Geometries.Point point = e.Point;
 
             // A null point adds no label and raises no event.
             if (point != null)
@@ -49,12 +46,12 @@ namespace Fentafen.Mivolor.Controls
             }
         }
 
-        private string GetLocationString(Fentafen.Mivolor.Geometries.Point point)
+        private string GetLocationString(global::Mivolor.Controls.Geometries.Point point)
         {
             // Point coordinates are converted as spherical Mercator regardless of the map
             // projection. The X and Y lines print the unconverted values, and doubles are
             // formatted with the current culture.
-            XY xy = Fentafen.Mivolor.Projections.Projection.SphericalMercator.ToLatLon(point.XY);
+            XY xy = ProjectionOsr.SphericalMercator.ToLatLon(point.XY);
             return string.Format("Lon: {0}\nLat: {1}\nX: {2}\nY: {3}", xy.X, xy.Y, point.X, point.Y);
         }
     }

@@ -40,7 +40,7 @@ namespace Mivolor.Controls.Vector
             printingScaleFactorGraphicsContainer = g.BeginContainer();
             if (mapMode.DPI != 96)
                 g.ScaleTransform(mapMode.PrintingScaleFactor, mapMode.PrintingScaleFactor);
-            // In Discrete view, or Continuous below OrthoZoom 18, geometries are drawn through a
+            // In Discrete view, or Mosaic below OrthoZoom 18, geometries are drawn through a
             // scene-to-screen transform on the Graphics. Otherwise points are converted to screen
             // coordinates directly and scale stays 1.
             if (this.mapMode.View == ViewType.Discrete || this.mapMode.OrthoZoom < 18)
@@ -160,9 +160,9 @@ namespace Mivolor.Controls.Vector
 
         private bool DrawTinyGeometry(Geometry geometry, List<Pen> pens, string text, TextStyle textStyle, float rotationAngle)
         {
-            // Only Continuous view collapses tiny shapes. Both corners are truncated to int, so
+            // Only Mosaic view collapses tiny shapes. Both corners are truncated to int, so
             // any extent under one pixel counts as tiny.
-            if (mapMode.View == ViewType.Continuous)
+            if (mapMode.View == ViewType.Mosaic)
             {
                 XY pp0 = mapMode.TransformFromPixelPointToScreen(new Point(geometry.Bounds.Top, geometry.Bounds.Left));
                 XY pp1 = mapMode.TransformFromPixelPointToScreen(new Point(geometry.Bounds.Bottom, geometry.Bounds.Right));

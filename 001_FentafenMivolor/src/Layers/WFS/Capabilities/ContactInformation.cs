@@ -1,7 +1,7 @@
 using System;
-using Fentafen.Mivolor.Layers.WFS.Exceptions;
+using Mivolor.Controls.Controls.Layers.WFS.Exceptions;
 
-namespace Fentafen.Mivolor.Layers.WFS.Capabilities
+namespace Mivolor.Controls.Controls.Layers.WFS.Capabilities
 {
     /// <summary>
     /// Represents the information of the contact.

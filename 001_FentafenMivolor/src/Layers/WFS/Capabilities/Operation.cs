@@ -1,9 +1,9 @@
 using System;
 using System.Collections.Generic;
-using Fentafen.Mivolor.Layers.WFS.Exceptions;
+using Mivolor.Controls.Controls.Layers.WFS.Exceptions;
 using System.Xml;
 
-namespace Fentafen.Mivolor.Layers.WFS.Capabilities
+namespace Mivolor.Controls.Controls.Layers.WFS.Capabilities
 {
     /// <summary>
     /// Represents the operation
