@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Windows.Forms;
-using Mivolor.Controls.Drawing;
 using Mivolor.Controls.Geometries;
 using Point = Mivolor.Controls.Geometries.Point;
 

@@ -3,7 +3,6 @@ using System.Drawing;
 using System.Reflection;
 using System.Drawing.Imaging;
 using System.Windows.Forms;
-using Mivolor.Controls.Styles;
 
 namespace Mivolor.Controls
 {

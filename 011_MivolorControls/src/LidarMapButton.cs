@@ -1,5 +1,4 @@
 using System.Collections.Generic;
-using Mivolor.Controls.Data.Layers.Symbology;
 
 namespace Mivolor.Controls
 {

@@ -514,15 +514,15 @@ namespace Mivolor.Controls
         /// Creates a bitmap sized for the view at the targeted dpi
         /// </summary>
         /// <returns>WriteableBitmap instance</returns>
-        internal System.Windows.Media.Imaging.WriteableBitmap CreateBitmap()
+        internal System.Drawing.Bitmap CreateBitmap()
         {
             // Pixel size grows with DPI. Multiplying before dividing keeps integer precision, e.g.
             // a 200-pixel side at 300 dpi becomes 625 pixels.
-            System.Windows.Media.Imaging.WriteableBitmap bitmap = new System.Windows.Media.Imaging.WriteableBitmap(
+            System.Drawing.Bitmap bitmap = new System.Drawing.Bitmap(
                  (this.DPI * this.Width) / MapMode.SCREEN_DPI,
                  (this.DPI * this.Height) / MapMode.SCREEN_DPI,
-                 this.DPI, this.DPI, System.Windows.Media.PixelFormats.Pbgra32,
-                 null);
+                 System.Drawing.Imaging.PixelFormat.Format32bppPArgb);
+            bitmap.SetResolution(this.DPI, this.DPI);
             return (bitmap);
         }
 

@@ -73,8 +73,8 @@ namespace Mivolor.Controls
 
                 if ((pointBottom != null) && ((pointTop != null)))
                 {
-                    XY worldPoint1 = ProjectionOsr.SphericalMercator.ToLatLon(pointBottom.XY);
-                    XY worldPoint2 = ProjectionOsr.SphericalMercator.ToLatLon(pointTop.XY);
+                    Fentafen.Mivolor.XY worldPoint1 = ProjectionOsr.SphericalMercator.ToLatLon(pointBottom.XY);
+                    Fentafen.Mivolor.XY worldPoint2 = ProjectionOsr.SphericalMercator.ToLatLon(pointTop.XY);
 
                     // Converts degrees to radians for the trigonometric functions. X is used as
                     // longitude and Y as latitude below.

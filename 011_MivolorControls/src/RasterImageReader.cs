@@ -9,7 +9,6 @@ using OSGeo.GDAL;
 using OSGeo.OSR;
 
 using DotSpatial.Topology;
-using Mivolor.Controls.Formats;
 using Mivolor.Controls.Projections;
 using System.Drawing;
 using System.Drawing.Imaging;

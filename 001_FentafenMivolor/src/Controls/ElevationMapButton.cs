@@ -119,7 +119,7 @@ namespace Fentafen.Mivolor.Controls
                     if (VectorLayer.Collection.Count > 0)
                     {
                         int max = VectorLayer.Collection.Max(l => l.Geometry.FID);
-                        newFeature.Geometry.setFID(max + 1);
+                        newFeature.Geometry.FID = max + 1;
                     }
 
                     VectorLayer.AddFeature(newFeature);
@@ -127,7 +127,7 @@ namespace Fentafen.Mivolor.Controls
             }
             // Bounds are updated and the layer redrawn once, after all copies are added.
             VectorLayer.UpdateBounds();
-            VectorLayer.Draw();
+            VectorLayer.Invalidate(); VectorLayer.EmitRequestRepaint();
         }
 
         #endregion

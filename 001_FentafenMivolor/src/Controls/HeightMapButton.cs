@@ -221,7 +221,7 @@ namespace Fentafen.Mivolor.Controls
 
                 UpdateAngleVerticalDirection(e.X, e.Y);
             }
-            _layer.Draw();
+            _layer.Invalidate(); _layer.EmitRequestRepaint();
         }
 
         private bool IsToolAvailable()
@@ -239,7 +239,7 @@ namespace Fentafen.Mivolor.Controls
 
             global::Mivolor.Controls.Geometries.Point p = TransformPoint(_layer, diffX, diffY, true);
             if (p != null) AddPoint(_layer, p, true);
-            _layer.Draw();
+            _layer.Invalidate(); _layer.EmitRequestRepaint();
         }
 
         private System.Drawing.Point BlockPoint(int x, int y)
@@ -348,7 +348,7 @@ namespace Fentafen.Mivolor.Controls
                     _layer.DeleteFeature(F);
                 }
                 _allHeightFeatures.Clear();
-                _layer.Draw();
+                _layer.Invalidate(); _layer.EmitRequestRepaint();
             }
         }
 
@@ -365,7 +365,7 @@ namespace Fentafen.Mivolor.Controls
                     _layer.DeleteFeature(F);
                 }
                 _allHeightFeatures.Clear();
-                _layer.Draw();
+                _layer.Invalidate(); _layer.EmitRequestRepaint();
             }
         }
 
@@ -393,7 +393,7 @@ namespace Fentafen.Mivolor.Controls
             {
                 _layer.DeleteFeature(_lastLineStringIndex);
                 _lastLineStringIndex = -1;
-                _layer.Draw();
+                _layer.Invalidate(); _layer.EmitRequestRepaint();
             }
 
             _currentFeatures.Clear();
@@ -427,7 +427,7 @@ namespace Fentafen.Mivolor.Controls
                 }
             }
             VectorLayer.UpdateBounds(); 
-            VectorLayer.Draw();
+            VectorLayer.Invalidate(); VectorLayer.EmitRequestRepaint();
         }
 
         /// <summary>
@@ -454,7 +454,7 @@ namespace Fentafen.Mivolor.Controls
                 // The copy gets an FID one above the highest in the layer. In an empty layer the
                 // FID is left as constructed.
                 int maxFid = _layer.Collection.Max(f => f.Geometry.FID);
-                feature.Geometry.setFID(maxFid + 1);
+                feature.Geometry.FID = maxFid + 1;
             }
             VectorLayer.AddFeature(feature);
             _allHeightFeatures.Add(feature);

@@ -60,7 +60,7 @@ namespace Fentafen.Mivolor.Controls
                     // Delete, redraw the layer, then repaint the map, so that the emptied layer is
                     // shown.
                     layer.DeleteAllFeatures();
-                    layer.Draw();
+                    layer.Invalidate(); layer.EmitRequestRepaint();
                     _map.OnRepaintEvent();
                 }
             }

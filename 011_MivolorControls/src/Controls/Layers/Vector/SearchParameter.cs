@@ -1,3 +1,5 @@
+using Mivolor.Controls.Vector;
+
 namespace Mivolor.Controls.Controls.Layers.Vector
 {
     class SearchParameter
