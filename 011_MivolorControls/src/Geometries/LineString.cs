@@ -219,8 +219,8 @@ namespace Mivolor.Controls.Geometries
         }
 
         /// <summary>
-        /// The centroid is the vertex average, as for Polygon; the oblique values are rounded to
-        /// int.
+        /// The centroid is the vertex average, as for Polygon: a closing vertex that repeats the
+        /// first is not counted twice. The oblique values are rounded to int.
         /// </summary>
         public override void UpdateCentroid(bool calculateWorldCentroid, bool calculateObliqueCentroid)
         {
@@ -233,7 +233,9 @@ namespace Mivolor.Controls.Geometries
             double y = 0;
             double obliqueX = 0;
             double obliqueY = 0;
-            for (int i = 0; i < _vertices.Count; i++)
+            int count = _vertices.Count;
+            if (count > 1 && _vertices[count - 1].X == _vertices[0].X && _vertices[count - 1].Y == _vertices[0].Y) count--;
+            for (int i = 0; i < count; i++)
             {
                 x += _vertices[i].X;
                 y += _vertices[i].Y;
@@ -242,13 +244,13 @@ namespace Mivolor.Controls.Geometries
             }
             if (calculateWorldCentroid)
             {
-                _centroid.X = x / _vertices.Count;
-                _centroid.Y = y / _vertices.Count;
+                _centroid.X = x / count;
+                _centroid.Y = y / count;
             }
             if (calculateObliqueCentroid)
             {
-                _centroid.ObliqueX = Convert.ToInt32(obliqueX / _vertices.Count);
-                _centroid.ObliqueY = Convert.ToInt32(obliqueY / _vertices.Count);
+                _centroid.ObliqueX = Convert.ToInt32(obliqueX / count);
+                _centroid.ObliqueY = Convert.ToInt32(obliqueY / count);
             }
         }
 

@@ -21,7 +21,7 @@ namespace Mivolor.Controls.Geometries
             // An empty list stays empty, since there is no first point to repeat.
             if (Vertices.Count > 0)
             {
-                //close the ring if it the first and last point are not the same object
+                //close the ring if the first and last point have different coordinates
                 if (!Vertices[Vertices.Count - 1].Equals(Vertices[0]))
                 {
                     // The closing point is a fresh copy rather than the same object, so later

@@ -247,6 +247,16 @@ namespace Mivolor.Controls.Geometries
             discreteImageInfo.TransformPointToDiscreteImage(this, ProjectionOsr.SphericalMercator.Name, precise);
         }
 
+        /// <summary>
+        /// Only exact X and Y values are compared. FID and oblique coordinates do not affect
+        /// equality.
+        /// </summary>
+        public bool Equals(Geometry other)
+        {
+            Point point = other as Point;
+            return point != null && point.X == _x && point.Y == _y;
+        }
+
         #endregion
 
         #region ILegacyGeometry Members

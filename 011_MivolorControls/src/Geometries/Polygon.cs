@@ -304,7 +304,8 @@ namespace Mivolor.Controls.Geometries
 
         /// <summary>
         /// The centroid is the vertex average of the exterior ring, not the area centroid; e.g.
-        /// vertices (0,0),(4,0),(4,2),(0,2) give (2,1). The oblique values are rounded to int.
+        /// vertices (0,0),(4,0),(4,2),(0,2) give (2,1). The closing vertex that repeats the first
+        /// is not counted twice. The oblique values are rounded to int.
         /// </summary>
         public override void UpdateCentroid(bool calculateWorldCentroid, bool calculateObliqueCentroid)
         {
@@ -317,8 +318,11 @@ namespace Mivolor.Controls.Geometries
             double y = 0;
             double obliqueX = 0;
             double obliqueY = 0;
+            List<Point> vertices = this._exteriorRing.Vertices;
+            int count = vertices.Count;
+            if (count > 1 && vertices[count - 1].X == vertices[0].X && vertices[count - 1].Y == vertices[0].Y) count--;
 
-            for (int i = 0; i < this._exteriorRing.Vertices.Count; i++)
+            for (int i = 0; i < count; i++)
             {
                 if (calculateWorldCentroid)
                 {
@@ -333,13 +337,13 @@ namespace Mivolor.Controls.Geometries
             }
             if (calculateWorldCentroid)
             {
-                this._centroid.X = x / this._exteriorRing.Vertices.Count;
-                this._centroid.Y = y / this._exteriorRing.Vertices.Count;
+                this._centroid.X = x / count;
+                this._centroid.Y = y / count;
             }
             if (calculateObliqueCentroid)
             {
-                this._centroid.ObliqueX = Convert.ToInt32(obliqueX / this._exteriorRing.Vertices.Count);
-                this._centroid.ObliqueY = Convert.ToInt32(obliqueY / this._exteriorRing.Vertices.Count);
+                this._centroid.ObliqueX = Convert.ToInt32(obliqueX / count);
+                this._centroid.ObliqueY = Convert.ToInt32(obliqueY / count);
             }
         }
 
