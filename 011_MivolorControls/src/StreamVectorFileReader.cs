@@ -45,7 +45,7 @@ namespace Mivolor.Controls
  
 
         private OSGeo.OGR.DataSource _attributesPrepared_ds = null;
-        private List<Layer> _attributesPrepared_layers = new List<Layer>();
+        private List<OSGeo.OGR.Layer> _attributesPrepared_layers = new List<OSGeo.OGR.Layer>();
         private Encoding _DetectedEncoding = null;
         private bool _attributesPrepared = false;
 
@@ -117,7 +117,7 @@ namespace Mivolor.Controls
 
 
 
-        public ReadOnlyCollection<Geometry> Geometries
+        public ReadOnlyCollection<Mivolor.Controls.Geometries.Geometry> Geometries
         {
             get
             {
@@ -332,7 +332,7 @@ namespace Mivolor.Controls
                         // GetNextFeature returns null on an empty layer, and the null feature then
                         // reaches the field-count call below; the catch then returns whatever
                         // names were gathered so far.
-                        Feature feat = _attributesPrepared_ds.GetLayerByIndex(iLayer).GetNextFeature();
+                        OSGeo.OGR.Feature feat = _attributesPrepared_ds.GetLayerByIndex(iLayer).GetNextFeature();
 
                         FeatureDefn def = _attributesPrepared_ds.GetLayerByIndex(iLayer).GetLayerDefn();
 
@@ -421,7 +421,7 @@ namespace Mivolor.Controls
                             bool keep_readding = true;
                             int feature_readden = 0;
 
-                            Feature feat;
+                            OSGeo.OGR.Feature feat;
                             // The stop flag is tested after GetNextFeature, so once the limit is
                             // reached one extra feature is fetched and then dropped.
                             while ((feat = _attributesPrepared_layers[iLayer].GetNextFeature()) != null && keep_readding != false)
@@ -555,7 +555,7 @@ namespace Mivolor.Controls
                     FeatureDefn def = _attributesPrepared_layers[iLayer].GetLayerDefn();
                     // iShape is passed to every layer as a feature id. The first layer that
                     // returns a feature supplies the result.
-                    Feature feat = _attributesPrepared_layers[iLayer].GetFeature(iShape);
+                    OSGeo.OGR.Feature feat = _attributesPrepared_layers[iLayer].GetFeature(iShape);
 
                     if (feat != null)
                     {
@@ -677,7 +677,7 @@ namespace Mivolor.Controls
                     }
 
                     // Only the extent of the first layer is tested.
-                    Layer layer = ds.GetLayerByIndex(0);
+                    OSGeo.OGR.Layer layer = ds.GetLayerByIndex(0);
                     Envelope lEnvelope = new Envelope();
                     layer.GetExtent(lEnvelope, 0);
 

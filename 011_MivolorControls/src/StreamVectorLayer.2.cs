@@ -298,7 +298,7 @@ namespace Mivolor.Controls
                     layer0.ResetReading();
                     layer0.SetSpatialFilter(null);
                     int id = 0;
-                    Feature feat;
+                    OSGeo.OGR.Feature feat;
                     while ((feat = layer0.GetNextFeature()) != null)
                     {
                         id = feat.GetFID();
@@ -490,7 +490,7 @@ namespace Mivolor.Controls
                             dataSource.GetLayerByIndex(w).ResetReading();
                             bool continueFeatures = true;
                             int n = 0;
-                            Feature feat0;
+                            OSGeo.OGR.Feature feat0;
                             while ((feat0 = dataSource.GetLayerByIndex(w).GetNextFeature()) != null && continueFeatures != false)
                             {
                                 FeatureDefn defn0 = dataSource.GetLayerByIndex(w).GetLayerDefn();
@@ -553,7 +553,7 @@ namespace Mivolor.Controls
                     for (int u = 0; u < dataSource.GetLayerCount(); u++)
                     {
                         dataSource.GetLayerByIndex(u).ResetReading();
-                        Feature feat = dataSource.GetLayerByIndex(u).GetNextFeature();
+                        OSGeo.OGR.Feature feat = dataSource.GetLayerByIndex(u).GetNextFeature();
                         FeatureDefn defn = dataSource.GetLayerByIndex(u).GetLayerDefn();
                         for (int field = 0; field < feat.GetFieldCount();field++)
                         {
@@ -597,7 +597,7 @@ namespace Mivolor.Controls
                         dataSource.GetLayerByIndex(i).ResetReading();
                         FeatureDefn defn = dataSource.GetLayerByIndex(i).GetLayerDefn();
                         bool test = true;
-                        Feature feat;
+                        OSGeo.OGR.Feature feat;
                         while ((feat = dataSource.GetLayerByIndex(i).GetNextFeature()) != null)
                         {
                             int fid = feat.GetFID();
@@ -787,7 +787,7 @@ namespace Mivolor.Controls
                     OSGeo.OGR.Layer layer = dataSource.GetLayerByIndex(i);
                     OSGeo.OGR.Layer iLayer = outputDataSource.CreateLayer(layer.GetName(), srs, layer.GetGeomType(), null);
                     layer.ResetReading();
-                    Feature feature = layer.GetNextFeature();
+                    OSGeo.OGR.Feature feature = layer.GetNextFeature();
                     FeatureDefn Defn = layer.GetLayerDefn();
                     // Output fields are created from the first feature's field count. Only string,
                     // integer and real values are copied; other field types stay empty.
@@ -808,7 +808,7 @@ namespace Mivolor.Controls
                         }
                         int FID = feature.GetFID();
                         OSGeo.OGR.Geometry inputGeom = feature.GetGeometryRef();
-                        Feature newFeature = new Feature(iLayer.GetLayerDefn());
+                        OSGeo.OGR.Feature newFeature = new OSGeo.OGR.Feature(iLayer.GetLayerDefn());
                         try
                         {
                             for (int iField = 0; iField < feature.GetFieldCount(); iField++)

@@ -191,7 +191,7 @@ namespace Mivolor.Controls.Vector
 				{
 					// Create points vector layer
 					string pointsLyrName = Enum.GetName(typeof(GEOMETRY_TYPE), 0).ToString().ToLower();
-					Layer memoryLayer = memoryDS.CreateLayer(pointsLyrName, srs, wkbGeometryType.wkbMultiPoint, null);					
+					OSGeo.OGR.Layer memoryLayer = memoryDS.CreateLayer(pointsLyrName, srs, wkbGeometryType.wkbMultiPoint, null);					
 					
 					if (memoryLayer == null)
 					{
@@ -209,7 +209,7 @@ namespace Mivolor.Controls.Vector
 				{
 					// Create lines vector layer
 					string polLyrName = Enum.GetName(typeof(GEOMETRY_TYPE), 1).ToString().ToLower();
-					Layer memoryLayer = memoryDS.CreateLayer(polLyrName, srs, wkbGeometryType.wkbMultiLineString, null);
+					OSGeo.OGR.Layer memoryLayer = memoryDS.CreateLayer(polLyrName, srs, wkbGeometryType.wkbMultiLineString, null);
 
 					if (memoryLayer == null)
 					{
@@ -227,7 +227,7 @@ namespace Mivolor.Controls.Vector
 				{
 					// Create polygons vector layer
 					string polLyrName = Enum.GetName(typeof(GEOMETRY_TYPE), 2).ToString().ToLower();
-					Layer memoryLayer = memoryDS.CreateLayer(polLyrName, srs, wkbGeometryType.wkbMultiPolygon, null);
+					OSGeo.OGR.Layer memoryLayer = memoryDS.CreateLayer(polLyrName, srs, wkbGeometryType.wkbMultiPolygon, null);
 
 					if (memoryLayer == null)
 					{
@@ -349,7 +349,7 @@ namespace Mivolor.Controls.Vector
 					string polLyrName = "mainLayer";
 					//DONT REMOVE THIS. BECAUSE THE LINES ARE NOT DRAWING WHEN THE LAYER NAME IS "POLYGONS". 
 					//DXFdriverDXF write function is drawing lines like 3DLines, if the columns name has some especial character as "/,\" or " "
-					Layer dxfmapLayer = dataSource.CreateLayer(polLyrName, srs, wkbGeometryType.wkbGeometryCollection, null);
+					OSGeo.OGR.Layer dxfmapLayer = dataSource.CreateLayer(polLyrName, srs, wkbGeometryType.wkbGeometryCollection, null);
                    
 					if (dxfmapLayer == null)
 					{
@@ -367,7 +367,7 @@ namespace Mivolor.Controls.Vector
 					{
 						// Create points vector layer
 						string pointsLyrName = Enum.GetName(typeof(GEOMETRY_TYPE), 0).ToString().ToLower();
-						Layer dxfmapLayer = dataSource.CreateLayer(pointsLyrName, srs, wkbGeometryType.wkbMultiPoint, null);
+						OSGeo.OGR.Layer dxfmapLayer = dataSource.CreateLayer(pointsLyrName, srs, wkbGeometryType.wkbMultiPoint, null);
 
 						if (dxfmapLayer == null)
 						{
@@ -385,7 +385,7 @@ namespace Mivolor.Controls.Vector
 					{
 						// Create lines vector layer
 						string polLyrName = Enum.GetName(typeof(GEOMETRY_TYPE), 1).ToString().ToLower();
-						Layer dxfmapLayer = dataSource.CreateLayer(polLyrName, srs, wkbGeometryType.wkbMultiLineString, null);
+						OSGeo.OGR.Layer dxfmapLayer = dataSource.CreateLayer(polLyrName, srs, wkbGeometryType.wkbMultiLineString, null);
 
 						if (dxfmapLayer == null)
 						{
@@ -403,7 +403,7 @@ namespace Mivolor.Controls.Vector
 					{
 						// Create polygons vector layer
 						string polLyrName = Enum.GetName(typeof(GEOMETRY_TYPE), 2).ToString().ToLower();
-						Layer dxfmapLayer = dataSource.CreateLayer(polLyrName, srs, wkbGeometryType.wkbMultiPolygon, null);
+						OSGeo.OGR.Layer dxfmapLayer = dataSource.CreateLayer(polLyrName, srs, wkbGeometryType.wkbMultiPolygon, null);
 
 						if (dxfmapLayer == null)
 						{
@@ -426,7 +426,7 @@ namespace Mivolor.Controls.Vector
 					// for indices beyond the layers that were created.
 					for (int i = 2; i > -1; i--)
 					{
-						Layer outLayer = dataSource.GetLayerByIndex(i);
+						OSGeo.OGR.Layer outLayer = dataSource.GetLayerByIndex(i);
 
 						if (outLayer != null && outLayer.GetFeatureCount(1) > 0)
 						{
@@ -449,7 +449,7 @@ namespace Mivolor.Controls.Vector
 							// Create annotation Vector file
 							string anshpFilename = _filename.Replace(".shp", "_" + layerType + ".shp");
 							DataSource annDS = driver.CreateDataSource(anshpFilename, null);
-							Layer annLayer = annDS.CopyLayer(outLayer, layerType + "_annotation", null);
+							OSGeo.OGR.Layer annLayer = annDS.CopyLayer(outLayer, layerType + "_annotation", null);
 
 							annLayer.Dispose();
 							annDS.Dispose();

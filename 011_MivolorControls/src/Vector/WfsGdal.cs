@@ -42,7 +42,7 @@ namespace Mivolor.Controls.Vector
 
                 for (int i = 0; i < data_source.GetLayerCount(); i++)
                 {
-                    Layer layer = data_source.GetLayerByIndex(i);
+                    OSGeo.OGR.Layer layer = data_source.GetLayerByIndex(i);
 
                     // Each layer's spatial reference overwrites Projection, so after the loop it
                     // holds the last layer's.
@@ -88,9 +88,9 @@ namespace Mivolor.Controls.Vector
                     }
 
                     // Only the first layer is sampled.
-                    Layer layer = data_source.GetLayerByIndex(0);
+                    OSGeo.OGR.Layer layer = data_source.GetLayerByIndex(0);
 
-                    Feature first_feat = null;
+                    OSGeo.OGR.Feature first_feat = null;
                     // With more than one feature, the feature with id 1 is sampled; otherwise id 0
                     // is used.
                     if (layer.GetFeatureCount(1) > 1)
