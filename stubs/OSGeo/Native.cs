@@ -307,6 +307,7 @@ namespace OSGeo
         [DllImport(L)] internal static extern int OSRIsSame(IntPtr srs, IntPtr other);
         [DllImport(L)] internal static extern int OSRSetAuthority(IntPtr srs, byte[] key, byte[] authority, int code);
         [DllImport(L)] internal static extern int OSRValidate(IntPtr srs);
+        [DllImport(L)] internal static extern int OSRMorphToESRI(IntPtr srs);
         [DllImport(L)] internal static extern IntPtr OCTNewCoordinateTransformation(IntPtr src, IntPtr dst);
         [DllImport(L)] internal static extern void OCTDestroyCoordinateTransformation(IntPtr ct);
         [DllImport(L)] internal static extern int OCTTransform(IntPtr ct, int count, [In, Out] double[] x, [In, Out] double[] y, [In, Out] double[] z);

@@ -69,9 +69,14 @@ namespace OSGeo.OSR
             return Native.Check(Native.OSRImportFromProj4(Handle, Native.U(ppszInput)));
         }
 
-        /// <summary>Reads WKT; ppszInput is left holding the text after the definition.</summary>
+        /// <summary>
+        /// Reads WKT; ppszInput is left holding the text after the definition. GDAL 3 renames the
+        /// nodes of ESRI WKT (datums named "D_...") to EPSG names; they are turned back, so the
+        /// definition keeps the names it was written with, as with the 1.x bindings.
+        /// </summary>
         public int ImportFromWkt(ref string ppszInput)
         {
+            bool esri = ppszInput != null && ppszInput.Contains("DATUM[\"D_");
             IntPtr text = Native.Alloc(ppszInput);
             try
             {
@@ -79,6 +84,9 @@ namespace OSGeo.OSR
                 Native.Reset();
                 int err = Native.OSRImportFromWkt(Handle, ref cursor);
                 ppszInput = Native.S(cursor);
+                Native.Check();
+                if (err == 0 && esri)
+                    Native.OSRMorphToESRI(Handle);
                 return Native.Check(err);
             }
             finally
