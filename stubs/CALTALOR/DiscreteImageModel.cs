@@ -120,9 +120,9 @@ namespace CALTALOR
             return new double[] { lon, lat };
         }
 
-        private static bool Inside(double[] pixel)
+        private static bool Inside(double col, double row)
         {
-            return pixel[0] >= 0 && pixel[0] <= COLS && pixel[1] >= 0 && pixel[1] <= ROWS;
+            return col >= 0 && col <= COLS && row >= 0 && row <= ROWS;
         }
 
         private static double Dot(double[] a, double[] b) { return a[0] * b[0] + a[1] * b[1] + a[2] * b[2]; }
@@ -138,9 +138,9 @@ namespace CALTALOR
 
         /// <summary>
         /// Transforms values in place: pixel pairs to world pairs, world pairs to pixels, or
-        /// world triples (x, y, height) to pixels with the height kept. Points outside the image
-        /// are still transformed and reported as not accurate; a point the camera cannot see fails
-        /// the whole call.
+        /// world triples (x, y, height) to pixels with the height kept. A pixel outside the image
+        /// still gets the ground point of its ray, reported as not accurate, since the image does
+        /// not show it; a point the camera cannot see fails the whole call.
         /// </summary>
         internal BLerror TransformPoints(double[] values, NatBDiscreteImage.BLtransformationDirection direction, string crs)
         {
@@ -150,11 +150,11 @@ namespace CALTALOR
             BLerror result = BLerror.BL_SUCCESS;
             for (int i = 0; i < values.Length; i += stride)
             {
-                double[] pixel;
                 if (direction == NatBDiscreteImage.BLtransformationDirection.BL_TO_WORLD)
                 {
-                    pixel = new double[] { values[i], values[i + 1] };
-                    double[] ground = ToGround(pixel[0], pixel[1], 0);
+                    double[] ground = ToGround(values[i], values[i + 1], 0);
+                    if (!Inside(values[i], values[i + 1]))
+                        result = BLerror.BL_ERROR_NOT_ACCURATE;
                     if (ground == null || !QuaveniaEngine.FromMercator(crs, _tx + ground[0] / _k, _ty + ground[1] / _k, out values[i], out values[i + 1]))
                         return BLerror.BL_ERROR_NOT_FOUND;
                 }
@@ -163,14 +163,12 @@ namespace CALTALOR
                     double mx, my;
                     if (!QuaveniaEngine.ToMercator(crs, values[i], values[i + 1], out mx, out my))
                         return BLerror.BL_ERROR_NOT_FOUND;
-                    pixel = ToPixel(new double[] { (mx - _tx) * _k, (my - _ty) * _k, stride == 3 ? values[i + 2] : 0 });
+                    double[] pixel = ToPixel(new double[] { (mx - _tx) * _k, (my - _ty) * _k, stride == 3 ? values[i + 2] : 0 });
                     if (pixel == null)
                         return BLerror.BL_ERROR_NOT_FOUND;
                     values[i] = pixel[0];
                     values[i + 1] = pixel[1];
                 }
-                if (!Inside(pixel))
-                    result = BLerror.BL_ERROR_NOT_ACCURATE;
             }
             return result;
         }
