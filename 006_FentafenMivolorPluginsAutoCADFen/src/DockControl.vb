@@ -1336,7 +1336,7 @@ err_:
 
 
         MivolorViewer1.SetProductNameAndVersion("FentafenMIVOLOR plug-in for AutoCAD", "4.0.0")
-        acadApp = DirectCast(System.Runtime.InteropServices.Marshal.GetActiveObject("AutoCAD.Application.19.1"), Autodesk.AutoCAD.Interop.AcadApplication)
+        acadApp = DirectCast(CreateObject("AutoCAD.Application.19.1"), Autodesk.AutoCAD.Interop.AcadApplication)
 
 
         selectionCount = 0

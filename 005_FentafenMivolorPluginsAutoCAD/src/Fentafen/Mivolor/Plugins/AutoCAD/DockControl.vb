@@ -1446,7 +1446,7 @@ errorhandler:
 
         ' Binds to a running AutoCAD registered under this ProgID. If none is running, the error
         ' goes to the handler below and the rest of the setup is skipped.
-        acadApp = System.Runtime.InteropServices.Marshal.GetActiveObject("AutoCAD.Application.18.2")
+        acadApp = CreateObject("AutoCAD.Application.18.2")
         selectionCount = 0
         overlays = False
 
