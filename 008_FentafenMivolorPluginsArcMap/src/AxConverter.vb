@@ -10,9 +10,13 @@ Public Class AxConverter
 
     End Sub
     Public Shared Function GetFontFormIFont(ByVal font As Object) As System.Drawing.Font
+        ' A font that is already a .NET font comes back as it is; Mono's AxHost converts no OLE font.
+        If TypeOf font Is System.Drawing.Font Then Return CType(font, System.Drawing.Font)
         Return AxHost.GetFontFromIFont(font)
     End Function
     Public Shared Function GetPictureFromIPicture(ByVal picture As Object) As System.Drawing.Image
+        ' Likewise a picture that is already a .NET image.
+        If TypeOf picture Is System.Drawing.Image Then Return CType(picture, System.Drawing.Image)
         Return AxHost.GetPictureFromIPicture(picture)
     End Function
 End Class

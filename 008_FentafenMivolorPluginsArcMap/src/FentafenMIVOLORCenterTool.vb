@@ -28,7 +28,7 @@ Partial Public Class FentafenMIVOLORCenterTool
     Public Sub MyHandler(ByVal sender As Object, ByVal args As System.UnhandledExceptionEventArgs)
         Dim e As System.Exception = CType(args.ExceptionObject, System.Exception)
         Console.WriteLine("Fentafen FentafenMIVOLORCenterTool caught UnhandledException: " + e.Message())
-        Ext.Logger.WriteEntry("Fentafen FentafenMIVOLORCenterTool caught unhandled exception " + e.Message(), Ext.Logger.LogLevels.All)
+        Ext.Logger.WriteEntry("Fentafen FentafenMIVOLORCenterTool caught unhandled exception " + e.Message(), Ext.Logger.LogLevels.Information)
     End Sub
 
     Private m_focusMap As IActiveView
@@ -42,20 +42,20 @@ Partial Public Class FentafenMIVOLORCenterTool
             currentDomain = AppDomain.CurrentDomain
             AddHandler currentDomain.UnhandledException, AddressOf MyHandler
 
-            Ext.Logger.WriteEntry("Startup plugin " + asm.GetName.ToString(), Ext.Logger.LogLevels.All)
+            Ext.Logger.WriteEntry("Startup plugin " + asm.GetName.ToString(), Ext.Logger.LogLevels.Information)
 
             ' GDAL setup has its own Try, so a GDAL failure is logged as a warning and the startup
             ' entry and handler above still stand.
             Try
                 'Configure GDAL, register and OGR
-                Ext.Logger.WriteEntry("Configuring GDAL", Ext.Logger.LogLevels.All)
+                Ext.Logger.WriteEntry("Configuring GDAL", Ext.Logger.LogLevels.Information)
 
                 ' This is the roaming ApplicationData folder, whatever the variable name says.
                 Dim LocalApplicationData As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData)
                 Dim userApplicationDataPath As String = Path.Combine(LocalApplicationData, "FentafenMIVOLOR Plugins")
                 Dim ArGISGDALLogFilename As String = "Plugin_ArGIS_GDAL_log.txt"
 
-                Ext.Logger.WriteEntry("Setting GDAL log to: " + System.IO.Path.Combine(userApplicationDataPath, ArGISGDALLogFilename), Ext.Logger.LogLevels.All)
+                Ext.Logger.WriteEntry("Setting GDAL log to: " + System.IO.Path.Combine(userApplicationDataPath, ArGISGDALLogFilename), Ext.Logger.LogLevels.Information)
                 ' The CPL options are set before AllRegister, so messages from driver registration
                 ' also reach the GDAL log file.
                 OSGeo.GDAL.Gdal.SetConfigOption("CPL_DEBUG", "ON")
@@ -66,24 +66,24 @@ Partial Public Class FentafenMIVOLORCenterTool
                 ' must be deployed beside the add-in DLL.
                 Dim app_data_GDAL As String = System.IO.Path.GetDirectoryName(asm.Location)
                 OSGeo.GDAL.Gdal.SetConfigOption("GDAL_DATA", app_data_GDAL)
-                Ext.Logger.WriteEntry("FentafenMIVOLORViewerButton Gdal.SetConfigOption GDAL_DATA " & app_data_GDAL, Ext.Logger.LogLevels.All)
+                Ext.Logger.WriteEntry("FentafenMIVOLORViewerButton Gdal.SetConfigOption GDAL_DATA " & app_data_GDAL, Ext.Logger.LogLevels.Information)
                 ' Reads the option back so the log shows the value GDAL actually holds.
-                Ext.Logger.WriteEntry("FentafenMIVOLORViewerButton reading GDAL_DATA " & OSGeo.GDAL.Gdal.GetConfigOption("GDAL_DATA", Nothing), Ext.Logger.LogLevels.All)
+                Ext.Logger.WriteEntry("FentafenMIVOLORViewerButton reading GDAL_DATA " & OSGeo.GDAL.Gdal.GetConfigOption("GDAL_DATA", Nothing), Ext.Logger.LogLevels.Information)
 
-                Ext.Logger.WriteEntry("Gdal.AllRegister()...", Ext.Logger.LogLevels.All)
+                Ext.Logger.WriteEntry("Gdal.AllRegister()...", Ext.Logger.LogLevels.Information)
                 ' Raster drivers (GDAL) and vector drivers (OGR) are registered separately, and
                 ' both are needed.
                 OSGeo.GDAL.Gdal.AllRegister()
-                Ext.Logger.WriteEntry("OSGeo.OGR.Ogr.RegisterAll()...", Ext.Logger.LogLevels.All)
+                Ext.Logger.WriteEntry("OSGeo.OGR.Ogr.RegisterAll()...", Ext.Logger.LogLevels.Information)
                 OSGeo.OGR.Ogr.RegisterAll()
 
-                Ext.Logger.WriteEntry("GDAL config DONE!", Ext.Logger.LogLevels.All)
+                Ext.Logger.WriteEntry("GDAL config DONE!", Ext.Logger.LogLevels.Information)
             Catch ex As Exception
-                Ext.Logger.WriteEntry("GDAL init Exception " & ex.ToString(), Ext.Logger.LogLevels.WarnError)
+                Ext.Logger.WriteEntry("GDAL init Exception " & ex.ToString(), Ext.Logger.LogLevels.Warning)
             End Try
 
         Catch ex As Exception
-            Ext.Logger.WriteEntry("Exception Startup plugin " + asm.GetName().ToString() + " - Exception: " & ex.ToString(), Ext.Logger.LogLevels.Error)
+            Ext.Logger.WriteEntry("Exception Startup plugin " + asm.GetName().ToString() + " - Exception: " & ex.ToString(), Ext.Logger.LogLevels.Critical)
             Console.WriteLine("Exception Startup plugin " + asm.GetName.ToString + " - Exception: " + ex.ToString())
         End Try
 
@@ -109,7 +109,7 @@ Partial Public Class FentafenMIVOLORCenterTool
             OSGeo.GDAL.Gdal.AllRegister()
             OSGeo.OGR.Ogr.RegisterAll()
             OSGeo.GDAL.Gdal.SetConfigOption("GDAL_DATA", app_data_GDAL)
-            Ext.Logger.WriteEntry("FentafenMIVOLORCenterTool OnMouseUp Gdal.SetConfigOption GDAL_DATA " & app_data_GDAL, Ext.Logger.LogLevels.All)
+            Ext.Logger.WriteEntry("FentafenMIVOLORCenterTool OnMouseUp Gdal.SetConfigOption GDAL_DATA " & app_data_GDAL, Ext.Logger.LogLevels.Information)
 
             Dim windowUid As UID
             Dim fentafenURBEXdockWindow As IDockableWindow
@@ -120,7 +120,7 @@ Partial Public Class FentafenMIVOLORCenterTool
             ' If the viewer panel is not registered, the click is only logged and nothing else
             ' happens.
             If fentafenURBEXdockWindow Is Nothing Then
-                Ext.Logger.WriteEntry("FentafenMIVOLORCenterTool dockWindow Is Nothing", Ext.Logger.LogLevels.All)
+                Ext.Logger.WriteEntry("FentafenMIVOLORCenterTool dockWindow Is Nothing", Ext.Logger.LogLevels.Information)
                 Return
             End If
 
@@ -148,7 +148,7 @@ Partial Public Class FentafenMIVOLORCenterTool
             Me.SetTableInfo()
 
         Catch ex As Exception
-            Ext.Logger.WriteEntry("FentafenMIVOLORCenterTool OnMouseUp - " + asm.GetName().ToString() + " - Exception: " & ex.ToString(), Ext.Logger.LogLevels.Error)
+            Ext.Logger.WriteEntry("FentafenMIVOLORCenterTool OnMouseUp - " + asm.GetName().ToString() + " - Exception: " & ex.ToString(), Ext.Logger.LogLevels.Critical)
         End Try
 
         ' The early Returns above skip this base call. It runs only after a full pass or a caught
@@ -166,7 +166,7 @@ Partial Public Class FentafenMIVOLORCenterTool
     Private Sub SetTableInfo()
         Try
 
-            Ext.Logger.WriteEntry("SetTableInfo()", Ext.Logger.LogLevels.All)
+            Ext.Logger.WriteEntry("SetTableInfo()", Ext.Logger.LogLevels.Information)
             ' Stays Nothing until the first click sets it.
             If (m_focusMap Is Nothing) Then
                 Return
@@ -180,7 +180,7 @@ Partial Public Class FentafenMIVOLORCenterTool
                 SetTableInfoForLayer(focusedMap.Layer(layerIndex), summaryRep)
             Next
         Catch ex As Exception
-            Ext.Logger.WriteEntry("SetTableInfo() Exception:" & ex.ToString(), Ext.Logger.LogLevels.Error)
+            Ext.Logger.WriteEntry("SetTableInfo() Exception:" & ex.ToString(), Ext.Logger.LogLevels.Critical)
             Console.WriteLine("SetTableInfo() - Exception: " + ex.ToString)
         End Try
 
