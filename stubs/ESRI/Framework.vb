@@ -84,6 +84,12 @@ Namespace ESRI.ArcGIS.Framework
                 child.Dock = DockStyle.Fill
                 _form.Controls.Add(child)
             End If
+            ' Closing a dockable window only hides it.
+            AddHandler _form.FormClosing, Sub(sender As Object, e As FormClosingEventArgs)
+                                              If e.CloseReason <> CloseReason.UserClosing Then Exit Sub
+                                              e.Cancel = True
+                                              Show(False)
+                                          End Sub
         End Sub
 
         Friend ReadOnly Window As Desktop.AddIns.DockableWindow
