@@ -7,7 +7,6 @@ using System.Reflection;
 using System.Text;
 using System.Windows.Media.Imaging;
 
-using Mivolor.CartoUtils.Backend;
 using Mivolor.Controls.Geometries;
 using Mivolor.Controls.Projections;
 using Mivolor.Controls.RTree;
