@@ -307,12 +307,16 @@ namespace OSGeo.GDAL
             return Native.Check(Native.GDALDatasetRasterIO(Handle, 0, xOff, yOff, xSize, ySize, buffer, buf_xSize, buf_ySize, (int)buf_type, bandCount, bandMap, pixelSpace, lineSpace, bandSpace));
         }
 
-        /// <summary>Closes the dataset; later calls do nothing.</summary>
+        /// <summary>
+        /// Lets go of the dataset; later calls do nothing. It is closed once nothing else holds
+        /// it (a warped dataset holds its source), as the bindings do.
+        /// </summary>
         public void Dispose()
         {
             if (handle != IntPtr.Zero)
             {
-                Native.GDALClose(handle);
+                if (Native.GDALDereferenceDataset(handle) <= 0)
+                    Native.GDALClose(handle);
                 handle = IntPtr.Zero;
             }
             GC.SuppressFinalize(this);

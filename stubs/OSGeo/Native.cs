@@ -133,10 +133,15 @@ namespace OSGeo
                 throw new ApplicationException(S(CPLGetLastErrorMsg()));
         }
 
-        /// <summary>Check for calls that return a handle: a NULL result with an error throws.</summary>
+        /// <summary>
+        /// Check for calls that return a handle: a NULL result with an error throws. An error
+        /// raised on the way to a result (GDAL 3 looking up an authority code the program set,
+        /// such as EPSG -1) does not, as the 1.x library raised none.
+        /// </summary>
         internal static IntPtr Check(IntPtr handle)
         {
-            Check();
+            if (handle == IntPtr.Zero)
+                Check();
             return handle;
         }
 
@@ -167,6 +172,7 @@ namespace OSGeo
         [DllImport(L)] internal static extern IntPtr GDALOpen(byte[] file, int access);
         [DllImport(L)] internal static extern IntPtr GDALOpenShared(byte[] file, int access);
         [DllImport(L)] internal static extern void GDALClose(IntPtr ds);
+        [DllImport(L)] internal static extern int GDALDereferenceDataset(IntPtr ds);
         [DllImport(L)] internal static extern IntPtr GDALGetDriverByName(byte[] name);
         [DllImport(L)] internal static extern IntPtr GDALGetDatasetDriver(IntPtr ds);
         [DllImport(L)] internal static extern IntPtr GDALGetDriverShortName(IntPtr drv);

@@ -136,10 +136,32 @@ namespace OSGeo.OSR
             return Native.S(Native.OSRGetAuthorityCode(Handle, Native.U(target_key)));
         }
 
+        /// <summary>
+        /// Sets the authority of the node. GDAL 3 keeps the code that a definition from its
+        /// database carries (EPSG 3785 stays 3857); the 1.x library replaced it, so for the root
+        /// node the code is written into the WKT and read back.
+        /// </summary>
         public int SetAuthority(string pszTargetKey, string pszAuthority, int nCode)
         {
             Native.Reset();
-            return Native.Check(Native.OSRSetAuthority(Handle, Native.U(pszTargetKey), Native.U(pszAuthority), nCode));
+            int err = Native.Check(Native.OSRSetAuthority(Handle, Native.U(pszTargetKey), Native.U(pszAuthority), nCode));
+            string wkt;
+            if (err != 0 || GetAuthorityCode(pszTargetKey) == nCode.ToString() || ExportToWkt(out wkt) != 0)
+                return err;
+            int last = wkt.LastIndexOf("AUTHORITY[");
+            if (!wkt.StartsWith(pszTargetKey + "[") || last < 0)
+                return err;
+            IntPtr text = Native.Alloc(wkt.Substring(0, last) + "AUTHORITY[\"" + pszAuthority + "\",\"" + nCode + "\"]]");
+            try
+            {
+                IntPtr cursor = text;
+                Native.Reset();
+                return Native.Check(Native.OSRImportFromWkt(Handle, ref cursor));
+            }
+            finally
+            {
+                Marshal.FreeHGlobal(text);
+            }
         }
 
         /// <summary>1 when both describe the same system.</summary>
