@@ -1,6 +1,3 @@
-Imports Fentafen.Mivolor.Controls
-Imports Mivolor.Tests.VB.ModalAnswerer
-
 ''' <summary>
 ''' The part's small dialogs, shown modally and answered as a user would.
 ''' </summary>
