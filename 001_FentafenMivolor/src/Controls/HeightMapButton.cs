@@ -254,7 +254,7 @@ namespace Fentafen.Mivolor.Controls
         private global::Mivolor.Controls.Geometries.Point TransformPoint(VectorLayer layerM, int x, int y, bool useTrick)
         {
             System.Drawing.Point Point2 = new System.Drawing.Point(x, y);
-            global::Mivolor.Controls.Geometries.Point point = _map.TransformFromScreenToPixelPoint(Point2);
+            global::Mivolor.Controls.Geometries.Point point = _map.MapMode.TransformFromScreenToPixelPoint(Point2);
 
             if (IsToolAvailable())
             {
@@ -372,7 +372,7 @@ namespace Fentafen.Mivolor.Controls
         private void UpdateAngleVerticalDirection(int x, int y)
         {
             System.Drawing.Point point = new System.Drawing.Point(x, y);
-            global::Mivolor.Controls.Geometries.Point mapPoint = _map.TransformFromScreenToPixelPoint(point);
+            global::Mivolor.Controls.Geometries.Point mapPoint = _map.MapMode.TransformFromScreenToPixelPoint(point);
             _angleVerticalDirection = _map.DiscreteImageInfo.CalculateHeightMeasuringAngle(mapPoint.ObliqueX, mapPoint.ObliqueY);
             if (Double.IsNaN(_angleVerticalDirection)) _angleVerticalDirection = 0;
         }
