@@ -320,4 +320,75 @@ Friend Class Datasource
         Return False
     End Function
 
+    ''' <summary>
+    ''' Opens the saved datasources (UserSettings.Datasources) in a data loader, in their priority
+    ''' order. A local library is opened only when VerifyLibraryLicense gives Success; otherwise it
+    ''' is left out and the user is told why. Refusals go to the licensing log.
+    ''' </summary>
+    Public Shared Sub LoadDatasources(ByVal loader As BDataLoader)
+        For Each connString As String In UserSettings.Datasources
+            Dim ds As New Datasource(connString, True)
+            If ds.IsFentafenLib() Then
+                Dim check As VerifyLicenseResult = VerifyLibraryLicense(ds.LocalLib)
+                If check <> VerifyLicenseResult.Success Then
+                    Dim message As String = LibraryLicenseMessage(check, ds.LocalLib)
+                    Fentafen.Mivolor.Licensing.Logger.WriteEntry(message)
+                    MessageBox.Show(message, "Fentafen Local Library", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                    Continue For
+                End If
+            End If
+            Dim err As BLerror = loader.AddDataSource(ds.AsSimpleConnString())
+            Fentafen.Mivolor.Licensing.Logger.WriteQUAVENIAError(String.Format("The datasource {0} could not be opened", ds.AsVisibleConnString()), err)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Checks a local library before it is opened: the folder must exist, hold its metadata file
+    ''' (metadata\library_info.bdb) and have a license in the license folder that names the library
+    ''' (its folder name), that the imaging SDK accepts and that has not expired. The license files
+    ''' are registered with the SDK again on the way, as the license manager does.
+    ''' </summary>
+    Public Shared Function VerifyLibraryLicense(ByVal libraryPath As String) As VerifyLicenseResult
+        Try
+            If Not IO.Directory.Exists(libraryPath) Then Return VerifyLicenseResult.PathNotExists
+            If Not License.CheckIfLibraryHaveMetadata(libraryPath) Then Return VerifyLicenseResult.MetadataFileNotFound
+
+            Dim libraryName As String = IO.Path.GetFileName(libraryPath.TrimEnd("\"c, "/"c))
+            Dim result As VerifyLicenseResult = VerifyLicenseResult.MissingLicense
+            QUAVENIA.ClearAllLicenses()
+            For Each path As String In LibraryLicense.GetLicenseFiles()
+                Dim file As New LicenseFile(path)
+                If file.LibraryLicenses Is Nothing Then Continue For
+                For Each lic As LibraryLicense In file.LibraryLicenses
+                    If String.Equals(lic.LicenseAttribute.LibraryName, libraryName, StringComparison.OrdinalIgnoreCase) Then
+                        Dim expiry As DateTime
+                        If lic.LicenseResult = BLerror.ERR_NO_ERROR AndAlso Not lic.IsExpired(DateTime.Now, expiry) Then
+                            Return VerifyLicenseResult.Success
+                        End If
+                        result = VerifyLicenseResult.InvalidLicense
+                    End If
+                Next
+            Next
+            Return result
+        Catch ex As Exception
+            Fentafen.Mivolor.Licensing.Logger.WriteException(ex)
+            Return VerifyLicenseResult.Unknown
+        End Try
+    End Function
+
+    Public Shared Function LibraryLicenseMessage(ByVal result As VerifyLicenseResult, ByVal libraryPath As String) As String
+        Select Case result
+            Case VerifyLicenseResult.PathNotExists
+                Return String.Format("The local library ""{0}"" was not found.", libraryPath)
+            Case VerifyLicenseResult.MetadataFileNotFound
+                Return String.Format("The local library ""{0}"" has no metadata file (metadata\library_info.bdb).", libraryPath)
+            Case VerifyLicenseResult.MissingLicense
+                Return String.Format("There is no license for the local library ""{0}"". Add it in the License Manager.", libraryPath)
+            Case VerifyLicenseResult.InvalidLicense
+                Return String.Format("The license of the local library ""{0}"" is not valid: it has expired or is corrupted or invalid.", libraryPath)
+            Case Else
+                Return String.Format("The license of the local library ""{0}"" could not be checked.", libraryPath)
+        End Select
+    End Function
+
 End Class
