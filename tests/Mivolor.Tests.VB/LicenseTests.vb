@@ -1,6 +1,6 @@
 ''' <summary>
-''' Licence files through the licence manager, and the check that a local library passes before it
-''' is opened. The imaging SDK's stand-in refuses every licence.
+''' The check that a local library passes before it is opened. The imaging SDK's stand-in
+''' refuses every licence.
 ''' </summary>
 <Collection("Registry")>
 Public Class LicenseTests
