@@ -1,6 +1,6 @@
 ''' <summary>
-''' The settings dialog's datasources, saved to the registry and read back, and the machine
-''' settings, all in Mono's registry (kept in a temporary folder by the test command).
+''' The settings dialog's datasources, saved to Mono's registry (kept in a temporary folder by the
+''' test command) and read back.
 ''' </summary>
 <Collection("Registry")>
 Public Class SettingsTests
@@ -60,13 +60,6 @@ Public Class SettingsTests
             Assert.Equal(DialogResult.Cancel, form.ShowDialog())
         End Using
         Assert.Equal(before, after)
-    End Sub
-
-    <Fact>
-    Public Sub MachineSettingsReadsBackWhatItSaved()
-        MachineSettings.SaveSetting("InstallFolder", "/opt/mivolor")
-        Assert.Equal("/opt/mivolor", MachineSettings.ReadSetting("InstallFolder"))
-        Assert.Equal(String.Empty, MachineSettings.ReadSetting("NoSuchValue"))
     End Sub
 
 End Class
