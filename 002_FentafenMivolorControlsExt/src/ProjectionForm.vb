@@ -74,11 +74,11 @@ Friend Class ProjectionForm
     End Sub
 
     Private Sub lstAll_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles lstAll.SelectedIndexChanged, lstMostUsed.SelectedIndexChanged
-        btnOK.Enabled = DirectCast(sender, ListBox).SelectedItem IsNot Nothing
         ' One selection at a time: choosing in one list clears the other.
         If DirectCast(sender, ListBox).SelectedItem IsNot Nothing Then
             If sender Is lstAll Then lstMostUsed.ClearSelected() Else lstAll.ClearSelected()
         End If
+        btnOK.Enabled = lstAll.SelectedItem IsNot Nothing OrElse lstMostUsed.SelectedItem IsNot Nothing
     End Sub
 
     Private Sub addToMostUsedToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles addToMostUsedToolStripMenuItem.Click

@@ -64,8 +64,12 @@ Public Class DialogTests
         Member(Of ToolStripMenuItem)(form, "addToMostUsedToolStripMenuItem").PerformClick()
         Assert.Equal("27700|4326", UserSettings.EPSGMostUsed)
 
-        Dim mostUsed As ListBox = Find(Of ListBox)(New ProjectionForm(3785, "Mercator Spheric", ""), "lstMostUsed")
+        Dim again As New ProjectionForm(3785, "Mercator Spheric", "")
+        Dim mostUsed As ListBox = Find(Of ListBox)(again, "lstMostUsed")
         Assert.Equal({"OSGB36 / British National Grid (EPSG:27700)", "WGS 84 (EPSG:4326)"}, mostUsed.Items.Cast(Of Object)().Select(Function(i) i.ToString()))
+        mostUsed.SelectedIndex = 1
+        Assert.Null(Find(Of ListBox)(again, "lstAll").SelectedItem)
+        Assert.True(Find(Of Button)(again, "btnOK").Enabled)
     End Sub
 
     <Theory>
