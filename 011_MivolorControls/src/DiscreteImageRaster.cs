@@ -132,7 +132,7 @@ namespace Mivolor.Controls
                                 {
                                     System.Drawing.Bitmap aBitmap = null;
 
-                                    BLerror depackError = BDiscreteImage.LoadImageTile(ref aBitmap, level, col, row);
+                                    BLerror depackError = BDiscreteImage.LoadImageTile(out aBitmap, level, col, row);
 
                                     if (depackError == BLerror.BL_NO_ERROR)
                                     {

@@ -119,15 +119,15 @@ namespace Mivolor.Controls
         #endregion
 
 
-        protected override System.Windows.Media.Color BaseColor
+        protected override Color BaseColor
         {
             get
             {
                 // Only a base layer paints an opaque black background.
                 if (!_isBaselayer)
-                    return System.Windows.Media.Colors.Transparent;
+                    return Color.Transparent;
 
-                return System.Windows.Media.Colors.Black;
+                return Color.Black;
             }
         }
 

@@ -69,7 +69,7 @@ namespace Mivolor.Controls
 
             // With no data loader nothing is loaded and null is returned.
             if (this._dataLoader != null)
-                this._dataLoader.LoadOrthoBaseLayer(ref bmp,
+                this._dataLoader.LoadOrthoBaseLayer(out bmp,
                     tileID.MosaicQuadTreeKey, this._baselayer, orientation, this._projectionName, _dateFilter);
 
             return bmp;
@@ -88,7 +88,7 @@ namespace Mivolor.Controls
             // The same zoom rule as LoadTile applies here; a missing loader leaves bmp null before
             // conversion.
             if (this._dataLoader != null)
-                this._dataLoader.LoadOrthoBaseLayer(ref bmp,
+                this._dataLoader.LoadOrthoBaseLayer(out bmp,
                     tileID.MosaicQuadTreeKey, this._baselayer, orientation, this._projectionName, _dateFilter);
 
             return BitmapUtils.BitmapToSource(bmp);

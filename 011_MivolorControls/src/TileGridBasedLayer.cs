@@ -1,8 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Drawing;
-using System.Windows;
-using System.Windows.Media;
+using System.Drawing.Drawing2D;
 using System.Threading;
 using System.Windows.Forms;
 
@@ -222,24 +221,23 @@ namespace Mivolor.Controls
             }
         }
 
-        protected override void RepaintSynchro(System.Windows.Media.DrawingContext dc, long drawCycle, MapMode mapMode)
+        protected override void RepaintSynchro(Graphics graphics, long drawCycle, MapMode mapMode)
         {
-            PaintLayer(dc, drawCycle, mapMode, true);
+            PaintLayer(graphics, drawCycle, mapMode, true);
         }
-        protected override void Repaint(System.Windows.Media.DrawingContext dc, long drawCycle, MapMode mapMode)
+        protected override void Repaint(Graphics graphics, long drawCycle, MapMode mapMode)
         {
-            PaintLayer(dc, drawCycle, mapMode, false);
+            PaintLayer(graphics, drawCycle, mapMode, false);
         }
 
-        private void PaintLayer(System.Windows.Media.DrawingContext dc, long drawCycle, MapMode mapMode, bool synchro)
+        private void PaintLayer(Graphics graphics, long drawCycle, MapMode mapMode, bool synchro)
         {
             if (!IsCurrentDrawing(drawCycle))
                 return;
 
             double finalScale = (mapMode.PrintingScaleFactor * mapMode.Scale);
-            ScaleTransform transform = new ScaleTransform(finalScale, finalScale);
-            // Offsets are in tile-grid units and are scaled with the tiles by the pushed
-            // transform. Example: South on an 800x600 view gives (1056, 856). West gives (1056,
+            // Offsets are in tile-grid units and are scaled with the tiles by the graphics'
+            // scale transform. Example: South on an 800x600 view gives (1056, 856). West gives (1056,
             // -256), and East gives (-256, 856).
             int offsetx = -256;
             int offsety = -256;
@@ -266,7 +264,8 @@ namespace Mivolor.Controls
             {
                 // Synchronous painting loads every tile on the calling thread and bypasses the
                 // cache.
-                dc.PushTransform(transform);
+                GraphicsState state = graphics.Save();
+                graphics.ScaleTransform((float)finalScale, (float)finalScale);
                 foreach (TileID tileID in mapMode.TileGrid.TileSpiralLoad)
                 {
                     if (!IsCurrentDrawing(drawCycle))
@@ -281,11 +280,12 @@ namespace Mivolor.Controls
                         // Flooring the origin and ceiling the size never yields a rectangle
                         // smaller than the float one. Example: X 10.4, width 255.3 gives 10 to
                         // 266, covering 10.4 to 265.7.
-                        Rect rec = new Rect(Math.Floor(Convert.ToDouble(rect.X)), Math.Floor(Convert.ToDouble(rect.Y)), Math.Ceiling(Convert.ToDouble(rect.Width)), Math.Ceiling(Convert.ToDouble(rect.Height)));
-                        dc.DrawImage(Mivolor.Controls.Controls.Utils.BitmapUtils.BitmapToSource2(bitmap), rec);
+                        RectangleF rec = new RectangleF((float)Math.Floor(rect.X), (float)Math.Floor(rect.Y), (float)Math.Ceiling(rect.Width), (float)Math.Ceiling(rect.Height));
+                        lock (bitmap)
+                            graphics.DrawImage(bitmap, rec);
                     }
                 }
-                dc.Pop();
+                graphics.Restore(state);
             }
             //Draw tiles asynchroneously which enhance drawing performances as well as the stability of the drawing
             else
@@ -357,7 +357,8 @@ namespace Mivolor.Controls
                     //Check for layerview and display
                     if (rectScene == null || rectLayer == null || (rectLayer.Intersects(rectScene)))
                     {
-                        dc.PushTransform(transform);
+                        GraphicsState state = graphics.Save();
+                        graphics.ScaleTransform((float)finalScale, (float)finalScale);
                         foreach (TileID tileID in mapMode.TileGrid.TileSpiralLoad)
                         {
                             ParallelData data = Data(tileID);
@@ -365,7 +366,7 @@ namespace Mivolor.Controls
                             //ADD OFFSET
                             rect.X += offsetx;
                             rect.Y += offsety;
-                            Rect rec = new Rect(Math.Floor(Convert.ToDouble(rect.X)), Math.Floor(Convert.ToDouble(rect.Y)), Math.Ceiling(Convert.ToDouble(rect.Width)), Math.Ceiling(Convert.ToDouble(rect.Height)));
+                            RectangleF rec = new RectangleF((float)Math.Floor(rect.X), (float)Math.Floor(rect.Y), (float)Math.Ceiling(rect.Width), (float)Math.Ceiling(rect.Height));
                             // Keeps this visible tile's pending request alive.
                             tilesDwnldHistory.RemoveAll(TileID => TileID.Equals(tileID));
                             Bitmap bitmap;
@@ -377,12 +378,13 @@ namespace Mivolor.Controls
                                 {
                                     // Drawing happens under the draw-cycle lock, with a recheck,
                                     // so nothing is drawn into a superseded cycle. The break
-                                    // leaves the spiral loop and still reaches the Pop below.
+                                    // leaves the spiral loop and still reaches the Restore below.
                                     lock (DrawCycleLock())
                                     {
                                         //draw if bitmap is found
                                         if (IsCurrentDrawing(drawCycle))
-                                            dc.DrawImage(Mivolor.Controls.Controls.Utils.BitmapUtils.BitmapToSource(bitmap), rec);
+                                            lock (bitmap)
+                                                graphics.DrawImage(bitmap, rec);
                                         else
                                             break;
                                     }
@@ -417,7 +419,7 @@ namespace Mivolor.Controls
                                         lock (DrawCycleLock())
                                         {
                                             if (IsCurrentDrawing(drawCycle))
-                                                dc.DrawImage(Mivolor.Controls.Controls.Utils.BitmapUtils.BitmapToSource(constructedMap), rec);
+                                                graphics.DrawImage(constructedMap, rec);
                                             else
                                                 break;
                                         }
@@ -439,7 +441,7 @@ namespace Mivolor.Controls
                                 }
                             }
                         }
-                        dc.Pop();
+                        graphics.Restore(state);
                     }
                     //Cleaning requested tiles
                     foreach (TileID tileID in tilesDwnldHistory)

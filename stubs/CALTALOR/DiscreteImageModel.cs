@@ -137,18 +137,18 @@ namespace CALTALOR
         #region Transforms
 
         /// <summary>
-        /// Transforms values in place: pixel pairs to world pairs, world pairs to pixels, or
-        /// world triples (x, y, height) to pixels with the height kept. A pixel outside the image
+        /// Transforms pairs in place: pixels to world points, or world points to pixels. The 3D
+        /// direction places world points at the height of the terrain, which in this engine is
+        /// the level ground, so it gives what the plain direction gives. A pixel outside the image
         /// still gets the ground point of its ray, reported as not accurate, since the image does
         /// not show it; a point the camera cannot see fails the whole call.
         /// </summary>
         internal BLerror TransformPoints(double[] values, NatBDiscreteImage.BLtransformationDirection direction, string crs)
         {
-            int stride = direction == NatBDiscreteImage.BLtransformationDirection.BL_TO_DISCRETE_IMAGE_3D ? 3 : 2;
-            if (values.Length % stride != 0)
+            if (values.Length % 2 != 0)
                 return BLerror.BL_ERROR_CRITICAL_ERROR;
             BLerror result = BLerror.BL_SUCCESS;
-            for (int i = 0; i < values.Length; i += stride)
+            for (int i = 0; i < values.Length; i += 2)
             {
                 if (direction == NatBDiscreteImage.BLtransformationDirection.BL_TO_WORLD)
                 {
@@ -163,7 +163,7 @@ namespace CALTALOR
                     double mx, my;
                     if (!QuaveniaEngine.ToMercator(crs, values[i], values[i + 1], out mx, out my))
                         return BLerror.BL_ERROR_NOT_FOUND;
-                    double[] pixel = ToPixel(new double[] { (mx - _tx) * _k, (my - _ty) * _k, stride == 3 ? values[i + 2] : 0 });
+                    double[] pixel = ToPixel(new double[] { (mx - _tx) * _k, (my - _ty) * _k, 0 });
                     if (pixel == null)
                         return BLerror.BL_ERROR_NOT_FOUND;
                     values[i] = pixel[0];
@@ -289,24 +289,28 @@ namespace CALTALOR
 
         /// <summary>
         /// Draws tile (x, y) of the image at a zoom (size divided by 2^zoom): a grid with the image
-        /// ID and the tile key written on it; null outside the image.
+        /// ID and the tile key written on it; null outside the image. Every tile is 256 pixels
+        /// square; past the image's right and bottom edges it is transparent.
         /// </summary>
         internal Bitmap DrawTile(int zoom, int x, int y, string overlay)
         {
             int width = (int)Math.Ceiling(COLS / Math.Pow(2, zoom)), height = (int)Math.Ceiling(ROWS / Math.Pow(2, zoom));
             if (zoom < 0 || x < 0 || y < 0 || x * 256 >= width || y * 256 >= height)
                 return null;
-            Bitmap bitmap = new Bitmap(Math.Min(256, width - x * 256), Math.Min(256, height - y * 256));
+            Bitmap bitmap = new Bitmap(256, 256);
             using (Graphics g = Graphics.FromImage(bitmap))
             {
-                g.Clear(Color.FromArgb(176, 176, 160 + 16 * (int)Orientation));
+                Rectangle inside = new Rectangle(0, 0, Math.Min(256, width - x * 256), Math.Min(256, height - y * 256));
+                g.SetClip(inside);
+                using (Brush background = new SolidBrush(Color.FromArgb(176, 176, 160 + 16 * (int)Orientation)))
+                    g.FillRectangle(background, inside);
                 using (Pen grid = new Pen(Color.FromArgb(128, 64, 64, 64)))
                     for (int i = 64; i < 256; i += 64)
                     {
                         g.DrawLine(grid, i, 0, i, 256);
                         g.DrawLine(grid, 0, i, 256, i);
                     }
-                g.DrawRectangle(Pens.Black, 0, 0, bitmap.Width - 1, bitmap.Height - 1);
+                g.DrawRectangle(Pens.Black, 0, 0, inside.Width - 1, inside.Height - 1);
                 QuaveniaEngine.DrawLabel(g, Brushes.Black, (string)Metadata["ID"], string.Format("z:{0} x:{1} y:{2}", zoom, x, y), overlay ?? "");
             }
             return bitmap;
