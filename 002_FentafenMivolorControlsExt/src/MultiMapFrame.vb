@@ -605,7 +605,8 @@ Partial Public Class MultiMapFrame
 
 #Region "Private methods"
     Private Function GetFrame(ByVal viewIndex As Integer) As MapFrame
-        If viewIndex < 1 OrElse viewIndex > _viewframes.Length Then Return Nothing
+        ' The frames raise events while InitializeComponent lays them out, before they are numbered.
+        If _viewframes Is Nothing OrElse viewIndex < 1 OrElse viewIndex > _viewframes.Length Then Return Nothing
         Return _viewframes(viewIndex - 1)
     End Function
 
@@ -763,7 +764,7 @@ Partial Public Class MultiMapFrame
     ''' Shows the views of a layout, gives each its mode and zoom as stored for that layout, and
     ''' puts the splitters where they were left, in percent of each container.
     ''' </summary>
-    Private Sub SetLayout(ByVal layout As Layout)
+    Private Sub SetLayout(ByVal layoutType As Layout)
         _allowSplitterMovedEvent = False
         Try
             SplitContainer1.Panel1Collapsed = False
@@ -774,51 +775,51 @@ Partial Public Class MultiMapFrame
             SplitContainer3.Panel2Collapsed = False
             SplitContainer4.Panel1Collapsed = False
             SplitContainer4.Panel2Collapsed = False
-            Select Case layout
-                Case Layout.Mono
+            Select Case layoutType
+                Case Ext.Layout.Mono
                     SplitContainer1.Panel1Collapsed = True
                     SplitContainer2.Panel2Collapsed = True
                     _activeviewframes = New MapFrame() {ViewFrame3}
-                Case Layout.Dual
+                Case Ext.Layout.Dual
                     SplitContainer3.Panel2Collapsed = True
                     SplitContainer2.Panel2Collapsed = True
                     _activeviewframes = New MapFrame() {ViewFrame1, ViewFrame3}
-                Case Layout.Tri
+                Case Ext.Layout.Tri
                     SplitContainer1.Panel1Collapsed = True
                     _activeviewframes = New MapFrame() {ViewFrame3, ViewFrame4, ViewFrame5}
-                Case Layout.Tetra
+                Case Ext.Layout.Tetra
                     SplitContainer2.Panel1Collapsed = True
                     _activeviewframes = New MapFrame() {ViewFrame1, ViewFrame2, ViewFrame4, ViewFrame5}
                 Case Else
                     _activeviewframes = New MapFrame() {ViewFrame1, ViewFrame2, ViewFrame3, ViewFrame4, ViewFrame5}
             End Select
             For Each split As SplitContainer In New SplitContainer() {SplitContainer1, SplitContainer2, SplitContainer3, SplitContainer4}
-                Dim setting As Reflection.PropertyInfo = GetType(UserSettings).GetProperty(layout.ToString() & split.Name)
+                Dim setting As Reflection.PropertyInfo = GetType(UserSettings).GetProperty(layoutType.ToString() & split.Name)
                 If setting IsNot Nothing Then SetSplitterRatio(split, CDbl(setting.GetValue(Nothing, Nothing)))
             Next
         Finally
             _allowSplitterMovedEvent = True
         End Try
 
-        UserSettings.LayoutType = layout
+        UserSettings.LayoutType = layoutType
         _lastViewClicked = _activeviewframes(0).ViewIndex
         For Each frame As MapFrame In _activeviewframes
-            Dim name As String = layout.ToString() & "ViewFrame" & frame.ViewIndex
+            Dim name As String = layoutType.ToString() & "ViewFrame" & frame.ViewIndex
             frame.SetMode(CStr(ReadSetting(name & "Mode")), CInt(ReadSetting(name & "Zoom")))
             If frame.Mode = "ORTHO" Then _lastViewClicked = frame.ViewIndex
         Next
-        SingleViewMenuItem.Checked = (layout = Layout.Mono)
-        DualViewMenuItem.Checked = (layout = Layout.Dual)
-        ThreeViewMenuItem.Checked = (layout = Layout.Tri)
-        FourViewMenuItem.Checked = (layout = Layout.Tetra)
-        PentaViewMenuItem.Checked = (layout = Layout.Penta)
+        SingleViewMenuItem.Checked = (layoutType = Ext.Layout.Mono)
+        DualViewMenuItem.Checked = (layoutType = Ext.Layout.Dual)
+        ThreeViewMenuItem.Checked = (layoutType = Ext.Layout.Tri)
+        FourViewMenuItem.Checked = (layoutType = Ext.Layout.Tetra)
+        PentaViewMenuItem.Checked = (layoutType = Ext.Layout.Penta)
         ' The views of the layout show the place that the viewer showed last.
         If _c IsNot Nothing Then
             GoToCoord(_c.X, _c.Y)
         Else
             GoToCoord(UserSettings.LastX, UserSettings.LastY)
         End If
-        RaiseEvent LayoutChanged(layout.ToString())
+        RaiseEvent LayoutChanged(layoutType.ToString())
     End Sub
 
     Private Shared Sub SetSplitterRatio(ByVal split As SplitContainer, ByVal percent As Double)
@@ -966,23 +967,23 @@ Partial Public Class MultiMapFrame
     End Sub
 
     Private Sub SingleViewMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles SingleViewMenuItem.Click
-        SetLayout(Layout.Mono)
+        SetLayout(Ext.Layout.Mono)
     End Sub
 
     Private Sub DualViewMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles DualViewMenuItem.Click
-        SetLayout(Layout.Dual)
+        SetLayout(Ext.Layout.Dual)
     End Sub
 
     Private Sub ThreeViewMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ThreeViewMenuItem.Click
-        SetLayout(Layout.Tri)
+        SetLayout(Ext.Layout.Tri)
     End Sub
 
     Private Sub FourViewMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles FourViewMenuItem.Click
-        SetLayout(Layout.Tetra)
+        SetLayout(Ext.Layout.Tetra)
     End Sub
 
     Private Sub PentaViewMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles PentaViewMenuItem.Click
-        SetLayout(Layout.Penta)
+        SetLayout(Ext.Layout.Penta)
     End Sub
 
     ''' <summary>

@@ -168,10 +168,17 @@ namespace CALTALOR
             return BLerror.BL_SUCCESS;
         }
 
+        /// <summary>
+        /// The map loads its tiles on several threads, and GDI+ on Mono draws text through pango and
+        /// cairo, which crash when two threads draw text at once: one label is drawn at a time.
+        /// </summary>
+        private static readonly object _labelLock = new object();
+
         internal static void DrawLabel(Graphics g, Brush brush, params string[] lines)
         {
-            using (Font font = new Font(FontFamily.GenericSansSerif, 9f))
-                g.DrawString(string.Join("\n", lines), font, brush, new RectangleF(4, 4, 248, 248));
+            lock (_labelLock)
+                using (Font font = new Font(FontFamily.GenericSansSerif, 9f))
+                    g.DrawString(string.Join("\n", lines), font, brush, new RectangleF(4, 4, 248, 248));
         }
 
         #endregion
