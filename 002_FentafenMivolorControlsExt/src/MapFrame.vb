@@ -559,7 +559,10 @@ Public Class MapFrame
     ''' Empties the "Measurements" layer.
     ''' </summary>
     Friend Sub ClearMeasurements()
-        If _measurements Is Nothing Then Return
+        If _measurements IsNot Nothing Then EraseMeasurements()
+    End Sub
+
+    Private Sub EraseMeasurements()
         Dim eraser As New Global.Fentafen.Mivolor.Controls.LayerEraserMapButton(_map)
         eraser.VectorLayer = CType(_measurements, Global.Mivolor.Controls.VectorLayer)
         eraser.Pressed = True
