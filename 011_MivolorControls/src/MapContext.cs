@@ -97,7 +97,8 @@ namespace Mivolor.Controls
 
             if (map.InvokeRequired)
             {
-                map.BeginInvoke(target);
+                // A disposed map has no window to queue the call on any more.
+                if (!Disposed) map.BeginInvoke(target);
             }
             else
             {
