@@ -239,12 +239,21 @@ Public Class MapFrame
     End Function
 
     ''' <summary>
-    ''' The date range of the imagery that the view is filtered to, for printing.
+    ''' The shoot dates of the imagery at the centre of the view, as its base layer reports them,
+    ''' for printing.
     ''' </summary>
     Friend Function GetShootDate() As String
-        Dim dates As String = CStr(MultiMapFrame.ReadSetting("BaseLayersDateFilter" & _viewIndex))
-        If dates = String.Empty Then Return String.Empty
-        Return "Shoot date: " & dates
+        Dim layer As Global.Mivolor.Controls.MossaicImageryLayer = _tileLayers.OfType(Of Global.Mivolor.Controls.MossaicImageryLayer)().FirstOrDefault()
+        If layer Is Nothing Then Return String.Empty
+        Dim center() As Double = GetCenter()
+        Dim lon As Double = center(0) / 6378137 * 180 / Math.PI
+        Dim lat As Double = (2 * Math.Atan(Math.Exp(center(1) / 6378137)) - Math.PI / 2) * 180 / Math.PI
+        Dim copyright As String = Nothing
+        Dim minDate As String = Nothing
+        Dim maxDate As String = Nothing
+        layer.GetCopyright(_map.MapMode, copyright, minDate, maxDate, _map.Zoom, lon, lat)
+        If String.IsNullOrEmpty(minDate) Then Return String.Empty
+        Return "Shoot date: " & If(minDate = maxDate, minDate, minDate & " - " & maxDate)
     End Function
 
     ''' <summary>

@@ -850,7 +850,6 @@ Partial Public Class MultiMapFrame
                 If form.DatasourcesChanged OrElse form.LicenseListChanged OrElse form.ProxyChanged Then LoadDatasources()
                 If form.LanguageChanged Then Fentafen.Mivolor.Controls.Translator.Language = UserSettings.Language
                 If form.MeasurementUnitsChanged Then PerformAction(_viewframes, Sub(f) f.SetUnits(UserSettings.MeasurementUnits))
-                If form.OverlayFasterChanged Then PerformAction(_viewframes, Sub(f) f.RedrawViewer())
                 If form.GISProjectionChanged Then
                     _reprojecter = Nothing
                     RaiseEvent ProjectionChanged(UserSettings.GISProjectionEPSG, UserSettings.GISProjectionName, UserSettings.GISProjectionParams)
@@ -919,6 +918,7 @@ Partial Public Class MultiMapFrame
                     ' GDI+ has no JPEG 2000 encoder: the image goes through GDAL's.
                     Dim temp As String = IO.Path.GetTempFileName()
                     image.Save(temp, Imaging.ImageFormat.Tiff)
+                    OSGeo.GDAL.Gdal.AllRegister()
                     Using source As OSGeo.GDAL.Dataset = OSGeo.GDAL.Gdal.Open(temp, OSGeo.GDAL.Access.GA_ReadOnly)
                         OSGeo.GDAL.Gdal.GetDriverByName("JP2OpenJPEG").CreateCopy(fileName, source, 0, Nothing, Nothing, Nothing).Dispose()
                     End Using
@@ -960,6 +960,7 @@ Partial Public Class MultiMapFrame
 #Region "Event handlers"
     Private Sub MultiMapFrame_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
         Fentafen.Mivolor.Controls.Translator.Language = UserSettings.Language
+        PerformAction(_viewframes, Sub(f) f.SetUnits(UserSettings.MeasurementUnits))
         LoadDatasources()
         SetLayout(UserSettings.LayoutType)
         ReloadOverlaysButton.Enabled = OverlayButton.Checked
