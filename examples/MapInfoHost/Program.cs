@@ -37,22 +37,30 @@ static class Program
         viewer.RemoveAllTableInfo();
         viewer.AddTableInfo("Parcels,AREA,HEIGHT,X,Y");
 
-        viewer.AddVectorLayer("Parcels", 0, true, true, false);
-        viewer.AddSimpleSymbolInLayerStyle("Parcels", 0, true, "FilledCircle", 255, 0, 0, 255, 8, 8, 0, 0, 0, 1);
-        viewer.AddPenInLayerStyle("Parcels", 0, true, 0, 0, 255, 255, "Flat", 0, "Solid", "Round", "Round", "Round", 2);
-        viewer.StartAddingVertexes();
-        viewer.AddVertex(x - 40, y - 40);
-        viewer.AddVertex(x + 40, y + 40);
-        viewer.AddPointsFromVertexes("Parcels", 0, true, true);
-        viewer.StartAddingVertexes();
-        viewer.AddVertex(x - 60, y);
-        viewer.AddVertex(x, y + 30);
-        viewer.AddVertex(x + 60, y);
-        viewer.AddPolylineFromVertexes("Parcels", 0, true, true);
-        viewer.DrawLayer("Parcels", 0, true);
-        viewer.RedrawViewer(0);
-        Application.DoEvents();
-        Console.WriteLine("Overlaid layer Parcels: 2 points and a polyline");
+        // The vector layer is WPF-bound (its pens), so under Mono the overlay stops at its type.
+        try
+        {
+            viewer.AddVectorLayer("Parcels", 0, true, true, false);
+            viewer.AddSimpleSymbolInLayerStyle("Parcels", 0, true, "FilledCircle", 255, 0, 0, 255, 8, 8, 0, 0, 0, 1);
+            viewer.AddPenInLayerStyle("Parcels", 0, true, 0, 0, 255, 255, "Flat", 0, "Solid", "Round", "Round", "Round", 2);
+            viewer.StartAddingVertexes();
+            viewer.AddVertex(x - 40, y - 40);
+            viewer.AddVertex(x + 40, y + 40);
+            viewer.AddPointsFromVertexes("Parcels", 0, true, true);
+            viewer.StartAddingVertexes();
+            viewer.AddVertex(x - 60, y);
+            viewer.AddVertex(x, y + 30);
+            viewer.AddVertex(x + 60, y);
+            viewer.AddPolylineFromVertexes("Parcels", 0, true, true);
+            viewer.DrawLayer("Parcels", 0, true);
+            viewer.RedrawViewer(0);
+            Application.DoEvents();
+            Console.WriteLine("Overlaid layer Parcels: 2 points and a polyline");
+        }
+        catch (TypeLoadException e)
+        {
+            Console.WriteLine("No overlay: " + e.Message);
+        }
 
         viewer.Close();
         Console.WriteLine("Closed: the viewer is {0}", viewer.Visible ? "still shown" : "hidden");
