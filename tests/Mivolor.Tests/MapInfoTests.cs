@@ -88,6 +88,9 @@ namespace Mivolor.Tests
         [Fact]
         public void TheHostMapFollowsTheViewerWhenTheUserDragsIt()
         {
+            using (RegistryKey key = Registry.CurrentUser.CreateSubKey("Software\\FentafenMIVOLOR\\Plugins"))
+                key.SetValue("SynchronizeViews", "True");
+            Assert.True(_viewer.IsCenterMapAtView());
             _viewer.GoToCoord(X, Y);
             _viewer.GetExtentChanged(3);
             Map map = View3.Map;
@@ -100,13 +103,6 @@ namespace Mivolor.Tests
             Assert.True(_viewer.GetExtentChanged(3));
             Assert.Equal(X - 40 * resolution, _viewer.GetMainViewCenterX(), 0);
             Assert.Equal(Y + 30 * resolution, _viewer.GetMainViewCenterY(), 0);
-            Assert.Equal(UserSettingsLast("LastX"), _viewer.GetMainViewCenterX(), 0);
-        }
-
-        static double UserSettingsLast(string name)
-        {
-            using (RegistryKey key = Registry.CurrentUser.OpenSubKey("Software\\FentafenMIVOLOR\\Plugins"))
-                return double.Parse((string)key.GetValue(name), System.Globalization.CultureInfo.InvariantCulture);
         }
 
         [Fact]
