@@ -287,8 +287,9 @@ Public Class MapFrame
     End Sub
 
     ''' <summary>
-    ''' The base layers (BaseLayersN, all the default one when none is chosen) and the tiled
-    ''' overlays (TiledOverlayLayersN) of this view, with their date filters and orientation.
+    ''' The base layers (BaseLayersN, the default one when none is chosen) and the tiled overlays
+    ''' (TiledOverlayLayersN) of this view, with their date filters and orientation, below the
+    ''' host's layers.
     ''' </summary>
     Private Sub LoadImagery()
         For Each layer As Global.Mivolor.Controls.Layer In _tileLayers
@@ -298,6 +299,11 @@ Public Class MapFrame
         Dim sources As New List(Of String)
         _loader.GetDataSources(sources)
         If sources.Count = 0 Then Return
+        Dim others As New List(Of Global.Mivolor.Controls.Layer)
+        While _map.GetLayerCount() > 0
+            others.Add(_map.GetLayer(0))
+            _map.RemoveLayer(others.Last())
+        End While
         Try
             Dim baseLayers As List(Of String) = LayerNames("BaseLayers")
             If baseLayers.Count = 0 Then baseLayers.Add(String.Empty)
@@ -312,6 +318,9 @@ Public Class MapFrame
         Catch ex As Exception
             Logger.WriteException(ex)
         End Try
+        For Each layer As Global.Mivolor.Controls.Layer In others
+            _map.AddLayer(layer)
+        Next
     End Sub
 
     Private Function LayerNames(ByVal setting As String) As List(Of String)
@@ -319,7 +328,7 @@ Public Class MapFrame
     End Function
 
     ''' <summary>
-    ''' An imagery layer below the vector layers; FollowUserOrientation takes the view's.
+    ''' An imagery layer on top of the map's; FollowUserOrientation takes the view's.
     ''' </summary>
     Private Sub AddImageryLayer(ByVal isBaseLayer As Boolean, ByVal name As String, ByVal dateFilter As String, ByVal orientation As Global.Mivolor.Controls.OrientationType)
         If orientation = Global.Mivolor.Controls.OrientationType.FollowUserOrientation Then orientation = _map.Orientation

@@ -133,6 +133,7 @@ Public Class MultiMapFrameTests
             End Using
             frame.Tool_DistanceMeasured(Nothing, New Global.Mivolor.Controls.SingleValueMeasuredEventArgs(7, frame.Map, True))
         End Using
+        UserSettings.SaveLocationProjection = "Mercator"
         Assert.Equal(New String() {"Table Parcels", "Distance 12.5 Parcels LEN", "X 1.000 Parcels LON", "Y 0.000 Parcels LAT", "Table <None>", "Distance 7 <None> <None>"}, events.ToArray())
     End Sub
 
