@@ -1,6 +1,3 @@
-Imports ESRI.ArcGIS.ArcMapUI
-Imports ESRI.ArcGIS.Carto
-
 Partial Public Class FentafenMIVOLORDockableWindow
 
     ''' <summary>
@@ -8,8 +5,8 @@ Partial Public Class FentafenMIVOLORDockableWindow
     ''' tables, and each refresh of the focus map can move the viewer. A new or opened document
     ''' brings another focus map, whose refreshes are followed from then on.
     ''' </summary>
-    Private Sub SetUpDocumentEvent(ByVal doc As IMxDocument)
-        _docEvents = CType(doc, IDocumentEvents_Event)
+    Private Sub SetUpDocumentEvent(ByVal doc As ESRI.ArcGIS.ArcMapUI.IMxDocument)
+        _docEvents = CType(doc, ESRI.ArcGIS.ArcMapUI.IDocumentEvents_Event)
         AddHandler _docEvents.NewDocument, AddressOf OnNewDocument
         AddHandler _docEvents.OpenDocument, AddressOf OnOpenDocument
         AddHandler _docEvents.NewDocument, Sub() SetUpActiveViewEvents(doc)
@@ -17,9 +14,9 @@ Partial Public Class FentafenMIVOLORDockableWindow
         SetUpActiveViewEvents(doc)
     End Sub
 
-    Private Sub SetUpActiveViewEvents(ByVal doc As IMxDocument)
+    Private Sub SetUpActiveViewEvents(ByVal doc As ESRI.ArcGIS.ArcMapUI.IMxDocument)
         If _activeviewEvents IsNot Nothing Then RemoveHandler _activeviewEvents.ViewRefreshed, AddressOf OnViewRefreshed
-        _activeviewEvents = CType(doc.FocusMap, IActiveViewEvents_Event)
+        _activeviewEvents = CType(doc.FocusMap, ESRI.ArcGIS.Carto.IActiveViewEvents_Event)
         AddHandler _activeviewEvents.ViewRefreshed, AddressOf OnViewRefreshed
     End Sub
 

@@ -1,7 +1,6 @@
 ' Stand-in for AutoCAD's ActiveX interop common library (Autodesk.AutoCAD.Interop.Common): colours,
 ' layers, blocks, model space with its entities, and the user's point picks. Picks and on-screen
 ' selections are answered from queues that the host (a test or an example) fills.
-Imports System.Runtime.InteropServices
 
 Namespace Autodesk.AutoCAD.Interop.Common
 

@@ -2,7 +2,6 @@
 ' ProgIds "AutoCAD.Application.18.2" (AutoCAD 2012) and "AutoCAD.Application.19.1" (AutoCAD 2014),
 ' its documents with their system variables and events, and selection sets. Every application
 ' object shares one session, as every COM client of one running AutoCAD does.
-Imports System.Runtime.InteropServices
 
 Namespace Autodesk.AutoCAD.Interop
 

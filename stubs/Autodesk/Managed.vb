@@ -2,7 +2,6 @@
 ' events (ApplicationServices.Application in AutoCAD 2012, ApplicationServices.Core.Application in
 ' 2014, both over the one session), the editor's messages and selection, ObjectId and the runtime
 ' exception. The editor's selections are answered from a queue that the host fills.
-Imports Autodesk.AutoCAD.Interop
 
 Namespace Autodesk.AutoCAD.ApplicationServices
 

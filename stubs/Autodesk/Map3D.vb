@@ -1,7 +1,5 @@
 ' Stand-in for AutoCAD Map 3D's object data API (Autodesk.Gis.Map, ManagedMapApi): the active
 ' project's object data tables with their field definitions, and the records attached to objects.
-Imports System.Collections.Specialized
-Imports Autodesk.AutoCAD.DatabaseServices
 
 Namespace Autodesk.Gis.Map
 

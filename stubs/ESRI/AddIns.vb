@@ -1,7 +1,6 @@
 ' Stand-in for ArcGIS Desktop's add-in framework (ESRI.ArcGIS.Desktop.AddIns): the base classes of
 ' an add-in's startup object, buttons, tools and dockable windows. The Host* methods are what
 ' ArcMap does when it loads the add-in, the user clicks a button, or uses a tool on the map.
-Imports System.Windows.Forms
 
 Namespace ESRI.ArcGIS.Desktop.AddIns
 

@@ -2,9 +2,6 @@
 ' view and graphics container (layers, spatial reference, extent, refresh events, elements, the
 ' screen-to-map transform over a device of DeviceWidth x DeviceHeight pixels), feature and group
 ' layers, the simple renderer, and polygon and marker elements.
-Imports ESRI.ArcGIS.Display
-Imports ESRI.ArcGIS.Geodatabase
-Imports ESRI.ArcGIS.Geometry
 
 Namespace ESRI.ArcGIS.Carto
 

@@ -1,7 +1,6 @@
 ' Stand-in for ArcObjects' display library (ESRI.ArcGIS.Display): RGB colours, marker, line and fill
 ' symbols as plain value holders, their style enums, and the screen display's transformation. Fonts
 ' and pictures of symbols are held as System.Drawing objects.
-Imports ESRI.ArcGIS.Geometry
 
 Namespace ESRI.ArcGIS.Display
 

@@ -2,10 +2,6 @@
 ' the ArcMap application with its status bar, its editor extension and the add-ins' dockable
 ' windows (created by ID as ArcMap does at start-up, each shown in a window of its own), the
 ' document with its new/open events, UIDs, and the editor's edit session and operations.
-Imports System.Runtime.InteropServices
-Imports System.Windows.Forms
-Imports ESRI.ArcGIS.Carto
-Imports ESRI.ArcGIS.Geodatabase
 
 Namespace ESRI.ArcGIS.esriSystem
 

@@ -1,7 +1,6 @@
 ' Stand-in for ArcObjects' geodatabase library (ESRI.ArcGIS.Geodatabase): workspaces, feature
 ' classes with fields, features whose values are stored, cursors, spatial filters by envelope and
 ' selection sets. A workspace keeps a log of its edits (the editor's calls and each Store).
-Imports ESRI.ArcGIS.Geometry
 
 Namespace ESRI.ArcGIS.Geodatabase
 
