@@ -20,6 +20,11 @@ namespace Mivolor.Controls
         private readonly Size _gridSize;
         private readonly float _scale;
         private readonly Size _screenSize;
+        /// <summary>
+        /// The view size as the unrotated grid sees it: East and West views see the grid turned a
+        /// quarter, so its visible width is the view height.
+        /// </summary>
+        private readonly Size _unrotatedSize;
         private readonly List<TileID> _tiles = new List<TileID>();
         private readonly TileID _centerTile;
 
@@ -39,10 +44,8 @@ namespace Mivolor.Controls
             _scale = scale * printingScaleFactor;
             _screenSize = new Size((int)(screenSize.Width * printingScaleFactor), (int)(screenSize.Height * printingScaleFactor));
 
-            // East and West views see the grid turned a quarter, so its visible width is the
-            // view height.
-            Size unrotated = IsQuarterTurn ? new Size(_screenSize.Height, _screenSize.Width) : _screenSize;
-            double halfWidth = unrotated.Width / 2.0 / _scale, halfHeight = unrotated.Height / 2.0 / _scale;
+            _unrotatedSize = IsQuarterTurn ? new Size(_screenSize.Height, _screenSize.Width) : _screenSize;
+            double halfWidth = _unrotatedSize.Width / 2.0 / _scale, halfHeight = _unrotatedSize.Height / 2.0 / _scale;
             int minX = Math.Max(0, (int)Math.Floor((pixelPoint.X - halfWidth) / TILE_SIZE));
             int maxX = Math.Min((gridSize.Width - 1) / TILE_SIZE, (int)Math.Floor((pixelPoint.X + halfWidth) / TILE_SIZE));
             int minY = Math.Max(0, (int)Math.Floor((pixelPoint.Y - halfHeight) / TILE_SIZE));
@@ -87,10 +90,9 @@ namespace Mivolor.Controls
         public RectangleF GetDrawingPosition(TileID tileID)
         {
             float size = TILE_SIZE * _scale;
-            Size unrotated = IsQuarterTurn ? new Size(_screenSize.Height, _screenSize.Width) : _screenSize;
             // Top-left corner of the tile on the unrotated screen.
-            float ux = (float)((tileID.X * TILE_SIZE - _pixelPoint.X) * _scale + unrotated.Width / 2.0);
-            float uy = (float)((tileID.Y * TILE_SIZE - _pixelPoint.Y) * _scale + unrotated.Height / 2.0);
+            float ux = (float)((tileID.X * TILE_SIZE - _pixelPoint.X) * _scale + _unrotatedSize.Width / 2.0);
+            float uy = (float)((tileID.Y * TILE_SIZE - _pixelPoint.Y) * _scale + _unrotatedSize.Height / 2.0);
             int w = _screenSize.Width, h = _screenSize.Height;
             float sx, sy, offsetX = -TILE_SIZE, offsetY = -TILE_SIZE;
             switch (_orientation)
