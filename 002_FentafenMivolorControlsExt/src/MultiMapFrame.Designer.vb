@@ -247,7 +247,7 @@ Partial Class MultiMapFrame
         Me.ToolStrip2.Dock = System.Windows.Forms.DockStyle.None
         Me.ToolStrip2.ImageScalingSize = New System.Drawing.Size(24, 24)
         Me.ToolStrip2.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.ToolStripDropDownButton1, Me.OverlayButton, Me.ReloadOverlaysButton, Me.ToolStripSeparator7, Me.ToolStripSplitButton2, Me.ToolStripSeparator6, Me.LocationButton, Me.DistanceButton, Me.HeightButton, Me.GroundLengthButton, Me.BearingButton, Me.AreaButton, Me.ElevationButton, Me.FacadeAreaButton, Me.DiagonalButton, Me.RubberButton, Me.ToolStripSeparator8, Me.SettingsButton, Me.ToolStripDropDownButton3})
-        Me.ToolStrip2.Location = New System.Drawing.Point(3, 25)
+        Me.ToolStrip2.Location = New System.Drawing.Point(3, 0)
         Me.ToolStrip2.Name = "ToolStrip2"
         Me.ToolStrip2.Size = New System.Drawing.Size(556, 31)
         Me.ToolStrip2.TabIndex = 3

@@ -12,6 +12,7 @@ Partial Public Class MultiMapFrame
         If disposing AndAlso components IsNot Nothing Then
             components.Dispose()
         End If
+        If disposing Then Fentafen.Mivolor.Licensing.Logger.CloseFile()
         ' The base dispose runs whether disposing is True or False, so the control's own
         ' handle and resources are always released.
         MyBase.Dispose(disposing)
@@ -765,6 +766,9 @@ Partial Public Class MultiMapFrame
     ''' puts the splitters where they were left, in percent of each container.
     ''' </summary>
     Private Sub SetLayout(ByVal layoutType As Layout)
+        ' The views of the layout show the place that the viewer showed last, taken before the
+        ' views' own ExtentChanged, as they switch modes, moves it.
+        Dim place As Coordinates = If(_c, New Coordinates() With {.X = UserSettings.LastX, .Y = UserSettings.LastY})
         _allowSplitterMovedEvent = False
         Try
             SplitContainer1.Panel1Collapsed = False
@@ -813,12 +817,7 @@ Partial Public Class MultiMapFrame
         ThreeViewMenuItem.Checked = (layoutType = Ext.Layout.Tri)
         FourViewMenuItem.Checked = (layoutType = Ext.Layout.Tetra)
         PentaViewMenuItem.Checked = (layoutType = Ext.Layout.Penta)
-        ' The views of the layout show the place that the viewer showed last.
-        If _c IsNot Nothing Then
-            GoToCoord(_c.X, _c.Y)
-        Else
-            GoToCoord(UserSettings.LastX, UserSettings.LastY)
-        End If
+        GoToCoord(place.X, place.Y)
         RaiseEvent LayoutChanged(layoutType.ToString())
     End Sub
 
@@ -959,6 +958,10 @@ Partial Public Class MultiMapFrame
 
 #Region "Event handlers"
     Private Sub MultiMapFrame_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
+        ' The licensing log (in the preferences folder) is open while the viewer runs.
+        Fentafen.Mivolor.Licensing.Preferences.CreateDefaultPreferencesPath()
+        Fentafen.Mivolor.Licensing.Logger.OpenFile()
+        Fentafen.Mivolor.Licensing.Logger.WriteStartupLog()
         Fentafen.Mivolor.Controls.Translator.Language = UserSettings.Language
         PerformAction(_viewframes, Sub(f) f.SetUnits(UserSettings.MeasurementUnits))
         LoadDatasources()

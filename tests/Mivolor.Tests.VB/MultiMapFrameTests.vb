@@ -38,17 +38,25 @@ Public Class MultiMapFrameTests
         Dim obliques As New List(Of String)
         AddHandler viewer.LayoutChanged, Sub(layout) layouts.Add(layout)
         AddHandler viewer.ObliqueLoaded, Sub(id, width, height, ulx, uly, urx, ury, llx, lly, lrx, lry, view) obliques.Add(view & " " & id)
+        Dim centres As New Dictionary(Of Integer, Double())
+        AddHandler viewer.ExtentChanged, Sub(ulx, uly, urx, ury, lrx, lry, llx, lly, x, y, view) centres(view) = New Double() {x, y}
         ' A server account of the imaging stand-in, which has an oblique image for every place.
         Using form As Form = Host(viewer, New Datasource("user", "secret").AsEncryptedConnString())
             Dim items() As ToolStripMenuItem = {viewer.SingleViewMenuItem, viewer.DualViewMenuItem, viewer.ThreeViewMenuItem, viewer.FourViewMenuItem, viewer.PentaViewMenuItem}
             Dim views()() As Integer = {New Integer() {3}, New Integer() {1, 3}, New Integer() {3, 4, 5}, New Integer() {1, 2, 4, 5}, New Integer() {1, 2, 3, 4, 5}}
             Dim frames() As MapFrame = {viewer.ViewFrame1, viewer.ViewFrame2, viewer.ViewFrame3, viewer.ViewFrame4, viewer.ViewFrame5}
+            viewer.GoToCoord(260000, 6250000)
             For i As Integer = 0 To items.Length - 1
                 items(i).PerformClick()
                 Application.DoEvents()
                 For v As Integer = 1 To 5
                     Assert.Equal(views(i).Contains(v), viewer.IsViewActive(v))
                     Assert.Equal(views(i).Contains(v), frames(v - 1).Visible)
+                Next
+                ' Every view of the new layout shows the place that the viewer showed before.
+                For Each v As Integer In views(i)
+                    Assert.Equal(260000, centres(v)(0), 0)
+                    Assert.Equal(6250000, centres(v)(1), 0)
                 Next
             Next
             Assert.Equal(New String() {"Mono", "Mono", "Dual", "Tri", "Tetra", "Penta"}, layouts.ToArray())
@@ -61,6 +69,18 @@ Public Class MultiMapFrameTests
                 Assert.Equal(v & " " & frames(v - 1).Map.DiscreteImageInfo.ObliqueID, obliques.Last(Function(o) o.StartsWith(v & " ")))
             Next
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheLicensingLogHoldsWhatTheViewerRefusedFromStartToEnd()
+        Dim library As String = LicenseTests.NewFolder()
+        Using answerer As New ModalAnswerer(DialogResult.OK)
+            Using form As Form = Host(New MultiMapFrame(), New Datasource(library).AsEncryptedConnString())
+            End Using
+        End Using
+        Dim log As String = File.ReadAllText(Fentafen.Mivolor.Licensing.Logger.GetFilename())
+        Dim refusal As Integer = log.LastIndexOf(Datasource.LibraryLicenseMessage(VerifyLicenseResult.MetadataFileNotFound, library))
+        Assert.InRange(refusal, log.LastIndexOf("APPLICATION STARTUP"), log.LastIndexOf("APPLICATION FINISHED"))
     End Sub
 
     <Fact>
