@@ -34,7 +34,8 @@ Module Program
 
         Dim uid As New ESRI.ArcGIS.esriSystem.UID With {.Value = "FentafenMivolorPluginsArcMap_FentafenMIVOLORDockableWindow"}
         Dim window As ESRI.ArcGIS.Framework.IDockableWindow = app.GetDockableWindow(uid)
-        Do While window.IsVisible()
+        ' As ArcMap, the example also ends when the application exits and its windows close.
+        Do While window.IsVisible() AndAlso Application.OpenForms.Count > 0
             Application.DoEvents()
             Threading.Thread.Sleep(20)
         Loop

@@ -15,6 +15,8 @@ static class Program
         string dir = args[args.Length - 1];
         var installer = new LantaTec.Installer1();
         installer.Context = new InstallContext(null, new[] { "targetdir=" + dir });
+        // Mono's InstallContext lowercases the values it parses; the host hands DIR on as given.
+        installer.Context.Parameters["targetdir"] = dir;
         IDictionary state = new Hashtable();
 
         if (uninstall)

@@ -2,9 +2,9 @@
 ''' The AutoCAD plug-ins' jobs through the real DockControl, hosted as examples/AutoCADHost does: a
 ''' drawing in the AutoCAD stand-in, the control in a shown palette, the drawing activated. 005 and
 ''' 006 give their control the same full name, so it is made from each assembly by name and called
-''' late bound. 005's own copy of the code runs each job it has too; it never wires the ZOOM/PAN
-''' sync and has no Map 3D tables, so those two are 006's alone. Overlaying the drawing in the viewer
-''' goes through the viewer's VectorLayer, which cannot load under Mono (WPF), and is not run.
+''' late bound. 005's own copy of the code runs each job it has too; it has no Map 3D tables, so
+''' those are 006's alone. Overlaying the drawing in the viewer goes through the viewer's
+''' VectorLayer, which cannot load under Mono (WPF), and is not run.
 ''' </summary>
 Public Class AutoCADTests
     Implements IDisposable
@@ -105,11 +105,13 @@ Public Class AutoCADTests
         Assert.Single(Entities(Of AcadPoint)("FentafenMivoLorSelectedPoint"))
     End Sub
 
-    <Fact>
-    Public Sub LinkedDrawingIsRecentredOnTheViewerAndItsZoomOrPanMovesTheViewer()
+    <Theory>
+    <InlineData(Plugin2012)>
+    <InlineData(Plugin2014)>
+    Public Sub LinkedDrawingIsRecentredOnTheViewerAndItsZoomOrPanMovesTheViewer(ByVal plugin As String)
         Setting("SynchronizeViews", True)
         Setting("Synchronized3", True)
-        Host(Plugin2014)
+        Host(plugin)
         _drawing.SetVariable("VIEWSIZE", 250.0)
         _viewer.GoToCoord(155000, 463000)
         Dim centre As Double() = _drawing.GetVariable("VIEWCTR")

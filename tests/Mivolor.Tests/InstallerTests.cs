@@ -20,7 +20,9 @@ namespace Mivolor.Tests
 
         static LantaTec.Installer1 NewInstaller(string dir)
         {
-            return new LantaTec.Installer1 { Context = new InstallContext(null, new[] { "targetdir=" + dir }) };
+            var installer = new LantaTec.Installer1 { Context = new InstallContext(null, new[] { "targetdir=" + dir }) };
+            installer.Context.Parameters["targetdir"] = dir;
+            return installer;
         }
 
         static string CopiedDatabase()
@@ -32,7 +34,7 @@ namespace Mivolor.Tests
         [Fact]
         public void CommitRegistersAndUninstallRemoves()
         {
-            string dir = Path.Combine(Path.GetTempPath(), "lantatec-" + Guid.NewGuid().ToString("N"));
+            string dir = Path.Combine(Path.GetTempPath(), "LantaTec-" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(dir);
             File.WriteAllText(Path.Combine(dir, "FentafenMivolorGeomedia.mdb"), "db");
             Registry.CurrentUser.CreateSubKey(Edition).Close();

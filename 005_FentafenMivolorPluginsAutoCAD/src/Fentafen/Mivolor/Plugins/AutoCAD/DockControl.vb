@@ -693,11 +693,11 @@ errorhandler:
 
 #End Region
 
-    Private Sub DocEvents_BeginDocClose(ByRef Cancel As Boolean)
+    Private Sub DocEvents_BeginDocClose(ByRef Cancel As Boolean) Handles DocEvents.BeginDocClose
         DocEvents = Nothing
     End Sub
 
-    Private Sub DocEvents_EndCommand(ByVal CommandName As String)
+    Private Sub DocEvents_EndCommand(ByVal CommandName As String) Handles DocEvents.EndCommand
 
         On Error GoTo errorhandler
 
