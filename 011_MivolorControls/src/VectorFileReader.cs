@@ -98,7 +98,7 @@ namespace Mivolor.Controls
 
 		#region Public members
         //projection of the file
-        private ProjectionOsr _projection;
+        protected ProjectionOsr _projection;
 
         public ProjectionOsr Projection
         {
@@ -140,7 +140,7 @@ namespace Mivolor.Controls
         }
 
         //geometries read from the file
-        private System.Collections.ObjectModel.ReadOnlyCollection<Mivolor.Controls.Geometries.Geometry> _geometries;
+        protected System.Collections.ObjectModel.ReadOnlyCollection<Mivolor.Controls.Geometries.Geometry> _geometries;
 
         /// <summary>
         /// Retrieves the geometries of the file
@@ -178,6 +178,8 @@ namespace Mivolor.Controls
 			    {
 				    Mivolor.Controls.Vector.WFSGdal vectorReader = new Mivolor.Controls.Vector.WFSGdal(_filename, _bounds, _filterOptions);
 				    vectorReader.readWFS();
+				    _geometries = vectorReader.Geometries;
+				    _projection = vectorReader.Projection;
 			    }
 			    else
 			    {

@@ -2,9 +2,13 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Net;
+using System.Net.Sockets;
 using System.Reflection;
 using System.Text;
+using System.Threading;
 using DotSpatial.Topology;
+using Fentafen.Mivolor;
 using Mivolor.Controls;
 using Mivolor.Controls.Vector;
 using Xunit;
@@ -61,6 +65,52 @@ namespace Mivolor.Tests
             Assert.Equal(OperationResult.OVERFLOW, StreamVectorFileReader.checkVectorProjection(metres, ProjectionOsr.WGS84LatLon));
             Assert.Equal(OperationResult.SUCCESS, StreamVectorFileReader.checkVectorProjection(metres, ProjectionOsr.UTM(-3, 40)));
             Assert.Equal(OperationResult.EXCEPTION, StreamVectorFileReader.checkVectorProjection(degrees + ".missing", ProjectionOsr.WGS84LatLon));
+        }
+
+        [Fact]
+        public void ReaderReadsWfs()
+        {
+            // A WFS 1.0.0 on localhost with one feature type of two points; OGR's WFS driver asks
+            // for the capabilities, the type's schema and its features.
+            var probe = new TcpListener(IPAddress.Loopback, 0);
+            probe.Start();
+            int port = ((IPEndPoint)probe.LocalEndpoint).Port;
+            probe.Stop();
+            var listener = new HttpListener();
+            listener.Prefixes.Add("http://127.0.0.1:" + port + "/");
+            listener.Start();
+            string capabilities = "<WFS_Capabilities version=\"1.0.0\" xmlns=\"http://www.opengis.net/wfs\"><Service><Name>WFS</Name><Title>t</Title><OnlineResource>http://127.0.0.1:" + port + "/</OnlineResource></Service>"
+                + "<FeatureTypeList><FeatureType><Name>places</Name><SRS>EPSG:4326</SRS><LatLongBoundingBox minx=\"0\" miny=\"0\" maxx=\"10\" maxy=\"10\"/></FeatureType></FeatureTypeList></WFS_Capabilities>";
+            string schema = "<schema xmlns=\"http://www.w3.org/2001/XMLSchema\" xmlns:gml=\"http://www.opengis.net/gml\" elementFormDefault=\"qualified\"><import namespace=\"http://www.opengis.net/gml\"/>"
+                + "<element name=\"places\" type=\"placesType\" substitutionGroup=\"gml:_Feature\"/><complexType name=\"placesType\"><complexContent><extension base=\"gml:AbstractFeatureType\"><sequence>"
+                + "<element name=\"geom\" type=\"gml:PointPropertyType\"/></sequence></extension></complexContent></complexType></schema>";
+            Func<int, int, int, string> member = (id, x, y) => "<gml:featureMember><places fid=\"places." + id + "\"><geom><gml:Point srsName=\"EPSG:4326\"><gml:coordinates>" + x + "," + y + "</gml:coordinates></gml:Point></geom></places></gml:featureMember>";
+            string features = "<wfs:FeatureCollection xmlns:wfs=\"http://www.opengis.net/wfs\" xmlns:gml=\"http://www.opengis.net/gml\">" + member(1, 1, 2) + member(2, 3, 4) + "</wfs:FeatureCollection>";
+            new Thread(() =>
+            {
+                while (listener.IsListening)
+                {
+                    HttpListenerContext context;
+                    try { context = listener.GetContext(); } catch (HttpListenerException) { return; }
+                    string request = context.Request.QueryString["REQUEST"];
+                    byte[] body = Encoding.UTF8.GetBytes(request == "GetCapabilities" ? capabilities : request == "DescribeFeatureType" ? schema : features);
+                    context.Response.OutputStream.Write(body, 0, body.Length);
+                    context.Response.Close();
+                }
+            }) { IsBackground = true }.Start();
+            try
+            {
+                var reader = new VectorFileReader("WFS:http://127.0.0.1:" + port + "/", new Bounds(-180, -90, 180, 90), null);
+                reader.Read();
+                // Both points, in spherical Mercator, and the source's projection.
+                Assert.Equal(2, reader.Geometries.Count);
+                Assert.Equal(111319.49, reader.Geometries[0].Bounds.Left, 2);
+                Assert.Contains("+proj=longlat +datum=WGS84", reader.Projection.Proj4);
+            }
+            finally
+            {
+                listener.Stop();
+            }
         }
 
         static object GeometryUtils(string method, params object[] args)

@@ -34,6 +34,7 @@ namespace Mivolor.Controls.Vector
         {
             try
             {
+                Ogr.RegisterAll();
                 Driver drv = Ogr.GetDriverByName("WFS");
                 // The 0 flag opens the source read-only.
                 DataSource data_source = drv.Open(FilePath, 0);
@@ -48,13 +49,14 @@ namespace Mivolor.Controls.Vector
                     // holds the last layer's.
                     string prj4 = "";
                     layer.GetSpatialRef().ExportToProj4(out prj4);
-                    Projection = new ProjectionOsr(ProjectionOsr.DefType.PROJ4, prj4);
+                    _projection = new ProjectionOsr(ProjectionOsr.DefType.PROJ4, prj4);
 
                     // Arguments follow OGR's order: minX, minY, maxX, maxY.
                     layer.SetSpatialFilterRect(Bounds.Left, Bounds.Bottom, Bounds.Right, Bounds.Top);
                     
                     ReportLayer(planar_graph, layer);
                 }
+                _geometries = planar_graph.AsReadOnly();
                 data_source.Dispose();
             }
             catch (Exception ex)
