@@ -534,12 +534,17 @@ namespace Mivolor.Controls
                     // Only the clipped sub-rectangle is locked, so ReadRaster writes into the
                     // right place of the 256x256 tile and the rest stays transparent. The lock
                     // uses eFormat, which getBitmapBands set, while the bitmap itself is 32bpp
-                    // ARGB; nPixelSpace and channelCount must match eFormat.
-                    BitmapData bmpData = m_bitmap.LockBits(new Rectangle(resultTileImgX, resultTileImgY, resultTileWidth, resultTileHeight), ImageLockMode.ReadWrite, eFormat);
+                    // ARGB; nPixelSpace and channelCount must match eFormat. When eFormat is the
+                    // bitmap's own format, the whole tile is locked and ReadRaster starts at the
+                    // sub-rectangle's offset instead, since Mono's libgdiplus writes a
+                    // sub-rectangle so locked back to the tile's top left corner as well; a whole
+                    // lock in another format would make the rest of the tile opaque.
+                    Rectangle lockRect = eFormat == m_bitmap.PixelFormat ? new Rectangle(0, 0, 256, 256) : new Rectangle(resultTileImgX, resultTileImgY, resultTileWidth, resultTileHeight);
+                    BitmapData bmpData = m_bitmap.LockBits(lockRect, ImageLockMode.ReadWrite, eFormat);
                     try
                     {
                         int wStride = bmpData.Stride;
-                        System.IntPtr Scan0 = bmpData.Scan0;
+                        System.IntPtr Scan0 = bmpData.Scan0 + (resultTileImgY - lockRect.Y) * wStride + (resultTileImgX - lockRect.X) * nPixelSpace;
 
                         // GDAL resamples tileWidth x tileHeight source pixels into resultTileWidth
                         // x resultTileHeight output pixels, with bandMap choosing which source

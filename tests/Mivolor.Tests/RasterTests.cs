@@ -92,8 +92,7 @@ namespace Mivolor.Tests
             Assert.Equal(corner.Y, reader.YUpperLeftCorner, 0);
 
             // For each quarter, the level 19 tile (Bing quadkey) that holds its centre lies
-            // inside that quarter and comes out in its colour. (Under Mono, libgdiplus misplaces a
-            // tile that the image only partly covers, so such tiles are not read here.)
+            // inside that quarter and comes out in its colour.
             const int level = 19;
             double world = 2 * Math.PI * 6378137, tileSize = world / (1 << level);
             for (int q = 0; q < 4; q++)
@@ -108,6 +107,36 @@ namespace Mivolor.Tests
                 Assert.Equal(Quarters[q].ToArgb(), tile.GetPixel(255, 255).ToArgb());
             }
             reader.finalizeImage();
+        }
+
+        [Fact]
+        public void ReaderDrawsTilesOnlyInsideTheImage()
+        {
+            // A GeoTIFF in longitudes and latitudes (reprojected, with an alpha band) and one in
+            // Mercator (read as it is, RGB). The level 13 tile that holds the image's north-west
+            // corner, which the image only partly covers, draws no pixel outside the image (one
+            // pixel of margin), and some inside.
+            foreach (string tif in new[] { GeoTiff(TestData.NewFolder(), "EPSG:4326", "10 50.1 10.1 50"), GeoTiff(TestData.NewFolder(), "EPSG:3857", "1000 2640 2280 2000") })
+            {
+                var reader = new RasterImageReader();
+                reader.prepareImage(tif);
+                const int level = 13;
+                XY nw = ProjectionSphericalMercator.ToPixel(level, new XY(reader.XUpperLeftCorner, reader.YUpperLeftCorner));
+                XY se = ProjectionSphericalMercator.ToPixel(level, new XY(reader.XUpperLeftCorner + reader.XRasterSize * reader.XResolution, reader.YUpperLeftCorner + reader.YRasterSize * reader.YResolution));
+                int tx = (int)nw.X / 256, ty = (int)nw.Y / 256, stray = 0, drawn = 0;
+                Bitmap tile = reader.getTileDirect(new TileID(tx, ty, level).MosaicQuadTreeKey, 0);
+                for (int x = 0; x < 256; x++)
+                    for (int y = 0; y < 256; y++)
+                        if (tile.GetPixel(x, y).A != 0)
+                        {
+                            drawn++;
+                            if (tx * 256 + x < nw.X - 1 || tx * 256 + x > se.X + 1 || ty * 256 + y < nw.Y - 1 || ty * 256 + y > se.Y + 1)
+                                stray++;
+                        }
+                Assert.Equal(0, stray);
+                Assert.NotEqual(0, drawn);
+                reader.finalizeImage();
+            }
         }
 
         [Fact]
