@@ -3,7 +3,7 @@ using System.Data;
 using System.Diagnostics;
 using System.Xml.Serialization;
 using Fentafen.Mivolor.Controls;
-using Fentafen.Mivolor.Geometries;
+using Mivolor.Controls.Geometries;
 
 namespace Fentafen.Mivolor.Layers.Vector.WFS
 {
