@@ -4,7 +4,7 @@ using System.Configuration.Install;
 
 /// <summary>
 /// Does the installer host's part for LantaTec.Installer1: Mono's installutil never sets
-/// Installer.Context, so this builds the context from "targetdir=DIR" and calls the real class.
+/// Installer.Context, so this builds the context with targetdir=DIR and calls the real class.
 /// Usage: InstallerHost.exe DIR (Install, then Commit) or InstallerHost.exe /u DIR (Uninstall).
 /// </summary>
 static class Program
@@ -14,8 +14,9 @@ static class Program
         bool uninstall = args.Length > 1 && args[0] == "/u";
         string dir = args[args.Length - 1];
         var installer = new LantaTec.Installer1();
-        installer.Context = new InstallContext(null, new[] { "targetdir=" + dir });
-        // Mono's InstallContext lowercases the values it parses; the host hands DIR on as given.
+        // The parameter is set, not parsed from "targetdir=DIR": Mono's InstallContext lowercases
+        // the values it parses, and the host hands DIR on as given.
+        installer.Context = new InstallContext();
         installer.Context.Parameters["targetdir"] = dir;
         IDictionary state = new Hashtable();
 

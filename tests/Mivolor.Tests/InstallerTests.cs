@@ -8,8 +8,8 @@ using Xunit;
 namespace Mivolor.Tests
 {
     /// <summary>
-    /// LantaTec.Installer1 run as the installer host does (examples/InstallerHost): a context built
-    /// from "targetdir=DIR", then Install, Commit and Uninstall. The test command keeps Mono's
+    /// LantaTec.Installer1 run as the installer host does (examples/InstallerHost): a context holding
+    /// targetdir=DIR, then Install, Commit and Uninstall. The test command keeps Mono's
     /// registry in a temporary folder.
     /// </summary>
     [Collection("Registry")]
@@ -20,7 +20,7 @@ namespace Mivolor.Tests
 
         static LantaTec.Installer1 NewInstaller(string dir)
         {
-            var installer = new LantaTec.Installer1 { Context = new InstallContext(null, new[] { "targetdir=" + dir }) };
+            var installer = new LantaTec.Installer1 { Context = new InstallContext() };
             installer.Context.Parameters["targetdir"] = dir;
             return installer;
         }
