@@ -1030,10 +1030,14 @@ Partial Public Class MultiMapFrame
     End Sub
 
     Private Sub PrintAllViewsPreviewMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles PrintAllViewsPreviewMenuItem.Click
+        ' Mono's preview leaves its own controller on the document, which a later Print would then
+        ' only preview; .NET puts the earlier one back itself.
+        Dim controller As Drawing.Printing.PrintController = MivolorPrintDocument1.PrintController
         Using dialog As New PrintPreviewDialog()
             dialog.Document = MivolorPrintDocument1
             dialog.ShowDialog(Me)
         End Using
+        MivolorPrintDocument1.PrintController = controller
     End Sub
 
     Private Sub PageSetupMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles PageSetupMenuItem.Click

@@ -538,18 +538,28 @@ namespace Mivolor.Controls
                     // bitmap's own format, the whole tile is locked and ReadRaster starts at the
                     // sub-rectangle's offset instead, since Mono's libgdiplus writes a
                     // sub-rectangle so locked back to the tile's top left corner as well; a whole
-                    // lock in another format would make the rest of the tile opaque.
-                    Rectangle lockRect = eFormat == m_bitmap.PixelFormat ? new Rectangle(0, 0, 256, 256) : new Rectangle(resultTileImgX, resultTileImgY, resultTileWidth, resultTileHeight);
-                    BitmapData bmpData = m_bitmap.LockBits(lockRect, ImageLockMode.ReadWrite, eFormat);
+                    // lock in another format would make the rest of the tile opaque. libgdiplus
+                    // locks no bitmap in 8bpp indexed, so an indexed band is read into the first
+                    // byte of each pixel of the whole tile, and that index is replaced by its
+                    // colour in Pal.
+                    bool indexed = eFormat == PixelFormat.Format8bppIndexed;
+                    PixelFormat lockFormat = indexed ? m_bitmap.PixelFormat : eFormat;
+                    int pixelSpace = indexed ? 4 : nPixelSpace;
+                    Rectangle lockRect = lockFormat == m_bitmap.PixelFormat ? new Rectangle(0, 0, 256, 256) : new Rectangle(resultTileImgX, resultTileImgY, resultTileWidth, resultTileHeight);
+                    BitmapData bmpData = m_bitmap.LockBits(lockRect, ImageLockMode.ReadWrite, lockFormat);
                     try
                     {
                         int wStride = bmpData.Stride;
-                        System.IntPtr Scan0 = bmpData.Scan0 + (resultTileImgY - lockRect.Y) * wStride + (resultTileImgX - lockRect.X) * nPixelSpace;
+                        System.IntPtr Scan0 = bmpData.Scan0 + (resultTileImgY - lockRect.Y) * wStride + (resultTileImgX - lockRect.X) * pixelSpace;
 
                         // GDAL resamples tileWidth x tileHeight source pixels into resultTileWidth
                         // x resultTileHeight output pixels, with bandMap choosing which source
                         // band fills each output channel.
-                        dataset.ReadRaster(imgX, imgY, tileWidth, tileHeight, Scan0, resultTileWidth, resultTileHeight, nDataType, channelCount, bandMap, nPixelSpace, wStride, 1);
+                        dataset.ReadRaster(imgX, imgY, tileWidth, tileHeight, Scan0, resultTileWidth, resultTileHeight, nDataType, channelCount, bandMap, pixelSpace, wStride, 1);
+                        if (indexed)
+                            for (int y = 0; y < resultTileHeight; y++)
+                                for (int x = 0; x < resultTileWidth; x++)
+                                    Marshal.WriteInt32(Scan0, y * wStride + x * 4, Pal.Entries[Marshal.ReadByte(Scan0, y * wStride + x * 4)].ToArgb());
                     }
                     catch (System.Exception)
                     {

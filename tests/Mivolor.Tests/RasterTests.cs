@@ -2,6 +2,7 @@ using System;
 using System.Drawing;
 using System.Drawing.Imaging;
 using System.IO;
+using System.Linq;
 using Fentafen.Mivolor;
 using Mivolor.Controls;
 using Xunit;
@@ -40,13 +41,13 @@ namespace Mivolor.Tests
             Assert.Equal(Quarters[3].ToArgb(), bmp.GetPixel(w, h).ToArgb());
         }
 
-        /// <summary>A 64 x 32 GeoTIFF of the quarter image with gdal_translate.</summary>
-        static string GeoTiff(string dir, string srs, string ullr)
+        /// <summary>A 64 x 32 GeoTIFF of the quarter image with gdal_translate and its options.</summary>
+        static string GeoTiff(string dir, string srs, string ullr, string options = "")
         {
             string png = Path.Combine(dir, "quarters.png"), tif = Path.Combine(dir, "quarters.tif");
             using (Bitmap bmp = QuarterImage(64, 32))
                 bmp.Save(png, ImageFormat.Png);
-            TestData.Gdal("gdal_translate", "-q -of GTiff -a_srs " + srs + " -a_ullr " + ullr + " " + png + " " + tif);
+            TestData.Gdal("gdal_translate", "-q -of GTiff " + options + " -a_srs " + srs + " -a_ullr " + ullr + " " + png + " " + tif);
             return tif;
         }
 
@@ -135,6 +136,34 @@ namespace Mivolor.Tests
                         }
                 Assert.Equal(0, stray);
                 Assert.NotEqual(0, drawn);
+                reader.finalizeImage();
+            }
+        }
+
+        [Fact]
+        public void ReaderDrawsOneBandGrayAndPaletteTiles()
+        {
+            // The quarter image's red band scaled to grays (200 in the red quarter), as it is and
+            // under a colour table that gives index i the colour (i, 0, 255 - i). In the level 13
+            // tile that holds the image, a pixel of the red quarter has its gray or colour, and
+            // one west of the image stays transparent.
+            string dir = TestData.NewFolder();
+            string georeference = "-a_srs EPSG:3857 -a_ullr 1000 2640 2280 2000 ", gray = GeoTiff(dir, "EPSG:3857", "1000 2640 2280 2000", "-b 1 -scale 0 255 50 200");
+            string vrt = Path.Combine(dir, "palette.vrt"), palette = Path.Combine(dir, "palette.tif");
+            File.WriteAllText(vrt, "<VRTDataset rasterXSize=\"64\" rasterYSize=\"32\"><VRTRasterBand dataType=\"Byte\" band=\"1\"><ColorInterp>Palette</ColorInterp><ColorTable>"
+                + string.Concat(Enumerable.Range(0, 256).Select(i => "<Entry c1=\"" + i + "\" c2=\"0\" c3=\"" + (255 - i) + "\" c4=\"255\"/>"))
+                + "</ColorTable><SimpleSource><SourceFilename>" + gray + "</SourceFilename><SourceBand>1</SourceBand></SimpleSource></VRTRasterBand></VRTDataset>");
+            TestData.Gdal("gdal_translate", "-q -of GTiff " + georeference + vrt + " " + palette);
+            foreach (var file in new[] { Tuple.Create(gray, Color.FromArgb(200, 200, 200)), Tuple.Create(palette, Color.FromArgb(200, 0, 55)) })
+            {
+                var reader = new RasterImageReader();
+                reader.prepareImage(file.Item1);
+                const int level = 13;
+                XY nw = ProjectionSphericalMercator.ToPixel(level, new XY(reader.XUpperLeftCorner, reader.YUpperLeftCorner));
+                int tx = (int)nw.X / 256, ty = (int)nw.Y / 256, x = (int)nw.X % 256, y = (int)nw.Y % 256;
+                Bitmap tile = reader.getTileDirect(new TileID(tx, ty, level).MosaicQuadTreeKey, 0);
+                Assert.Equal(file.Item2.ToArgb(), tile.GetPixel(x + 4, y + 4).ToArgb());
+                Assert.Equal(0, tile.GetPixel(x - 4, y + 4).A);
                 reader.finalizeImage();
             }
         }
