@@ -557,9 +557,15 @@ namespace Mivolor.Controls
                         // band fills each output channel.
                         dataset.ReadRaster(imgX, imgY, tileWidth, tileHeight, Scan0, resultTileWidth, resultTileHeight, nDataType, channelCount, bandMap, pixelSpace, wStride, 1);
                         if (indexed)
+                        {
+                            int[] colours = Pal.Entries.Select(c => c.ToArgb()).ToArray();
                             for (int y = 0; y < resultTileHeight; y++)
                                 for (int x = 0; x < resultTileWidth; x++)
-                                    Marshal.WriteInt32(Scan0, y * wStride + x * 4, Pal.Entries[Marshal.ReadByte(Scan0, y * wStride + x * 4)].ToArgb());
+                                {
+                                    int offset = y * wStride + x * 4;
+                                    Marshal.WriteInt32(Scan0, offset, colours[Marshal.ReadByte(Scan0, offset)]);
+                                }
+                        }
                     }
                     catch (System.Exception)
                     {

@@ -148,12 +148,13 @@ namespace Mivolor.Tests
             // tile that holds the image, a pixel of the red quarter has its gray or colour, and
             // one west of the image stays transparent.
             string dir = TestData.NewFolder();
-            string georeference = "-a_srs EPSG:3857 -a_ullr 1000 2640 2280 2000 ", gray = GeoTiff(dir, "EPSG:3857", "1000 2640 2280 2000", "-b 1 -scale 0 255 50 200");
+            const string ullr = "1000 2640 2280 2000";
+            string gray = GeoTiff(dir, "EPSG:3857", ullr, "-b 1 -scale 0 255 50 200");
             string vrt = Path.Combine(dir, "palette.vrt"), palette = Path.Combine(dir, "palette.tif");
             File.WriteAllText(vrt, "<VRTDataset rasterXSize=\"64\" rasterYSize=\"32\"><VRTRasterBand dataType=\"Byte\" band=\"1\"><ColorInterp>Palette</ColorInterp><ColorTable>"
                 + string.Concat(Enumerable.Range(0, 256).Select(i => "<Entry c1=\"" + i + "\" c2=\"0\" c3=\"" + (255 - i) + "\" c4=\"255\"/>"))
                 + "</ColorTable><SimpleSource><SourceFilename>" + gray + "</SourceFilename><SourceBand>1</SourceBand></SimpleSource></VRTRasterBand></VRTDataset>");
-            TestData.Gdal("gdal_translate", "-q -of GTiff " + georeference + vrt + " " + palette);
+            TestData.Gdal("gdal_translate", "-q -of GTiff -a_srs EPSG:3857 -a_ullr " + ullr + " " + vrt + " " + palette);
             foreach (var file in new[] { Tuple.Create(gray, Color.FromArgb(200, 200, 200)), Tuple.Create(palette, Color.FromArgb(200, 0, 55)) })
             {
                 var reader = new RasterImageReader();
