@@ -203,6 +203,7 @@ namespace Fentafen.Mivolor.Controls {
                         _layer.UpdateBounds();
                     } else {
                         _currentFeature = null;
+                        _currentFeatures.Clear();
                     }
 
                     #endregion The current linestring must be updated
@@ -273,6 +274,10 @@ namespace Fentafen.Mivolor.Controls {
                     // The finished line is kept out of reach of InvalidateCurrentOperation but
                     // stays in _allFeatures for DeleteFeatures.
                     _currentFeatures.Clear();
+                } else {
+                    currentLineString.Vertices.Add(p);
+                    currentLineString.UpdateBounds();  // Update feature's and layer bounds
+                    _layer.UpdateBounds();
                 }
                 _layer.Draw();
             }
