@@ -464,10 +464,13 @@ namespace Fentafen.Mivolor.Controls
 
                     // _isStyleChanged stays false here, so the restore removes these pens rather
                     // than recoloring them.
-                    _originalColor = layerPen.Color;
-                    pens.Add(layerPen.Clone() as Pen);
-                    pens[0].Color = Color.Red;
-                    _selectedFeatureToDrag.Pens = pens;
+                    if (layerPen != null)
+                    {
+                        _originalColor = layerPen.Color;
+                        pens.Add(layerPen.Clone() as Pen);
+                        pens[0].Color = Color.Red;
+                        _selectedFeatureToDrag.Pens = pens;
+                    }
                 }
             }
         }
