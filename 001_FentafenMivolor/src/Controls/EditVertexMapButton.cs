@@ -421,10 +421,13 @@ namespace Fentafen.Mivolor.Controls
                             pen = _layer.PolygonPens[0];
                         }
                     }
-                    _originalColor = pen.Color;
-                    pens.Add(pen.Clone() as Pen);
-                    pens[0].Color = Color.Red;
-                    _selectedFeatureToDrag.Pens = pens;
+                    if (pen != null)
+                    {
+                        _originalColor = pen.Color;
+                        pens.Add(pen.Clone() as Pen);
+                        pens[0].Color = Color.Red;
+                        _selectedFeatureToDrag.Pens = pens;
+                    }
                 }
             }
         }
@@ -475,6 +478,10 @@ namespace Fentafen.Mivolor.Controls
             {
                 Geometries.Polygon polygon = GetPolygon(feature);
                 reducedPoints = polygon.ExteriorRing.Vertices;
+            }
+            if (reducedPoints == null)
+            {
+                return vertexIndex;
             }
             foreach (Geometries.Point pointEx in reducedPoints)
             {
@@ -586,7 +593,10 @@ namespace Fentafen.Mivolor.Controls
                 _indexOfSelectedVertex = vertexIndex;
 
                 HighlightFeatureBorder(selectFeature);
-                UpdateLineAndPolygonGeometry(locationPoint);
+                if (vertexIndex >= 0)
+                {
+                    UpdateLineAndPolygonGeometry(locationPoint);
+                }
                 _layer.Draw();
             }
         }
