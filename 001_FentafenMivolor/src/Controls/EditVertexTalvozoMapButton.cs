@@ -238,8 +238,7 @@ namespace Fentafen.Mivolor.Controls
 
               }
 
-              // Only a plain Polygon gets markers, on its first four ring vertices, so the ring
-              // needs at least four.
+              // Only a plain Polygon gets markers, on up to its first four ring vertices.
               if (_selectedFeatureToDrag.Geometry is Geometries.Polygon)
               {
                   List<Geometries.Point> points = ((Geometries.Polygon) _selectedFeatureToDrag.Geometry).ExteriorRing.Vertices;
@@ -267,9 +266,12 @@ namespace Fentafen.Mivolor.Controls
                   fThird.Attributes.SetAttributte("NonEditable", 1, "1");
                   this._layer.AddFeature(fThird);
 
-                  Feature fFourth = new Feature(points[3], pens, brushes, symbols, new TextStyle());
-                  fFourth.Attributes.SetAttributte("NonEditable", 1, "1");
-                  this._layer.AddFeature(fFourth);
+                  if (points.Count > 3)
+                  {
+                      Feature fFourth = new Feature(points[3], pens, brushes, symbols, new TextStyle());
+                      fFourth.Attributes.SetAttributte("NonEditable", 1, "1");
+                      this._layer.AddFeature(fFourth);
+                  }
                   
               }
           }
@@ -507,10 +509,13 @@ namespace Fentafen.Mivolor.Controls
                     }
                     // Saved here too, but restore uses it only when _isStyleChanged is true, and
                     // that is not set on this path.
-                    this._originalColor = defualtPen.Color;
-                    tempPen.Add((Pen)defualtPen.Clone());
-                    tempPen[0].Color = Color.Red;
-                    this._selectedFeatureToDrag.Pens = tempPen;
+                    if (defualtPen != null)
+                    {
+                        this._originalColor = defualtPen.Color;
+                        tempPen.Add((Pen)defualtPen.Clone());
+                        tempPen[0].Color = Color.Red;
+                        this._selectedFeatureToDrag.Pens = tempPen;
+                    }
                 }
             }
         }
@@ -687,7 +692,10 @@ namespace Fentafen.Mivolor.Controls
                 this._indexOfSelectedVertex = index;
                 this.HighlightFeatureBorder(feature);
                 // Moves the new vertex onto the exact cursor position, as a drag step would.
-                this.UpdateLineAndPolygonGeometry(mouselocation);
+                if (index >= 0)
+                {
+                    this.UpdateLineAndPolygonGeometry(mouselocation);
+                }
                 this._layer.Draw();
             }
         }
