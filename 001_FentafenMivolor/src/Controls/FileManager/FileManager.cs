@@ -206,7 +206,7 @@ namespace Fentafen.Mivolor.Controls.FileManager {
             if (temp.Length == 2) {
                 string[] temp2 = temp[0].Split('\\');
                 if (temp2.Length == 2) {
-                    return new NetworkCredential(temp2[0], temp2[1], temp[1]);
+                    return new NetworkCredential(temp2[1], temp[1], temp2[0]);
                 } else {
                     return new NetworkCredential(temp[0], temp[1]);
                 }
