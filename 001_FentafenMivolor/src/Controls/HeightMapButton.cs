@@ -196,10 +196,13 @@ namespace Fentafen.Mivolor.Controls
                 // no event, but the line stays and the operation still ends.
                 if (!Double.IsNaN(height))
                 {
-                    Feature textFeature = new Feature(new GeographicText(p, SystemOfUnits.GetLengthAsString(height)));
-                    _allHeightFeatures.Add(textFeature);
-                    _currentFeatures.Add(textFeature);
-                    _layer.AddFeature(textFeature);
+                    if (p != null)
+                    {
+                        Feature textFeature = new Feature(new GeographicText(p, SystemOfUnits.GetLengthAsString(height)));
+                        _allHeightFeatures.Add(textFeature);
+                        _currentFeatures.Add(textFeature);
+                        _layer.AddFeature(textFeature);
+                    }
 
                     _layer[_lastLineStringIndex].Attributes.SetAttributte("Type", ParameterType.STRINGTYPE, "HeightMeasurement");
 
@@ -374,7 +377,7 @@ namespace Fentafen.Mivolor.Controls
             System.Drawing.Point point = new System.Drawing.Point(x, y);
             global::Mivolor.Controls.Geometries.Point mapPoint = _map.MapMode.TransformFromScreenToPixelPoint(point);
             _angleVerticalDirection = _map.DiscreteImageInfo.CalculateHeightMeasuringAngle(mapPoint.ObliqueX, mapPoint.ObliqueY);
-            if (Double.IsNaN(_angleVerticalDirection)) _angleVerticalDirection = 0;
+            if (Double.IsNaN(_angleVerticalDirection)) _angleVerticalDirection = Math.PI / 2;
         }
 
         #endregion
