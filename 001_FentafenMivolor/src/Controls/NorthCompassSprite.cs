@@ -36,6 +36,7 @@ namespace Fentafen.Mivolor.Controls
         /// </summary>
         private void UpdateBitmap()
         {
+            Bitmap oldBitmap = bitmap;
             bitmap = new Bitmap((int) compassImage.Width, (int) compassImage.Height, PixelFormat.Format32bppArgb);
             Graphics graphics = Graphics.FromImage(bitmap);
             graphics.Clear(Color.Transparent);
@@ -44,6 +45,9 @@ namespace Fentafen.Mivolor.Controls
             graphics.RotateTransform(CalculateBearing());
             graphics.TranslateTransform(-(float) compassImage.Width/2f, -(float) compassImage.Height/2f);
             graphics.DrawImageUnscaled(compassImage, new System.Drawing.Point(0, 0));
+            graphics.Dispose();
+            if (oldBitmap != null)
+                oldBitmap.Dispose();
         }
 
         /// <summary>
@@ -157,6 +161,12 @@ namespace Fentafen.Mivolor.Controls
         {
             this.Map.OrientationChanged -=
         new OrientationChangedEventHandler(this.Map_OrientationChanged);
+            this.Map.InternalOrientationChanged -=
+        new OrientationChangedEventHandler(this.Map_OrientationChanged);
+            this.Map.ViewChanged -=
+        new ViewChangedEventHandler(this.Map_OrientationChanged);
+            this.Map.InternalViewChanged -=
+        new ViewChangedEventHandler(this.Map_OrientationChanged);
         }
     }
 }
