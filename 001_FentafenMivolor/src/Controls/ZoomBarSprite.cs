@@ -192,11 +192,12 @@ namespace Fentafen.Mivolor.Controls
 
             if (Map != null)
             {
-                // Both buttons set OrthoZoom whatever the current view, one level at a time, with
+                // Both buttons set the zoom of the current view, one level at a time, with
                 // no clamping here.
-                if (ExecuteMouseUp(_zoomInLocation, e.Location, Map.OrthoZoom + 1)) return true;
+                int viewZoom = (Map.View == MapView.Orthographic) ? Map.OrthoZoom : Map.ObliqueZoom;
+                if (ExecuteMouseUp(_zoomInLocation, e.Location, viewZoom + 1)) return true;
 
-                if (ExecuteMouseUp(_zoomOutLocation, e.Location, Map.OrthoZoom - 1)) return true;
+                if (ExecuteMouseUp(_zoomOutLocation, e.Location, viewZoom - 1)) return true;
 
                 if (_barLocation != Rectangle.Empty && _barLocation.Contains(e.Location))
                 {
@@ -338,7 +339,10 @@ namespace Fentafen.Mivolor.Controls
             Point sliderPosition = new Point(5, ((Map.MaximumZoom - zoom) * _backgroundImageBarPart.Height) - 1 + zoomIn_height);
 
             _zoomInLocation = new Rectangle(0, 0, zoomIn_width, zoomIn_height);
-            _barLocation = new Rectangle(11, zoomIn_height, bar_width, bar_height);
+            if (_lastZoomBarDisplayMode == ZoomBarDisplayMode.Normal)
+                _barLocation = new Rectangle(11, zoomIn_height, bar_width, bar_height);
+            else
+                _barLocation = Rectangle.Empty;
 
             // In Shrink mode the zoom-out button sits directly under zoom-in, and no bar or slider
             // is drawn.
@@ -382,13 +386,16 @@ namespace Fentafen.Mivolor.Controls
         }
 
         /// <summary>
-        /// Always changes OrthoZoom, whatever view is shown.
+        /// Changes the zoom of the view that is shown.
         /// </summary>
         private bool ExecuteMouseUp(Rectangle rect, Point point, int zoom)
         {
             if (rect != Rectangle.Empty && rect.Contains(point) && Map != null)
             {
-                Map.OrthoZoom = zoom;
+                if (Map.View == MapView.Orthographic)
+                    Map.OrthoZoom = zoom;
+                else
+                    Map.ObliqueZoom = zoom;
                 return true;
             }
             return false;
