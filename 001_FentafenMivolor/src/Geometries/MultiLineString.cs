@@ -367,7 +367,7 @@ namespace Fentafen.Mivolor.Geometries
             // Create a clone of this
             List<LineString> newGeometry = new List<LineString>();
 
-            foreach (IGeometry geometry in Collection)
+            foreach (IGeometry geometry in _lineStrings)
             {
                 // Entries that do not implement ICloneable are left out of the copy.
                 if (geometry is System.ICloneable)
