@@ -22,6 +22,7 @@ namespace Fentafen.Mivolor.Geometries {
 
         #region Constructors
         public Point(double x, double y, int id) {
+            InternalFID = id;
             _x = x;
             _y = y;
             UpdateBounds();
