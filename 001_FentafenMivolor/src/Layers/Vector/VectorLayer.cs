@@ -285,7 +285,7 @@ namespace Fentafen.Mivolor.Layers.Vector
 			lock (_featuresInsideMap)
 			{
 				_features = new List<Feature>();
-				_featuresInsideMap = new List<Feature>();
+				_featuresInsideMap.Clear();
 			}
 			// On an empty list this sets _layerBounds to null.
 			UpdateBounds();
@@ -464,6 +464,8 @@ namespace Fentafen.Mivolor.Layers.Vector
 					}
 				}
 				
+				g.Dispose();
+
 				Rectangle rectangle = new Rectangle(0, 0, bitmap.Width, bitmap.Height);
 				// The extent is found by mapping the bitmap corners back to pixel coordinates.
 				Fentafen.Mivolor.Geometries.Point p1 = Map.TransformFromScreenToPixelPoint(rectangle.Location);
