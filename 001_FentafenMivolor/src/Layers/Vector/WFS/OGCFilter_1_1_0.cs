@@ -28,7 +28,7 @@ namespace Fentafen.Mivolor.Layers.Vector.WFS
 
         public string Encode()
         {
-            return "<FeatureId fid=" + _Args[0] + "/>";
+            return "<FeatureId fid=\"" + _Args[0] + "\"/>";
         }
 
         #endregion
