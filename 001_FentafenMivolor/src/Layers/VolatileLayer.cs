@@ -216,13 +216,16 @@ namespace Fentafen.Mivolor.Layers
 
 			srcRect = new Rectangle(0, 0, bitmap.Width, bitmap.Height);
 
+			bool isNewer;
 			lock (this.BufferBitmap)
 			{
 				// Only a render at least as new as the last one painted may reach the buffer; a
 				// slow background render from an older request is dropped here, so a stale view
 				// never overwrites a newer one.
-				if (lastDrawCycle >= _currentDrawnCycle)
-				{
+				isNewer = (lastDrawCycle >= _currentDrawnCycle);
+			}
+			if (isNewer)
+			{
 					bool requiresUpdate = false;
 					Map.Invoke(new System.Windows.Forms.MethodInvoker(delegate
 					{
@@ -252,7 +255,6 @@ namespace Fentafen.Mivolor.Layers
 						}
 						this.OnBufferChanged(new LayerEventArgs(this));
 					}));
-				}
 			}
 		}
 
