@@ -82,7 +82,9 @@ namespace Fentafen.Mivolor.Layers.WFS.Capabilities
                             {
                                 layer.Title = reader.ReadString();
                             }
-                            else if (reader.Name.EndsWith("BoundingBox"))
+                            else if (reader.Name.EndsWith("BoundingBox")
+                                && !reader.Name.EndsWith("WGS84BoundingBox")
+                                && !reader.Name.EndsWith("LatLonBoundingBox"))
                             {
                                 layer.BoundingBox = Fentafen.Mivolor.Layers.WFS.BoundingBox.ReadFrom(reader);
                             }
@@ -98,7 +100,8 @@ namespace Fentafen.Mivolor.Layers.WFS.Capabilities
                             {
                                 layer.Style = Capabilities.Style.ReadFrom(reader);
                             }
-                            else if (reader.Name.EndsWith("WGS84BoundingBox"))
+                            else if (reader.Name.EndsWith("WGS84BoundingBox")
+                                || reader.Name.EndsWith("LatLonBoundingBox"))
                             {
                                 layer.LatLonBoundingBox = LatLonBoundingBox.ReadFrom(reader);
                             }
