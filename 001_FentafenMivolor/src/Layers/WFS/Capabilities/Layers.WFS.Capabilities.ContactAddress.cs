@@ -35,7 +35,7 @@ namespace Fentafen.Mivolor.Layers.WFS.Capabilities
 				if (!reader.IsEmptyElement)
 				{
 					reader.Read();
-					while (!(reader.NodeType == XmlNodeType.EndElement && reader.Name == XmlName))
+					while (!(reader.NodeType == XmlNodeType.EndElement && (reader.Name == XmlName || reader.Name.EndsWith(":" + XmlName))))
 					{
 						if (reader.NodeType == XmlNodeType.Element)
 						{
