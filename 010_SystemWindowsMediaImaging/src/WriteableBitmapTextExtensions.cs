@@ -45,7 +45,7 @@ namespace System.Windows.Media.Imaging
             bmp.Render(visual);
 
             // Blit it the specific location
-            wBmp.Blit(new Rect(at.X, at.Y, bmp.Width, bmp.Height), new WriteableBitmap(bmp), new Rect(0, 0, bmp.Width, bmp.Height));
+            wBmp.Blit(new Rect(at.X, at.Y, bmp.PixelWidth, bmp.PixelHeight), new WriteableBitmap(bmp), new Rect(0, 0, bmp.PixelWidth, bmp.PixelHeight));
         }
     }
 }
