@@ -102,9 +102,9 @@ namespace Mivolor.Controls.Controls.Layers.Vector
                 if (_vectorFileReader != null)
                 {
                     List<Parameter> parameters = _vectorFileReader.getAttributes(this._geometry.FID);
-                    // No null check here, unlike the Parameters getter, so this assumes the reader
-                    // returns a list for this FID.
-                    Parameter = parameters.Find(Parameter => Parameter.NAME == key);
+                    // As in the Parameters getter, the reader may return no list for this FID.
+                    if (parameters != null)
+                        Parameter = parameters.Find(Parameter => Parameter.NAME == key);
 
                     if (Parameter != null)
                         return Parameter.VALUE;
@@ -142,7 +142,8 @@ namespace Mivolor.Controls.Controls.Layers.Vector
                 if (_vectorFileReader != null)
                 {
                     List<Parameter> parameters = _vectorFileReader.getAttributes(this._geometry.FID);
-                    Parameter = parameters.Find(Parameter => Parameter.NAME == key);
+                    if (parameters != null)
+                        Parameter = parameters.Find(Parameter => Parameter.NAME == key);
 
                     if (Parameter != null)
                         _cachedValue = Parameter.VALUE;
