@@ -429,6 +429,7 @@ namespace Mivolor.Controls.Controls.Layers.Vector
 									// Only the ".shp" text is replaced, so a name without that
 									// extension gives a new file with the same name.
 									string newFilename = _filename.Replace(".shp", "_" + lt + ".shp");
+									if (File.Exists(newFilename)) drv.DeleteDataSource(newFilename);
 									OSGeo.OGR.DataSource newDs = drv.CreateDataSource(newFilename, null);
 									// The copied layer is named after its geometry kind plus
 									// "_annotation". Once the copy is made, the layer is removed
@@ -607,21 +608,22 @@ namespace Mivolor.Controls.Controls.Layers.Vector
                             }
                             else
                             {
+                                string fieldName = (Format == OUTPUT_FORMAT.SHP && param.NAME.Length > 10) ? param.NAME.Substring(0, 10) : param.NAME;
                                 if (param.TYPE == ParameterType.DOUBLETYPE)
                                 {
                                     // Values are parsed from text. Text that does not parse
                                     // throws, and the outer catch then stops the remaining
                                     // features of this layer.
-                                    feat.SetField(param.NAME, Double.Parse(param.VALUE));
+                                    feat.SetField(fieldName, Double.Parse(param.VALUE));
                                 }
                                 else if (param.TYPE == ParameterType.INTEGERTYPE)
                                 {
-                                    feat.SetField(param.NAME, Int32.Parse(param.VALUE));
+                                    feat.SetField(fieldName, Int32.Parse(param.VALUE));
                                 }
                                 else
                                 {
                                     // everything else is a string in shapefiles
-                                    feat.SetField(param.NAME, param.VALUE);
+                                    feat.SetField(fieldName, param.VALUE);
                                 }
                             }
                         }
@@ -645,6 +647,7 @@ namespace Mivolor.Controls.Controls.Layers.Vector
                         // WKT text.
                         GeometryFactory gm = new DotSpatial.Topology.GeometryFactory();
                         OSGeo.OGR.Geometry ogrGeo = getGeometry(geo, gm, prjConv);
+                        if (ogrGeo == null) continue;
                         feat.SetGeometry( ogrGeo );
                         layer.CreateFeature(feat);
                         xCont++;
@@ -818,7 +821,10 @@ namespace Mivolor.Controls.Controls.Layers.Vector
             }
 
             // The geometry is built from WKT in source coordinates. Reprojection is applied
-            // afterwards, and only when a converter is given.
+            // afterwards, and only when a converter is given. A geometry that no branch wrote
+            // gives no OGR geometry.
+            if (geoString == "")
+                return null;
             OSGeo.OGR.Geometry res = OSGeo.OGR.Geometry.CreateFromWkt(geoString);
             if (prjConv != null)
             {
