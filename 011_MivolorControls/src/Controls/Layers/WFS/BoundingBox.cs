@@ -1,5 +1,6 @@
 using System;
 using System.Xml;
+using System.Globalization;
 using Mivolor.Controls.Controls.Layers.WFS.Exceptions;
 using System.Xml.Serialization;
 
@@ -138,7 +139,7 @@ namespace Mivolor.Controls.Controls.Layers.WFS
             double oldHeight = Height;
             // Leaves the box untouched for degenerate input instead of producing NaN or infinite
             // sides.
-            if (IsNull || oldWidth == 0 || oldHeight == 0 || newAspectRatio <= 0) return;
+            if (IsNull || oldWidth == 0 || oldHeight == 0 || !(newAspectRatio > 0)) return;
             double w;
             double h;
             // The wider-than-target case keeps the width and grows the height. Example: 10 by 2
@@ -246,16 +247,16 @@ namespace Mivolor.Controls.Controls.Layers.WFS
                         if (value.Length > 0) {
                             switch (reader.Name) {
                                 case "minx":
-                                    boundingBox.MinX = Convert.ToDouble(value);
+                                    boundingBox.MinX = Convert.ToDouble(value, CultureInfo.InvariantCulture);
                                     break;
                                 case "miny":
-                                    boundingBox.MinY = Convert.ToDouble(value);
+                                    boundingBox.MinY = Convert.ToDouble(value, CultureInfo.InvariantCulture);
                                     break;
                                 case "maxx":
-                                    boundingBox.MaxX = Convert.ToDouble(value);
+                                    boundingBox.MaxX = Convert.ToDouble(value, CultureInfo.InvariantCulture);
                                     break;
                                 case "maxy":
-                                    boundingBox.MaxY = Convert.ToDouble(value);
+                                    boundingBox.MaxY = Convert.ToDouble(value, CultureInfo.InvariantCulture);
                                     break;
                                 case "SRS":
                                     boundingBox.SRS = value;
@@ -279,12 +280,12 @@ namespace Mivolor.Controls.Controls.Layers.WFS
                                 // Corners are space separated "x y" pairs; a single value throws
                                 // and is reported as a read failure.
                                 words = reader.ReadString().Split(separator);
-                                boundingBox.MinX = Convert.ToDouble(words[0]);
-                                boundingBox.MinY = Convert.ToDouble(words[1]);
+                                boundingBox.MinX = Convert.ToDouble(words[0], CultureInfo.InvariantCulture);
+                                boundingBox.MinY = Convert.ToDouble(words[1], CultureInfo.InvariantCulture);
                             } else if (reader.Name.ToLower().EndsWith("uppercorner")) {
                                 words2 = reader.ReadString().Split(separator);
-                                boundingBox.MaxX = Convert.ToDouble(words2[0]);
-                                boundingBox.MaxY = Convert.ToDouble(words2[1]);
+                                boundingBox.MaxX = Convert.ToDouble(words2[0], CultureInfo.InvariantCulture);
+                                boundingBox.MaxY = Convert.ToDouble(words2[1], CultureInfo.InvariantCulture);
                             } else if (reader.Name.ToLower().EndsWith("srs")) {
                                 boundingBox.SRS = reader.ReadString();
                             }
