@@ -72,8 +72,8 @@ namespace Mivolor.Controls.Controls.Layers.WFS.Capabilities
 						if (reader.NodeType == XmlNodeType.Element)
 						{
 							// EndsWith lets namespace prefixes through, so order matters:
-							// "BoundingBox" is tested before "WGS84BoundingBox", and any name
-							// ending in "Layer" is read as a child layer.
+							// the "BoundingBox" test leaves out the WGS84 and LatLon boxes, and any
+							// name ending in "Layer" is read as a child layer.
 							if (reader.Name.EndsWith("Abstract"))
 								layer.Abstract = reader.ReadString();
 							else if (reader.Name.EndsWith("Name"))
@@ -82,7 +82,7 @@ namespace Mivolor.Controls.Controls.Layers.WFS.Capabilities
 								layer.SRS.Add(reader.ReadString());
 							else if (reader.Name.EndsWith("Title"))
 								layer.Title = reader.ReadString();
-							else if (reader.Name.EndsWith("BoundingBox"))
+							else if (reader.Name.EndsWith("BoundingBox") && !reader.Name.EndsWith("WGS84BoundingBox") && !reader.Name.EndsWith("LatLonBoundingBox"))
 								layer.BoundingBox = BoundingBox.ReadFrom(reader);
 							else if (reader.Name.EndsWith("KeywordList"))
 								layer.KeywordList = KeywordList.ReadFrom(reader);
@@ -90,7 +90,7 @@ namespace Mivolor.Controls.Controls.Layers.WFS.Capabilities
 								layer.Layers.Add(ReadFrom(reader));
 							else if (reader.Name.EndsWith("Style"))
 								layer.Style = Style.ReadFrom(reader);
-							else if (reader.Name.EndsWith("WGS84BoundingBox"))
+							else if (reader.Name.EndsWith("WGS84BoundingBox") || reader.Name.EndsWith("LatLonBoundingBox"))
                                 layer.LatLonBoundingBox = LatLonBoundingBox.ReadFrom(reader);
 						}
 
