@@ -60,7 +60,7 @@ namespace Mivolor.Controls.Controls.Layers.WFS.Capabilities
                             {
                                 service.Abstract = reader.ReadString();
                             }
-                            else if (reader.Name.EndsWith("AccessContraints"))
+                            else if (reader.Name.EndsWith("AccessConstraints"))
                             {
                                 service.AccessContraints = reader.ReadString();
                             }
