@@ -29,7 +29,10 @@ namespace Mivolor.Controls.Controls.Utils
 				BitmapEncoder enc = new BmpBitmapEncoder();
 				enc.Frames.Add(BitmapFrame.Create(bitmapsource));
 				enc.Save(outStream);
-				bitmap = new Bitmap(outStream);
+				using (Bitmap streamBitmap = new Bitmap(outStream))
+				{
+					bitmap = new Bitmap(streamBitmap);
+				}
 			}
 			return bitmap;
 		}
