@@ -321,7 +321,7 @@ namespace Mivolor.Controls
 
             if (double.IsNaN(_angleVerticalDirection))
             {
-                _angleVerticalDirection = 0;
+                _angleVerticalDirection = Math.PI / 2;
             }
         }
 
