@@ -228,8 +228,12 @@ namespace Mivolor.Controls
             // Only X changes, so the point slides along the line through _lastPoint at
             // _angleVerticalDirection. Example: anchor (100, 200), angle π/4, pointer y 150 gives
             // x = 100 + (-50 / 1) = 50. With an angle of 0, Math.Tan is 0, the division gives
-            // infinity or NaN, and Convert.ToInt32 throws OverflowException.
-            currentliPoint.X = _lastPoint.X + Convert.ToInt32((y - _lastPoint.Y) / Math.Tan(_angleVerticalDirection));
+            // infinity or NaN, and X is left at the pointer position.
+            double offsetX = (y - _lastPoint.Y) / Math.Tan(_angleVerticalDirection);
+            if (!double.IsNaN(offsetX) && !double.IsInfinity(offsetX))
+            {
+                currentliPoint.X = _lastPoint.X + Convert.ToInt32(offsetX);
+            }
             return currentliPoint;
         }
 
