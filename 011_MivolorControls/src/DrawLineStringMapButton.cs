@@ -243,6 +243,7 @@ namespace Mivolor.Controls
                     else
                     {
                         _currentFeature = null;
+                        _currentFeatures.Clear();
                     }
                 }
                 else
@@ -315,8 +316,8 @@ namespace Mivolor.Controls
                 // first, so the committed points already include this position.
                 lineString.Vertices.RemoveAt(lineString.Vertices.Count - 1);
 
-                // With one or fewer real vertices left, the line is not completed and the current
-                // feature stays active.
+                // With one or fewer real vertices left, the line is not completed, the current
+                // feature stays active and the rubber-band vertex is put back.
                 if (lineString.Vertices.Count > 1)
                 {
                     if (DrawLineStringEvent != null)
@@ -326,6 +327,10 @@ namespace Mivolor.Controls
                     // and in the full list, so a later InvalidateCurrentOperation will not delete
                     // it.
                     _currentFeatures.Clear();
+                }
+                else
+                {
+                    lineString.Vertices.Add(mapPoint);
                 }
 
                 _layer.Invalidate();
