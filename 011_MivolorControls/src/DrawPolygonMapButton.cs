@@ -268,6 +268,7 @@ namespace Mivolor.Controls
                     else
                     {
                         _currentFeature = null;
+                        _currentFeatures.Clear();
                     }
                 }
                 else
@@ -364,7 +365,7 @@ namespace Mivolor.Controls
                 polygon.ExteriorRing.Vertices.RemoveAt(polygon.ExteriorRing.Vertices.Count - 1);
 
                 // With two or fewer vertices the feature stays current and the temporary vertex is
-                // gone, so the next click or move replaces a real vertex.
+                // put back, so the next click or move replaces it and not a real vertex.
                 if (polygon.ExteriorRing.Vertices.Count > 2)
                 {
                     if (DrawPolygonEvent != null)
@@ -374,6 +375,10 @@ namespace Mivolor.Controls
 
                     _currentFeature = null;
                     _currentFeatures.Clear();
+                }
+                else
+                {
+                    polygon.ExteriorRing.Vertices.Add(p);
                 }
 
                 _layer.Invalidate();
