@@ -168,6 +168,7 @@ namespace Mivolor.Controls
 
                 // The gradient runs from the bottom-left to the top-right corner of the GDI brush
                 // rectangle, in absolute coordinates.
+                wBrush.MappingMode = System.Windows.Media.BrushMappingMode.Absolute;
                 wBrush.StartPoint = new System.Windows.Point(gBrush.Rectangle.Left, gBrush.Rectangle.Bottom);
                 wBrush.EndPoint = new System.Windows.Point(gBrush.Rectangle.Right, gBrush.Rectangle.Top);
 
@@ -210,7 +211,10 @@ namespace Mivolor.Controls
                 System.Drawing.Drawing2D.PathGradientBrush gBrush = (brush as System.Drawing.Drawing2D.PathGradientBrush);
 
                 // The origin and the centre both use the GDI centre point as an absolute position;
-                // the radii keep their WPF defaults.
+                // the radii span half of the GDI brush rectangle.
+                wBrush.MappingMode = System.Windows.Media.BrushMappingMode.Absolute;
+                wBrush.RadiusX = gBrush.Rectangle.Width / 2d;
+                wBrush.RadiusY = gBrush.Rectangle.Height / 2d;
                 wBrush.GradientOrigin = new System.Windows.Point(gBrush.CenterPoint.X, gBrush.CenterPoint.Y);
 
                 wBrush.Center = new System.Windows.Point(gBrush.CenterPoint.X, gBrush.CenterPoint.Y);
@@ -221,7 +225,7 @@ namespace Mivolor.Controls
                     {
                         System.Windows.Media.Color color = ConvertColor(gBrush.InterpolationColors.Colors[i]);
 
-                        double offset = gBrush.InterpolationColors.Positions[i];
+                        double offset = 1d - gBrush.InterpolationColors.Positions[i];
                         System.Windows.Media.GradientStop gStop = new System.Windows.Media.GradientStop(color, offset);
 
                         wBrush.GradientStops.Add(gStop);
@@ -306,14 +310,15 @@ namespace Mivolor.Controls
         internal static Bitmap BitmapFromSource(BitmapSource bitmapsource)
         {
             Bitmap bitmap;
-            // The Bitmap is created while the stream is still open; the stream is disposed when
-            // the using block ends.
+            // An independent copy of the Bitmap is made while the stream is still open; the stream
+            // is disposed when the using block ends.
             using (MemoryStream outStream = new MemoryStream())
             {
                 BitmapEncoder enc = new BmpBitmapEncoder();
                 enc.Frames.Add(BitmapFrame.Create(bitmapsource));
                 enc.Save(outStream);
-                bitmap = new System.Drawing.Bitmap(outStream);
+                using (System.Drawing.Bitmap streamBitmap = new System.Drawing.Bitmap(outStream))
+                    bitmap = new System.Drawing.Bitmap(streamBitmap);
             }
             return bitmap;
         }
