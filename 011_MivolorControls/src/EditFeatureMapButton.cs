@@ -368,11 +368,14 @@ namespace Mivolor.Controls
                             originalPen = _layer.PolygonPens[0];
                         }
                     }
-                    _originalColor = originalPen.Color;
-                    // The layer pen is cloned so that the red colour stays on this feature alone.
-                    newPens.Add((Pen)originalPen.Clone());
-                    newPens[0].Color = Color.Red;
-                    _selectedFeatureToDrag.Pens = newPens;
+                    if (originalPen != null)
+                    {
+                        _originalColor = originalPen.Color;
+                        // The layer pen is cloned so that the red colour stays on this feature alone.
+                        newPens.Add((Pen)originalPen.Clone());
+                        newPens[0].Color = Color.Red;
+                        _selectedFeatureToDrag.Pens = newPens;
+                    }
                 }
             }
         }
