@@ -438,10 +438,13 @@ namespace Mivolor.Controls
                             originalPen = _layer.PolygonPens[0];
                         }
                     }
-                    _originalColor = originalPen.Color;
-                    pens.Add( (System.Drawing.Pen)originalPen.Clone() );
-                    pens[0].Color = System.Drawing.Color.Red;
-                    _selectedFeatureToDrag.Pens = pens;
+                    if (originalPen != null)
+                    {
+                        _originalColor = originalPen.Color;
+                        pens.Add( (System.Drawing.Pen)originalPen.Clone() );
+                        pens[0].Color = System.Drawing.Color.Red;
+                        _selectedFeatureToDrag.Pens = pens;
+                    }
                    
                 }
             }
@@ -504,6 +507,8 @@ namespace Mivolor.Controls
                 Mivolor.Controls.Geometries.Polygon polygon = GetPolygon(feature);
                 vertices = polygon.ExteriorRing.Vertices;
             }
+
+            if (vertices == null) return index;
 
             // The first vertex in list order whose hit test matches wins, so with overlapping
             // vertices the lower index is chosen.
@@ -633,7 +638,10 @@ namespace Mivolor.Controls
                 HighlightFeatureBorder(feature);
                 // Moves the vertex at the held index to the insertion point again, which also
                 // recomputes the centroid.
-                UpdateLineAndPolygonGeometry(mapPoint);
+                if (patternEndIndex >= 0)
+                {
+                    UpdateLineAndPolygonGeometry(mapPoint);
+                }
                 _layer.Invalidate();
                 _layer.EmitRequestRepaint();
             }
