@@ -210,7 +210,7 @@ namespace Mivolor.Controls
                 if (_selectedFeatureToDrag.Geometry is Mivolor.Controls.Geometries.Polygon)
                 {
                     // Markers are placed on the first four exterior ring vertices; a ring with
-                    // fewer than four vertices makes these indexes throw.
+                    // fewer than three vertices makes these indexes throw.
                     List<Mivolor.Controls.Geometries.Point> vertices = ((Mivolor.Controls.Geometries.Polygon)_selectedFeatureToDrag.Geometry).ExteriorRing.Vertices;
 
                     List<Pen> pens = new List<Pen>();
@@ -241,11 +241,14 @@ namespace Mivolor.Controls
                     feature3.Attributes.SetAttributte("NonEditable", 1, "1");
                     _layer.AddFeature(feature3);
 
-                    Feature feature4 = new Feature(vertices[3],
-                            pens, brushes, symbols, new TextStyle());
-                    // Cannot edit the added features
-                    feature4.Attributes.SetAttributte("NonEditable", 1, "1");
-                    _layer.AddFeature(feature4);
+                    if (vertices.Count > 3)
+                    {
+                        Feature feature4 = new Feature(vertices[3],
+                                pens, brushes, symbols, new TextStyle());
+                        // Cannot edit the added features
+                        feature4.Attributes.SetAttributte("NonEditable", 1, "1");
+                        _layer.AddFeature(feature4);
+                    }
                 }
             }
 
@@ -488,11 +491,14 @@ namespace Mivolor.Controls
                             basePen = _layer.PolygonPens[0];
                         }
                     }
-                    // If the layer has no matching pen, basePen stays null and this line throws.
-                    _originalColor = basePen.Color;
-                    pens.Add((Pen)basePen.Clone());
-                    pens[0].Color = Color.Red;
-                    _selectedFeatureToDrag.Pens = pens;
+                    // If the layer has no matching pen, the feature is not highlighted.
+                    if (basePen != null)
+                    {
+                        _originalColor = basePen.Color;
+                        pens.Add((Pen)basePen.Clone());
+                        pens[0].Color = Color.Red;
+                        _selectedFeatureToDrag.Pens = pens;
+                    }
                 }
             }
         }
@@ -661,7 +667,10 @@ namespace Mivolor.Controls
                 _selectedFeatureToDrag = feature;
                 _indexOfSelectedVertex = index;
                 HighlightFeatureBorder(feature);
-                UpdateLineAndPolygonGeometry(location);
+                if (index >= 0)
+                {
+                    UpdateLineAndPolygonGeometry(location);
+                }
                 feature.Geometry.UpdateCentroid(true, true);
 
                 _layer.Invalidate();
