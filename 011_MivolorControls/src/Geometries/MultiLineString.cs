@@ -46,8 +46,7 @@ namespace Mivolor.Controls.Geometries {
 				return _lineStrings; 
 			}
 			// Only the typed list changes here and the base Collection keeps the old lines.
-			// Enumeration, indexing, Length and projection follow the typed list, but Clone reads
-			// Collection.
+			// Enumeration, indexing, Length, projection and Clone follow the typed list.
 			set {
 				_lineStrings = value;
 				UpdateBounds();
@@ -173,13 +172,13 @@ namespace Mivolor.Controls.Geometries {
 
 		#region ICloneable Members
 		/// <summary>
-		/// Lines are cloned from the base Collection, so the clone reflects that list even if
-		/// LineStrings was replaced.
+		/// Lines are cloned from the typed list, so the clone reflects LineStrings even if
+		/// the base Collection is stale.
 		/// </summary>
 		public override object Clone() {
 			List<LineString> g = new List<LineString>();
 			object o;
-			foreach (IGeometry geom in this.Collection) {
+			foreach (IGeometry geom in _lineStrings) {
 				if (geom is ICloneable) {
 					o = ((ICloneable)geom).Clone();
 					g.Add((LineString)o);
