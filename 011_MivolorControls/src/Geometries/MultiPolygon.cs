@@ -43,6 +43,8 @@ namespace Mivolor.Controls.Geometries
       set
       {
         _polygons = value;
+        if (value != null)
+          Collection = new List<IGeometry>(value);
         UpdateBounds();
       }
     }
