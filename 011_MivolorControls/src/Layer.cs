@@ -297,6 +297,7 @@ namespace Mivolor.Controls
                             RepaintSynchro(graph, -1, mapMode);
                         }
                         graphics.DrawImage(temp, new Rectangle(0, 0, temp.Width, temp.Height), 0, 0, temp.Width, temp.Height, GraphicsUnit.Pixel, imageAttributes);
+                        temp.Dispose();
                     }
                 }
             }
@@ -380,6 +381,7 @@ namespace Mivolor.Controls
                         _currentDrawnCycle = drawCycle;
                         lock (_bufferSemaphore)
                         {
+                            _bufferBitmap.Dispose();
                             _bufferBitmap = bmp;
                         }
                         flag = true;
@@ -389,6 +391,8 @@ namespace Mivolor.Controls
                 // _drawCycleLock.
                 if (flag)
                     EmitBufferChanged();
+                else
+                    bmp.Dispose();
             }
             catch (Exception ex)
             {
@@ -412,6 +416,7 @@ namespace Mivolor.Controls
                     graph.Clear(Color.Transparent);
                     graph.DrawImageUnscaled(oldBitmap, (int)offset.X, (int)offset.Y);
                 }
+                oldBitmap.Dispose();
             }
         }
         #endregion
