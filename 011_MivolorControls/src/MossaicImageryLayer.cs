@@ -101,8 +101,8 @@ namespace Mivolor.Controls
             _baselayer = baselayer;
             _projectionName = projectionName;
             _dateFilter = dateFilter;
-            // The loader's event holds a reference to this layer. Any data-source change clears
-            // all cached tiles.
+            // The loader's event holds a reference to this layer until the map removes it. Any
+            // data-source change clears all cached tiles.
             _dataLoader.DataSourceUpdated += new DataSourceUpdatedHandler(DataLoader_DataSourceUpdated);
         }
 
@@ -114,6 +114,20 @@ namespace Mivolor.Controls
         private void DataLoader_DataSourceUpdated(object sender, DataSourceEventArgs e)
         {
             Invalidate();
+        }
+
+        public override void Initialize()
+        {
+            _dataLoader.DataSourceUpdated -= new DataSourceUpdatedHandler(DataLoader_DataSourceUpdated);
+            _dataLoader.DataSourceUpdated += new DataSourceUpdatedHandler(DataLoader_DataSourceUpdated);
+        }
+
+        /// <summary>
+        /// Called by Map.RemoveLayer. The loader outlives the layer and must not keep it alive.
+        /// </summary>
+        public override void Uninitialize()
+        {
+            _dataLoader.DataSourceUpdated -= new DataSourceUpdatedHandler(DataLoader_DataSourceUpdated);
         }
 
         #endregion
