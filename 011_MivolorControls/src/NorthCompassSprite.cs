@@ -62,6 +62,7 @@ namespace Mivolor.Controls
             graphics.TranslateTransform(-compassImage.Width / 2.0f, -compassImage.Height / 2.0f);
 
             graphics.DrawImageUnscaled(compassImage, new System.Drawing.Point(0, 0));            
+            graphics.Dispose();
         }
 
         private float CalculateBearing(MapMode mapMode)
