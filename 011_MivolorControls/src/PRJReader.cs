@@ -231,7 +231,7 @@ namespace Mivolor.Controls
         if (readValue.ToUpper().Equals("PROJCS") || readValue.ToUpper().Equals("GEOGCS") || readValue.ToUpper().Equals("GEOCCS"))
         {
           // leemos todos los parametros
-          if (_ReadArray(readValue, content, ref ptr) != 0 || ptr < content.Length)
+          if (_ReadArray(readValue, content, ref ptr) != 0 || _ReadToken(content, ref ptr, out readValue) != TokenType.TOK_END)
           {
             _params.Clear();
           }

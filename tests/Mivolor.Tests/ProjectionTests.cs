@@ -132,6 +132,9 @@ namespace Mivolor.Tests
             Assert.Equal("WGS_1984_UTM_Zone_30N", reader.GetParam("PROJCS[0]"));
             Assert.Equal("Transverse_Mercator", reader.GetParam("PROJCS[2].PROJECTION[0]"));
             Assert.True(reader.IsWGS84Datum());
+            // Blanks after the last bracket end the file as well.
+            File.AppendAllText(utmPrj, " \t");
+            Assert.Equal("WGS_1984_UTM_Zone_30N", new PRJReader(utmPrj).GetParam("PROJCS[0]"));
 
             // A system that is neither web Mercator nor the British grid is marked -1.
             var utm = new ProjectionOsr(ProjectionOsr.DefType.PRJFILE, File.ReadAllText(utmPrj));
