@@ -29,6 +29,7 @@ namespace Mivolor.Controls
         private int nPixelSpace;
         private int[] bandMap = new int[] { 1, 1, 1, 1 };
         private ColorPalette pal;
+        private bool datasetReprojected = false;
 
         private Bitmap emptyBitmap = new Bitmap(256,256, PixelFormat.Format32bppArgb);
 
@@ -228,6 +229,7 @@ namespace Mivolor.Controls
                     Gdal.AllRegister();
                     Ogr.RegisterAll();
                     dataset = Gdal.OpenShared(path, Access.GA_ReadOnly);
+                    datasetReprojected = false;
                     Driver = dataset.GetDriver();
                 }
                 catch (TypeInitializationException ex)
@@ -354,8 +356,8 @@ namespace Mivolor.Controls
             }
 
             // A palette or gray image with one channel is read as 8bpp indexed. If channelCount is
-            // not 1, eFormat, nDataType and nPixelSpace keep their earlier values.
-            if (hasPal)
+            // not 1, the format is chosen by the branches below.
+            if (hasPal && channelCount == 1)
             {
                 if (channelCount == 1)
                 {
@@ -421,7 +423,7 @@ namespace Mivolor.Controls
             Bitmap m_bitmap = new Bitmap(256, 256, eFormat);
 
             // Copy the palette
-            if (hasPal)
+            if (hasPal && eFormat == PixelFormat.Format8bppIndexed)
             {
                 // GDAL color entries are c1..c4 = R, G, B, A, and FromArgb takes alpha first. A
                 // color table with more than 256 entries would overrun the palette.
@@ -600,11 +602,12 @@ namespace Mivolor.Controls
         {
             Bitmap m_bitmap = null;
             // For a non-Mercator source, the dataset is replaced in place with a reprojected copy,
-            // and the georeferencing is reloaded before tiling. Each call reprojects again, since
-            // nothing records that the dataset was already converted.
-            if (!_srcProjection.Equals(ProjectionOsr.SphericalMercator))
+            // and the georeferencing is reloaded before tiling. Once converted, the dataset is not
+            // reprojected again.
+            if (!_srcProjection.Equals(ProjectionOsr.SphericalMercator) && !datasetReprojected)
             {
                 reprojectImage(ref dataset, _srcProjection, ProjectionOsr.SphericalMercator);
+                datasetReprojected = true;
                 getImageProperties(dataset);
                 m_bitmap = getTileDirect(quadkey, 0);
             }
@@ -642,6 +645,7 @@ namespace Mivolor.Controls
                     /// Перепроецируем данные и создаём виртуальный растр
 
                     reprojectImage(ref dataset, Projection, ProjectionOsr.SphericalMercator);
+                    datasetReprojected = true;
                     /// Заново считываем информацию (из виртуального растра)
                     getImageProperties(dataset);
                     getBitmapBands();
@@ -848,9 +852,9 @@ namespace Mivolor.Controls
             DataType nDataType;
             int nPixelSpace;
             
-            // This version treats any palette or gray image as 8bpp indexed whatever the band
-            // count. getBitmapBands does so only when there is one channel.
-            if (hasPal)
+            // As in getBitmapBands, a palette or gray image is 8bpp indexed only when it has one
+            // band; with an alpha band it is read as ARGB below.
+            if (hasPal && nBandCount == 1)
             {
                 eFormat = PixelFormat.Format8bppIndexed;
                 nDataType = DataType.GDT_Byte;
@@ -908,7 +912,7 @@ namespace Mivolor.Controls
             
             Bitmap m_bitmap = new Bitmap(imageWidth, imageHeight, eFormat);
             // Copy the palette
-            if (hasPal)
+            if (hasPal && eFormat == PixelFormat.Format8bppIndexed)
             {
                 if (colorTable != null)
                 {
@@ -1101,7 +1105,7 @@ namespace Mivolor.Controls
                 string tiff_temp_name = string.Empty;
                 try
                 {
-                    if (dataset == null)
+                    if (_ds == null)
                         throw new Exception("Dataset not initializated!!");
                     SpatialReference src = new SpatialReference("");
                     src.ImportFromProj4(_srcProjection.Proj4);
@@ -1202,7 +1206,6 @@ namespace Mivolor.Controls
                         // SRS. Overviews at 1/2, 1/4 and 1/8 are built on it before the copy.
                         ds1 = Gdal.AutoCreateWarpedVRT(ds, srcWKTwithEpsgCode, tgtWKTwithEpsgCode, ResampleAlg.GRA_NearestNeighbour, 1d);
                         ds1.BuildOverviews("NEAREST", new int[] { 2, 4, 8 }, new Gdal.GDALProgressFuncDelegate(SampleDelegateMethod), "2 generating overviews");
-                        ds.Dispose();
                         Dataset result_ds = null;
                         if (!bigRaster)
                         {
@@ -1222,11 +1225,12 @@ namespace Mivolor.Controls
                             options = new string[] { "COMPRESS=LZW" };
                             result_ds = gdriver.CreateCopy(temp_folder + "\\" + tiff_temp_name + ".btif", ds1, 0, options, new Gdal.GDALProgressFuncDelegate(SampleDelegateMethod), "3 re-projecting raster data");
                         }
+                        ds1.Dispose();
+                        ds.Dispose();
                         // Removes every file named like the intermediate copy, whatever its
                         // extension, including any GeoTIFF fallback. ds was already disposed, so
                         // such a file is no longer held.
                         removeTempFile(temp_folder + "\\" + tiff_temp_name + "_1.btif");
-                        ds1.Dispose();
                         warpedVrt.Dispose();
                         _ds = result_ds;
                     }
@@ -1418,8 +1422,8 @@ namespace Mivolor.Controls
                 d = ctc.convert(d);
 
                 // Accepts a point when its projected X is within ±2E7 map units, close to the
-                // Mercator half-width. The second operand repeats d[0], so Y is never tested.
-                return !((Math.Abs(d[0]) > 2E7) || (Math.Abs(d[0]) > 2E7));
+                // Mercator half-width. The second operand applies the same limit to Y.
+                return !((Math.Abs(d[0]) > 2E7) || (Math.Abs(d[1]) > 2E7));
             }
             catch (System.Exception)
             {

@@ -143,10 +143,10 @@ namespace Mivolor.Tests
         [Fact]
         public void ReaderDrawsOneBandGrayAndPaletteTiles()
         {
-            // The quarter image's red band scaled to grays (200 in the red quarter), as it is and
-            // under a colour table that gives index i the colour (i, 0, 255 - i). In the level 13
-            // tile that holds the image, a pixel of the red quarter has its gray or colour, and
-            // one west of the image stays transparent.
+            // The quarter image's red band scaled to grays (200 in the red quarter), as it is, with
+            // the red band as alpha, and under a colour table that gives index i the colour
+            // (i, 0, 255 - i). In the level 13 tile that holds the image, a pixel of the red
+            // quarter has its gray or colour, and one west of the image stays transparent.
             string dir = TestData.NewFolder();
             const string ullr = "1000 2640 2280 2000";
             string gray = GeoTiff(dir, "EPSG:3857", ullr, "-b 1 -scale 0 255 50 200");
@@ -155,7 +155,8 @@ namespace Mivolor.Tests
                 + string.Concat(Enumerable.Range(0, 256).Select(i => "<Entry c1=\"" + i + "\" c2=\"0\" c3=\"" + (255 - i) + "\" c4=\"255\"/>"))
                 + "</ColorTable><SimpleSource><SourceFilename>" + gray + "</SourceFilename><SourceBand>1</SourceBand></SimpleSource></VRTRasterBand></VRTDataset>");
             TestData.Gdal("gdal_translate", "-q -of GTiff -a_srs EPSG:3857 -a_ullr " + ullr + " " + vrt + " " + palette);
-            foreach (var file in new[] { Tuple.Create(gray, Color.FromArgb(200, 200, 200)), Tuple.Create(palette, Color.FromArgb(200, 0, 55)) })
+            string grayAlpha = GeoTiff(TestData.NewFolder(), "EPSG:3857", ullr, "-b 1 -b 1 -scale_1 0 255 50 200 -colorinterp gray,alpha");
+            foreach (var file in new[] { Tuple.Create(gray, Color.FromArgb(200, 200, 200)), Tuple.Create(grayAlpha, Color.FromArgb(200, 200, 200)), Tuple.Create(palette, Color.FromArgb(200, 0, 55)) })
             {
                 var reader = new RasterImageReader();
                 reader.prepareImage(file.Item1);
