@@ -333,13 +333,12 @@ namespace Mivolor.Controls
                 int stride = bitmapData.Stride;
                 IntPtr buf = bitmapData.Scan0;
 
-                // Band order 1,2,3 is written at offsets 0,1,2. GDI+ stores 24bpp as B,G,R, so red
-                // and blue end up swapped unless the dataset bands are already in that order.
+                // Band order 3,2,1 is written at offsets 0,1,2, because GDI+ stores 24bpp as B,G,R.
                 ds.ReadRaster(0, 0, ds.RasterXSize, ds.RasterYSize,
                     buf, ds.RasterXSize, ds.RasterYSize,
                     DataType.GDT_Byte, // new bands data type
                     3, // number of bands
-                    new int[3] { 1, 2, 3 }, //bandlist
+                    new int[3] { 3, 2, 1 }, //bandlist
                     3, //nPixelSpace
                     stride, //nLineSpace
                     1); //nBandSpace
@@ -511,11 +510,11 @@ namespace Mivolor.Controls
         {
             int total = 100;
 
-            int width = (int)img.Width;
-            int height = (int)img.Height;
-            // The byte count assumes 4 bytes per pixel. img.Width is in device-independent units,
-            // so it matches pixel count only at 96 DPI.
-            byte[] pixels = new byte[width * (int)img.Height * 4];
+            int width = img.PixelWidth;
+            int height = img.PixelHeight;
+            // The byte count assumes 4 bytes per pixel. Pixel sizes are used so the buffer matches
+            // the image at any DPI.
+            byte[] pixels = new byte[width * height * 4];
 
             // The stride passed here must equal width*4 for the indexing in the resampling loop to
             // hold.
@@ -537,8 +536,8 @@ namespace Mivolor.Controls
                 if (_srcProjection.Equals(_tgtProjection))
                 {
                     //Exporta raster con su wld original
-                    x_res_origen = (bounds.Right - bounds.Left) / img.Width;
-                    y_res_origen = (bounds.Top - bounds.Bottom) / img.Height;
+                    x_res_origen = (bounds.Right - bounds.Left) / width;
+                    y_res_origen = (bounds.Top - bounds.Bottom) / height;
                     min_x_origen = bounds.Left;
                     max_y_origen = bounds.Top;
 
@@ -668,15 +667,15 @@ namespace Mivolor.Controls
                             int[] rgb = lt_band;
                             if (is_in)
                             {
-                                // The arrays are ordered lt, rt, rb, lb. colorBilineal weights
-                                // index 2 as (1-x)*y and index 3 as x*y, so rb receives the
-                                // lower-left weight and lb the lower-right weight.
+                                // The arrays are ordered lt, rt, lb, rb. colorBilineal weights
+                                // index 2 as (1-x)*y and index 3 as x*y, so lb receives the
+                                // lower-left weight and rb the lower-right weight.
                                 int[] band1 = new int[4] {lt_band[0], rt_band[0], 
-                                            rb_band[0], lb_band[0]};
+                                            lb_band[0], rb_band[0]};
                                 int[] band2 = new int[4] {lt_band[1], rt_band[1], 
-                                            rb_band[1], lb_band[1]};
+                                            lb_band[1], rb_band[1]};
                                 int[] band3 = new int[4] {lt_band[2], rt_band[2], 
-                                            rb_band[2], lb_band[2]};
+                                            lb_band[2], rb_band[2]};
 
                                 int b1 = (int)colorBilineal(band1, point_dec_x, point_dec_y);
                                 int b2 = (int)colorBilineal(band2, point_dec_x, point_dec_y);
@@ -903,11 +902,11 @@ namespace Mivolor.Controls
                             if (is_in)
                             {
                                 int[] band1 = new int[4] {lt_band[0], rt_band[0], 
-                                rb_band[0], lb_band[0]};
+                                lb_band[0], rb_band[0]};
                                 int[] band2 = new int[4] {lt_band[1], rt_band[1], 
-                                rb_band[1], lb_band[1]};
+                                lb_band[1], rb_band[1]};
                                 int[] band3 = new int[4] {lt_band[2], rt_band[2], 
-                                rb_band[2], lb_band[2]};
+                                lb_band[2], rb_band[2]};
 
                                 double b1 = colorBilineal(band1, point_dec_x, point_dec_y);
                                 double b2 = colorBilineal(band2, point_dec_x, point_dec_y);
