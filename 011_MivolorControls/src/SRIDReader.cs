@@ -182,8 +182,8 @@ namespace Mivolor.Controls
         }
 
         /// <summary>
-        /// Dictionary.Add throws on a repeated EPSG code, for example one present both in a CSV
-        /// file and in the presets; the whole call then logs the error and returns null.
+        /// Dictionary.Add throws on an EPSG code repeated in the CSV files; the whole call then
+        /// logs the error and returns null. Presets replace CSV entries with the same EPSG code.
         /// </summary>
         public static Dictionary<int, string> GetSRIDList()
         {
@@ -201,7 +201,7 @@ namespace Mivolor.Controls
                 Mivolor.Controls.Projections.StaticProjectionsOsr spo = new Projections.StaticProjectionsOsr();
                 foreach (ProjectionOsr p in spo.getStaticProjectionList())
                 {
-                    res.Add(p.EPSG, p.HumanName);
+                    res[p.EPSG] = p.HumanName;
                 }
                 return res;
             }
