@@ -303,8 +303,11 @@ namespace Mivolor.Controls
                         id = feat.GetFID();
                         Envelope envelope = new Envelope();
                         OSGeo.OGR.Geometry geom = feat.GetGeometryRef();
-                        geom.GetEnvelope(envelope);
-                        AddToRTree(id, new Bounds(envelope.MinX, envelope.MinY, envelope.MaxX, envelope.MaxY));
+                        if (geom != null)
+                        {
+                            geom.GetEnvelope(envelope);
+                            AddToRTree(id, new Bounds(envelope.MinX, envelope.MinY, envelope.MaxX, envelope.MaxY));
+                        }
                         feat.Dispose();
                     }
                 }
@@ -547,16 +550,17 @@ namespace Mivolor.Controls
                     }
 
                     // Columns are added for every layer's fields in turn, and the field list is
-                    // taken from each layer's first feature. Rows are indexed by field position +
-                    // 1, so this layout assumes fields line up with the first layer's.
+                    // taken from each layer's definition. A name repeated in a later layer shares
+                    // the first layer's column, and each value goes to the column of its name.
                     for (int u = 0; u < dataSource.GetLayerCount(); u++)
                     {
                         dataSource.GetLayerByIndex(u).ResetReading();
                         OSGeo.OGR.Feature feat = dataSource.GetLayerByIndex(u).GetNextFeature();
                         FeatureDefn defn = dataSource.GetLayerByIndex(u).GetLayerDefn();
-                        for (int field = 0; field < feat.GetFieldCount();field++)
+                        for (int field = 0; field < defn.GetFieldCount();field++)
                         {
                             FieldDefn fd = defn.GetFieldDefn(field);
+                            if (result.Columns.Contains(fd.GetNameRef())) continue;
                             var column = new DataColumn();
                             var ct = fd.GetFieldType();
                             if (ct == FieldType.OFTString)
@@ -666,7 +670,7 @@ namespace Mivolor.Controls
                                             string dvalue = feat.GetFieldAsString(field);
                                             _value = dvalue;
                                         }
-                                        dataRow[field + 1] = _value;
+                                        dataRow[fd.GetNameRef()] = _value;
                                         if (!filtering && _value.ToUpperInvariant().Contains(filterUp))
                                             filtering = true;
                                     }
@@ -822,15 +826,18 @@ namespace Mivolor.Controls
                             }
                             // The source FID is kept on the written feature.
                             newFeature.SetFID(FID);
-                            OSGeo.OGR.Geometry outputGeom = inputGeom.Clone();
-                            outputGeom.AssignSpatialReference(outputProjection);
-                            // A nonzero result means the transform failed. That feature is then
-                            // left out of the output, but it still counts toward progress.
-                            int convertirRaster = outputGeom.TransformTo(srs);
-                            if (convertirRaster == 0)
+                            if (inputGeom != null)
                             {
-                                newFeature.SetGeometry(outputGeom);
-                                iLayer.CreateFeature(newFeature);
+                                OSGeo.OGR.Geometry outputGeom = inputGeom.Clone();
+                                outputGeom.AssignSpatialReference(outputProjection);
+                                // A nonzero result means the transform failed. That feature is then
+                                // left out of the output, but it still counts toward progress.
+                                int convertirRaster = outputGeom.TransformTo(srs);
+                                if (convertirRaster == 0)
+                                {
+                                    newFeature.SetGeometry(outputGeom);
+                                    iLayer.CreateFeature(newFeature);
+                                }
                             }
                         }
                         finally
@@ -1160,7 +1167,7 @@ namespace Mivolor.Controls
                 // A newer draw cycle may have started while this one waited for the lock. Stale
                 // cycles stop here, and again after features are drawn, so they don't waste work
                 // on output that is no longer wanted.
-                if (!IsCurrentDrawing(drawCycle)) return;
+                if (!IsCurrentDrawing(drawCycle)) { drawing.Release(); return; }
            
                 if (mapMode.ScaledExtent == null)
                 {
@@ -1203,7 +1210,7 @@ namespace Mivolor.Controls
                                   filter,
                                   drawing);
                 }
-                if (!IsCurrentDrawing(drawCycle)) return;
+                if (!IsCurrentDrawing(drawCycle)) { drawing.Release(); return; }
                 // Delayed labels are drawn after every geometry, so text is not covered by fills
                 // drawn later.
                 drawing.DrawDelayedTexts();
@@ -1402,6 +1409,7 @@ namespace Mivolor.Controls
                                     }
                         
                                     incrementCentroid(coords, ref centroidx,ref centroidy, ref n);
+                                    transformXY(mapMode, prjConv, coords);
                                     LinearRing lr = new LinearRing();
                                     lr.Vertices.Add(new Geometries.Point(coords[0], coords[1]));
                                     for (int j = 1; j < g.GetPointCount(); j++)
@@ -1429,6 +1437,7 @@ namespace Mivolor.Controls
                             }
 
                             incrementCentroid(coords, ref centroidx, ref centroidy, ref n);
+                            transformXY(mapMode, prjConv, coords);
                             LinearRing lr = new LinearRing();
                             lr.Vertices.Add(new Geometries.Point(coords[0], coords[1]));
                             for (int j = 1; j < geom.GetPointCount(); j++)
@@ -1467,6 +1476,7 @@ namespace Mivolor.Controls
                                     }
 
                                     incrementCentroid(coords, ref centroidx,  ref centroidy, ref n);
+                                    transformXY(mapMode, prjConv, coords);
                                     var line = new LineString();
                                     line.Vertices.Add(new Geometries.Point(coords[0], coords[1]));
                                     for (int j = 1; j < g.GetPointCount(); j++)
@@ -1509,6 +1519,7 @@ namespace Mivolor.Controls
                         }
 
                         incrementCentroid(coords, ref centroidx, ref centroidy, ref n);
+                        transformXY(mapMode, prjConv, coords);
                         var line = new LineString();
                         line.Vertices.Add(new Geometries.Point(coords[0], coords[1]));
                         for (int j = 1; j < geom.GetPointCount(); j++)
@@ -1543,6 +1554,7 @@ namespace Mivolor.Controls
                                     coords[2 * i + 1] = g.GetPointCount() > 0 ? g.GetY(0) : g.GetGeometryRef(0).GetY(0);
                                 }
                             }
+                            transformXY(mapMode, prjConv, coords);
                             for (int j = 0; j < coords.Length; j += 2)
                             {
                                 result.Add(new Geometries.Point(coords[j], coords[j + 1]));
@@ -1553,6 +1565,7 @@ namespace Mivolor.Controls
                         {
                             double[] coords = new double[] { geom.GetX(0), geom.GetY(0) };
                             incrementCentroid(coords, ref centroidx, ref centroidy, ref n);
+                            transformXY(mapMode, prjConv, coords);
                             result.Add(new Geometries.Point(coords[0], coords[1]));
                         }
                         centroidx = centroidx / n;
@@ -1568,23 +1581,31 @@ namespace Mivolor.Controls
                         var g = geom.GetGeometryRef(i);
                         if (g != null)
                         {
-                            // Each part's ring 0 becomes the exterior of a separate Polygon. Inner
-                            // rings of multipolygon parts are not carried over.
-                            double[] coords = new double[g.GetGeometryRef(0).GetPointCount() * 2];
-                            for (int j = 0; j < g.GetGeometryRef(0).GetPointCount(); j++)
+                            // Each part's ring 0 becomes the exterior of a separate Polygon, and
+                            // its further rings become that Polygon's holes.
+                            for (int k = 0; k < g.GetGeometryCount(); k++)
                             {
-                                coords[2 * j] = g.GetGeometryRef(0).GetX(j);
-                                coords[2 * j + 1] = g.GetGeometryRef(0).GetY(j);
-                            }
+                                var ring = g.GetGeometryRef(k);
+                                double[] coords = new double[ring.GetPointCount() * 2];
+                                for (int j = 0; j < ring.GetPointCount(); j++)
+                                {
+                                    coords[2 * j] = ring.GetX(j);
+                                    coords[2 * j + 1] = ring.GetY(j);
+                                }
 
-                            incrementCentroid(coords, ref centroidx, ref centroidy, ref n);
-                            LinearRing lr = new LinearRing();
-                            lr.Vertices.Add(new Geometries.Point(coords[0], coords[1]));
-                            for (int j = 1; j < g.GetGeometryRef(0).GetPointCount(); j++)
-                            {
-                                lr.Vertices.Add(new Geometries.Point(coords[2 * j], coords[2 * j + 1]));
+                                incrementCentroid(coords, ref centroidx, ref centroidy, ref n);
+                                transformXY(mapMode, prjConv, coords);
+                                LinearRing lr = new LinearRing();
+                                lr.Vertices.Add(new Geometries.Point(coords[0], coords[1]));
+                                for (int j = 1; j < ring.GetPointCount(); j++)
+                                {
+                                    lr.Vertices.Add(new Geometries.Point(coords[2 * j], coords[2 * j + 1]));
+                                }
+                                if (k == 0)
+                                    polys.ExteriorRing = lr;
+                                else
+                                    polys.InteriorRings.Add(lr);
                             }
-                            polys.ExteriorRing = lr;  
 
                             result.Add(polys);
                         }
@@ -1623,26 +1644,7 @@ namespace Mivolor.Controls
                 coords[i] = point[0];
                 coords[i + 1] = point[1];
             }
-
-            // Transformations from WorldMap (as e.g. SphericalMercator) to the global coordinate system
-            if (mapMode.View == ViewType.Discrete)
-            {
-                mapMode.DiscreteImageInfo.TransformPointsToDiscreteImage(coords,
-                                                                         ProjectionOsr.SphericalMercator.Name, _precise);
-            }
-            else
-            {
-                for (int i = 0; i < coords.Length; i += 2)
-                {
-                    double x=0;
-                    double y=0;
-                    mapMode.TransformFromPixelPointToScreen(coords[i], coords[i + 1], out x, out y);
-                    x = mapMode.ApplyPrintingScaleFactor(x);
-                    y = mapMode.ApplyPrintingScaleFactor(y);
-                    coords[i] = x;
-                    coords[i + 1] = y;
-                }
-            }
+            // VectorLayerDrawing takes the points on to the screen or the oblique image.
         }
 
         private List<Mivolor.Controls.Symbol> GetSelectionSymbols(MapMode mapMode)
