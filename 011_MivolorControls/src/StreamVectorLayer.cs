@@ -315,6 +315,7 @@ namespace Mivolor.Controls
                         index = feature.GetFID();
                         OSGeo.OGR.Envelope env = new Envelope();
                         Geometry g = feature.GetGeometryRef();
+                        if (g == null) { feature.Dispose(); continue; }
                         g.GetEnvelope(env);
                         // R-tree keys are envelopes in file projection, so queries must convert
                         // view bounds to that projection first.
@@ -556,7 +557,7 @@ namespace Mivolor.Controls
                         ds.GetLayerByIndex(indiceLayer).ResetReading();
                         Feature feature = ds.GetLayerByIndex(indiceLayer).GetNextFeature();
                         FeatureDefn featureDefn = ds.GetLayerByIndex(indiceLayer).GetLayerDefn();
-                        for (int indiceCampo = 0; indiceCampo < feature.GetFieldCount(); indiceCampo++)
+                        for (int indiceCampo = 0; indiceCampo < featureDefn.GetFieldCount(); indiceCampo++)
                         {
                             OSGeo.OGR.FieldDefn fieldDefn = featureDefn.GetFieldDefn(indiceCampo);
                             DataColumn datoColumn = new DataColumn();
@@ -677,8 +678,8 @@ namespace Mivolor.Controls
                                         }
                                        
 
-                                        // Field k goes to column k + 1, after the FID column.
-                                        registro[indiceCampo + 1] = loadedString;
+                                        // Each field goes to the column of its name.
+                                        registro[fieldDefn.GetNameRef()] = loadedString;
                                         if (!passedFilter)
                                         {
                                             //Filter one of the columns
@@ -833,8 +834,8 @@ namespace Mivolor.Controls
                     inputLayer.ResetReading();
                     Feature firstInput = inputLayer.GetNextFeature();
                     FeatureDefn inputFeatureDefn = inputLayer.GetLayerDefn(); 
-                    // Output fields follow the layer definition, counted from the first feature.
-                    for (int k = 0; k < firstInput.GetFieldCount(); k++)
+                    // Output fields follow the layer definition, counted from the layer definition.
+                    for (int k = 0; k < inputFeatureDefn.GetFieldCount(); k++)
                     {
                         OSGeo.OGR.FieldDefn inputFieldDefn = inputFeatureDefn.GetFieldDefn(k);
                         string fieldName = inputFieldDefn.GetName();
@@ -882,17 +883,20 @@ namespace Mivolor.Controls
                             }
                             newFeature.SetFID(fid);
                             //Export Geometry
-                            Geometry clonedGeom = inputGeom.Clone();
-                            // The clone gets the input SRS so TransformTo knows the source. The
-                            // input feature's own geometry is left untouched.
-                            clonedGeom.AssignSpatialReference(inputProj);
-                            int ok = clonedGeom.TransformTo(outputProj);
-                            // 0 means success. A feature whose geometry cannot be transformed is
-                            // left out of the output without a log entry.
-                            if(ok==0)
+                            if (inputGeom != null)
                             {
-                                newFeature.SetGeometry(clonedGeom);
-                                outputLayer.CreateFeature(newFeature);
+                                Geometry clonedGeom = inputGeom.Clone();
+                                // The clone gets the input SRS so TransformTo knows the source. The
+                                // input feature's own geometry is left untouched.
+                                clonedGeom.AssignSpatialReference(inputProj);
+                                int ok = clonedGeom.TransformTo(outputProj);
+                                // 0 means success. A feature whose geometry cannot be transformed is
+                                // left out of the output without a log entry.
+                                if(ok==0)
+                                {
+                                    newFeature.SetGeometry(clonedGeom);
+                                    outputLayer.CreateFeature(newFeature);
+                                }
                             }
                         }
                         finally
@@ -1587,7 +1591,7 @@ namespace Mivolor.Controls
 
                 //Cache  Labels
                 _rtbCacheLabels = new RenderTargetBitmap(mapMode.Width, mapMode.Height, 96.0, 96.0, System.Windows.Media.PixelFormats.Pbgra32);
-                _rtbCache.Render(dibujoLabels);
+                _rtbCacheLabels.Render(dibujoLabels);
 
 
                 ds.Dispose();
