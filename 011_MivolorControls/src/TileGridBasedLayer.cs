@@ -560,6 +560,7 @@ namespace Mivolor.Controls
             MapContext.NotifyNewTaskWasStarted();
             InvokeOnBackground(new MethodInvoker(delegate()
             {
+                bool counted = false;
                 try{
                     ParallelData data = Data(tileID);
                     lock (_finishingLock)
@@ -567,12 +568,16 @@ namespace Mivolor.Controls
                         if (_finishing || _stopLoading)
                         {
                             // Dropping the request lets a later paint ask for this tile again.
-                            data.PausedTiles.Add(tileID);
-                            data.RequestedTiles.RemoveAll(TileID => TileID.Equals(tileID));
+                            lock (data)
+                            {
+                                data.PausedTiles.Add(tileID);
+                                data.RequestedTiles.RemoveAll(TileID => TileID.Equals(tileID));
+                            }
                             this.MapContext.NotifyTaskWasEnded();
                             return;
                         }
                         ++_runningThreads;
+                        counted = true;
                     }
                     bool needsDownload;
                     lock (data)
@@ -616,6 +621,7 @@ namespace Mivolor.Controls
                     lock (_finishingLock)
                     {
                         --_runningThreads;
+                        counted = false;
                         if (_finishing)
                         {
                             this.MapContext.NotifyTaskWasEnded();
@@ -624,14 +630,20 @@ namespace Mivolor.Controls
                     }
                     this.MapContext.NotifyTaskWasEnded();
                 }
-                catch (Exception)
+                catch (Exception exception)
                 {
+                    ControlLogger.Notify(EventType.EVENT_TYPE_TRACE_WARN, "Tile download failed " + exception.Message);
                     lock (_finishingLock)
                     {
-                        --_runningThreads;
+                        if (counted)
+                            --_runningThreads;
                         if (_finishing)
+                        {
+                            this.MapContext.NotifyTaskWasEnded();
                             return;
+                        }
                     }
+                    this.MapContext.NotifyTaskWasEnded();
                 }
              }),
              "void MosaicImageryLayer::DownloadTile(TileID tileID)"

@@ -34,6 +34,27 @@ namespace Mivolor.Tests
             }
         }
 
+        /// <summary>
+        /// A mosaic layer whose every tile fails, as a server that cannot be reached.
+        /// </summary>
+        class FailingLayer : MossaicImageryLayer
+        {
+            public FailingLayer(Map map)
+                : base(map.MapContext, new BDataLoader(), true, OrientationType.Ortho, null, "base", ProjectionOsr.SphericalMercator.Name) { }
+
+            protected override System.Drawing.Bitmap LoadMosaicTile(OrientationType orientation, TileID tileID)
+            {
+                throw new InvalidOperationException("no tile");
+            }
+
+            public void PaintInBackground(MapMode mapMode)
+            {
+                using (System.Drawing.Bitmap bitmap = new System.Drawing.Bitmap(mapMode.Width, mapMode.Height))
+                using (System.Drawing.Graphics graphics = System.Drawing.Graphics.FromImage(bitmap))
+                    Repaint(graphics, 0, mapMode);
+            }
+        }
+
         static BDataLoader SignedIn()
         {
             BDataLoader loader = new BDataLoader();
@@ -73,6 +94,24 @@ namespace Mivolor.Tests
             MossaicImageryLayer empty = new MossaicImageryLayer(map.MapContext, new BDataLoader(), true, OrientationType.Ortho, null, "base", ProjectionOsr.SphericalMercator.Name);
             empty.PrefetchTiles(map.MapMode);
             Assert.Equal(0, empty.CurrentCacheSize);
+        }
+
+        [Fact]
+        public void FailedTileDownloadsEndTheLoading()
+        {
+            Map map = new Map { Width = 256, Height = 256 };
+            map.OrthoZoom = 17;
+            var loading = new List<bool>();
+            map.Loading += (s, e) => { lock (loading) loading.Add(e.IsLoading); };
+            new FailingLayer(map).PaintInBackground(map.MapMode);
+            for (int i = 0; i < 50 && !Ended(loading); i++)
+                System.Threading.Thread.Sleep(100);
+            Assert.True(Ended(loading));
+        }
+
+        static bool Ended(List<bool> loading)
+        {
+            lock (loading) return loading.Count > 0 && !loading[loading.Count - 1];
         }
 
         [Fact]
