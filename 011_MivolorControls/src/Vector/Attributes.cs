@@ -146,7 +146,7 @@ namespace Mivolor.Controls.Vector
                 if (_vectorFileReader != null)
                 {
                     List<Parameter> vectorFileParameters = _vectorFileReader.getAttributes(_geometry.FID);
-                    parameter = vectorFileParameters.Find(Parameter => Parameter.NAME == key);
+                    parameter = vectorFileParameters == null ? null : vectorFileParameters.Find(Parameter => Parameter.NAME == key);
                     if (parameter != null)
                     {
                         return parameter.VALUE;
@@ -191,7 +191,7 @@ namespace Mivolor.Controls.Vector
                 if (_vectorFileReader != null)
                 {
                     List<Parameter> vectorFileParameters = _vectorFileReader.getAttributes(_geometry.FID);
-                    parameter = vectorFileParameters.Find(Parameter => Parameter.NAME == key);
+                    parameter = vectorFileParameters == null ? null : vectorFileParameters.Find(Parameter => Parameter.NAME == key);
                     if (parameter != null)
                     {
                         _cachedValue = parameter.VALUE;
