@@ -603,12 +603,13 @@ namespace Mivolor.Controls.Vector
 								// VALUE is parsed with the current culture. A value that fails to
 								// parse throws, and that exception stops the whole layer through
 								// the outer catch.
+								string fieldName = (Format == OUTPUT_FORMAT.SHP && param.NAME.Length > 10) ? param.NAME.Substring(0, 10) : param.NAME;
 								if (param.TYPE == ParameterType.DOUBLETYPE)
-									feature.SetField(param.NAME, Double.Parse(param.VALUE));
+									feature.SetField(fieldName, Double.Parse(param.VALUE));
 								else if (param.TYPE == ParameterType.INTEGERTYPE)
-									feature.SetField(param.NAME, Int32.Parse(param.VALUE));
+									feature.SetField(fieldName, Int32.Parse(param.VALUE));
 								else
-									feature.SetField(param.NAME, param.VALUE);
+									feature.SetField(fieldName, param.VALUE);
 							}
 						}
 
@@ -630,8 +631,11 @@ namespace Mivolor.Controls.Vector
 
 						OSGeo.OGR.Geometry ogrGeometry = getGeometry(geo, prjConv);
 
-						feature.SetGeometry(ogrGeometry);
-						layer.CreateFeature(feature);
+						if (ogrGeometry != null)
+						{
+							feature.SetGeometry(ogrGeometry);
+							layer.CreateFeature(feature);
+						}
 
 						progress++;
 					}
@@ -782,6 +786,9 @@ namespace Mivolor.Controls.Vector
 			// Coordinates are taken as they are stored, and reprojection happens only here.
 			// writeBytes passes null, so its output keeps the stored coordinates and is tagged
 			// with EPSG 3785.
+			// A geometry that no branch wrote, such as a DXF multipoint, gives no OGR geometry.
+			if (wkt == "")
+				return null;
 			OSGeo.OGR.Geometry ogrGeo = OSGeo.OGR.Geometry.CreateFromWkt(wkt);
 
 			if (prjConv != null)
