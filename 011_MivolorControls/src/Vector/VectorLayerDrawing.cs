@@ -282,9 +282,8 @@ namespace Mivolor.Controls.Vector
         {
             if (point == null) return;
             PointF pp;
-            // Chooses coordinates by isScaled rather than by the geometry container, unlike the
-            // other Draw methods.
-            if (isScaled)
+            // Chooses coordinates by the geometry container, like the other Draw methods.
+            if (geometriesGraphicsContainer != null)
                 pp = mapMode.TransformFromPixelPointToGraphicsScene(point);
             else
                 pp = mapMode.TransformFromPixelPointToScreenAsPointF(point);
