@@ -48,7 +48,7 @@ namespace Mivolor.Controls
         public VectorFileReader(byte[] bts, ProjectionOsr projection)
         {
             string asciChars = String.Empty;
-            Random habar = new Random();
+            Random habar = new Random(Guid.NewGuid().GetHashCode());
             // Eight random letters keep concurrent in-memory loads from writing to the same temp
             // file. Next has an exclusive upper bound, so the letters run from the lowercase a
             // constant up to one before the z constant.
@@ -106,9 +106,9 @@ namespace Mivolor.Controls
             set 
             { 
                 // Assigning a different projection re-reads the whole source and then raises
-                // ProjectionChanged. Assigning an equal projection does nothing. _projection must
-                // already be non-null for the comparison.
-                if (!_projection.Equals(value))
+                // ProjectionChanged. Assigning an equal projection does nothing. A reader with no
+                // projection yet always takes the new one.
+                if (_projection == null || !_projection.Equals(value))
                 {
                     _projection = value;
                     Read();
@@ -313,6 +313,7 @@ namespace Mivolor.Controls
                     OSGeo.OGR.Feature feat;
                     while ((feat = layer.GetNextFeature()) != null)
                     {
+                        if (feat.GetGeometryRef() == null) { feat.Dispose(); continue; }
                         Mivolor.Controls.Geometries.Geometry geom = ReportFeature(feat, layerDef, prjConv);
                         feat.Dispose();
 
@@ -499,23 +500,32 @@ namespace Mivolor.Controls
                                     Mivolor.Controls.Geometries.LinearRing auxInSubRing = new Mivolor.Controls.Geometries.LinearRing(auxPointList);
                                     // Rings are split by winding. Rings wound the same way as the
                                     // first ring are taken as outer shells, and rings with the
-                                    // opposite winding are taken as holes. Only the first
-                                    // sub-geometry of each part is read, so holes are found by
-                                    // orientation rather than by nesting.
+                                    // opposite winding are taken as holes. The interior rings of
+                                    // each part are added as holes below.
                                     if (auxInSubRing.IsCCW() == isCCW) perimeterSubRing.Add(auxInSubRing);
                                     else internalSubRing.Add(auxInSubRing);
+                                }
+                                for (int iRing = 1; iRing < subGeographic.GetGeometryCount(); ++iRing)
+                                {
+                                    OSGeo.OGR.Geometry holeGeom = subGeographic.GetGeometryRef(iRing);
+                                    List<Mivolor.Controls.Geometries.Point> holePoints = new List<Mivolor.Controls.Geometries.Point>();
+                                    for (int iPoint = 0; iPoint < holeGeom.GetPointCount(); ++iPoint)
+                                    {
+                                        holePoints.Add(new Mivolor.Controls.Geometries.Point(holeGeom.GetX(iPoint), holeGeom.GetY(iPoint)));
+                                    }
+                                    internalSubRing.Add(new Mivolor.Controls.Geometries.LinearRing(holePoints));
                                 }
                             }
                         }
                         foreach (Mivolor.Controls.Geometries.LinearRing ring in perimeterSubRing)
                         {
                             Mivolor.Controls.Geometries.Polygon auxPoly = null;
-                            DotSpatial.Topology.LinearRing extent = new DotSpatial.Topology.LinearRing(getCoordinates(ring.Vertices));
+                            DotSpatial.Topology.Polygon extent = new DotSpatial.Topology.Polygon(new DotSpatial.Topology.LinearRing(getCoordinates(ring.Vertices)));
                             List<Mivolor.Controls.Geometries.LinearRing> internalRingsContained = new List<Mivolor.Controls.Geometries.LinearRing>();
                             foreach (Mivolor.Controls.Geometries.LinearRing internalRing in internalSubRing)
                             {
                                 DotSpatial.Topology.LinearRing other = new DotSpatial.Topology.LinearRing(getCoordinates(internalRing.Vertices));
-                                // A hole is attached to every shell whose ring covers it, using
+                                // A hole is attached to every shell whose area covers it, using
                                 // DotSpatial topology on the unprojected coordinates. A hole that
                                 // no shell covers is dropped.
                                 if (extent.Covers(other)) internalRingsContained.Add(internalRing);
@@ -578,44 +588,40 @@ namespace Mivolor.Controls
             try
             {
                 Ogr.RegisterAll();
-                _attributesPrepared_ds = Ogr.Open(_filename, 0);
+                DataSource metaDs = Ogr.Open(_filename, 0);
 
-                if (_attributesPrepared_ds == null)
+                if (metaDs == null)
                 {
                     ControlLogger.Notify(EventType.EVENT_TYPE_TRACE_ERROR, "Error opening shapefile " + _filename);
-                    _attributesPrepared_layers.Clear();
-                    _DetectedEncoding = null;
-                    _attributesPrepared_ds = null;
                     MetadataFields = metadataFields;
                     return metadataFields;
                 }
-                Driver dr = _attributesPrepared_ds.GetDriver();
+                Driver dr = metaDs.GetDriver();
                 if (dr == null)
                 {
                     ControlLogger.Notify(EventType.EVENT_TYPE_TRACE_ERROR, "Error loading shapefile driver" + _filename);
-                    _attributesPrepared_layers.Clear();
-                    _DetectedEncoding = null;
-                    _attributesPrepared_ds = null;
+                    metaDs.Dispose();
                     MetadataFields = metadataFields;
                     return metadataFields;
                 }
-                if (_attributesPrepared_ds.GetLayerCount() > 0)
+                if (metaDs.GetLayerCount() > 0)
                 {
-                    for (int iLayer = 0; iLayer < _attributesPrepared_ds.GetLayerCount(); iLayer++)
+                    for (int iLayer = 0; iLayer < metaDs.GetLayerCount(); iLayer++)
                     {
-                        OSGeo.OGR.Layer layer = _attributesPrepared_ds.GetLayerByIndex(iLayer);
+                        OSGeo.OGR.Layer layer = metaDs.GetLayerByIndex(iLayer);
                         layer.ResetReading();
                         OSGeo.OGR.Feature feat = layer.GetNextFeature();
                         FeatureDefn layerDef = layer.GetLayerDefn();
-                        // Field names come from the first feature of each layer, so names repeated
+                        // Field names come from the definition of each layer, so names repeated
                         // across layers appear more than once. The combined list is sorted.
-                        for (int iField = 0; iField < feat.GetFieldCount(); iField++)
+                        for (int iField = 0; iField < layerDef.GetFieldCount(); iField++)
                         {
                             FieldDefn fdef = layerDef.GetFieldDefn(iField);
                             metadataFields.Add(fdef.GetNameRef());
                         }
                     }
                 }
+                metaDs.Dispose();
                 metadataFields.Sort();
                 return metadataFields;
             }

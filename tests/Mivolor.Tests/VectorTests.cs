@@ -113,6 +113,20 @@ namespace Mivolor.Tests
             }
         }
 
+        [Fact]
+        public void ReaderKeepsHolesOfMultipolygonPartsAndSkipsFeaturesWithoutGeometry()
+        {
+            string json = Path.Combine(TestData.NewFolder(), "parts.geojson");
+            File.WriteAllText(json, "{\"type\":\"FeatureCollection\",\"features\":["
+                + "{\"type\":\"Feature\",\"properties\":{\"name\":\"b\"},\"geometry\":null},"
+                + "{\"type\":\"Feature\",\"properties\":{\"name\":\"a\"},\"geometry\":{\"type\":\"MultiPolygon\",\"coordinates\":["
+                + "[[[0,0],[10,0],[10,10],[0,10],[0,0]],[[2,2],[2,4],[4,4],[4,2],[2,2]]],[[[20,20],[30,20],[30,30],[20,20]]]]}}]}");
+            var reader = new VectorFileReader(json, ProjectionOsr.WGS84LatLon);
+            reader.Read();
+            var parts = (Controls.Geometries.AbstractGeometryCollection<Controls.Geometries.Polygon>)Assert.Single(reader.Geometries);
+            Assert.Equal(new[] { 1, 0 }, parts.Collection.Select(part => part.NumInteriorRing));
+        }
+
         static object GeometryUtils(string method, params object[] args)
         {
             Type utils = typeof(ProjectionOsr).Assembly.GetType("Mivolor.Controls.Utils.GeometryUtils");
