@@ -771,6 +771,8 @@ namespace Mivolor.Controls
             }
 
             var drawing = new VectorLayerDrawing(mapMode, graphics);
+            try
+            {
             lock (_semaphore)
             {
                 if (!IsCurrentDrawing(drawCycle)) 
@@ -807,9 +809,12 @@ namespace Mivolor.Controls
                 // Texts are drawn after all geometries, so labels sit on top of every feature.
                 drawing.DrawDelayedTexts();
             }
-
-            // On the early returns inside the lock, Release is never called for this drawing.
-            drawing.Release();
+            }
+            finally
+            {
+                // Release is called for this drawing on every path, including the early returns.
+                drawing.Release();
+            }
             if (!IsCurrentDrawing(drawCycle))
                 return;
         }
@@ -838,7 +843,12 @@ namespace Mivolor.Controls
         /// </summary>
         public virtual IEnumerator<Feature> GetEnumerator()
         {
-            foreach (var f in Collection)
+            List<Feature> snapshot;
+            lock (_semaphore)
+            {
+                snapshot = new List<Feature>(Collection);
+            }
+            foreach (var f in snapshot)
             {
                 yield return f;
             }
@@ -846,10 +856,7 @@ namespace Mivolor.Controls
 
         IEnumerator IEnumerable.GetEnumerator()
         {
-            foreach (var f in Collection)
-            {
-                yield return f;
-            }
+            return GetEnumerator();
         }
         #endregion
 
