@@ -165,11 +165,11 @@ namespace Mivolor.Controls
             // A null argument keeps the default list. A non-null list is stored by reference, not
             // copied.
             if (linePens != null)
-                _linePens = linePens;
+                LinePens = linePens;
             if (polygonPens != null)
-                _polygonPens = polygonPens;
+                PolygonPens = polygonPens;
             if (brushes != null)
-                _brushes = brushes;
+                Brushes = brushes;
             if (symbols != null)
                 _symbols = symbols;
             if (textStyle != null)
