@@ -165,7 +165,7 @@ namespace Mivolor.Controls
 
             // The cache is reused when the cached map mode reports it is updated for this mode, or
             // when a non-dynamic layer already holds an image.
-            if ((_cachedMapMode != null && _cachedMapMode.IsUpdated(mapMode)) || (!_dynamic && (currentCachedImage != null)))
+            if ((currentCachedMapMode != null && currentCachedImage != null && currentCachedMapMode.IsUpdated(mapMode)) || (!_dynamic && (currentCachedImage != null)))
             {
                 lock (DrawCycleLock())
                 {
