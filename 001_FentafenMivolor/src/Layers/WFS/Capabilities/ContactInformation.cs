@@ -46,11 +46,11 @@ namespace Mivolor.Controls.Controls.Layers.WFS.Capabilities
                 {
                     // Steps past the start tag onto the first child node.
                     reader.Read(); // next element
-                    // Stops only at the end tag named ContactInformation. Every other node is
-                    // stepped through one at a time, so unknown elements and their contents are
-                    // passed over.
+                    // Stops only at the end tag whose local name is ContactInformation, with or
+                    // without a prefix. Every other node is stepped through one at a time, so
+                    // unknown elements and their contents are passed over.
                     while ((reader.NodeType != System.Xml.XmlNodeType.EndElement) ||
-                            (reader.Name != XmlName))
+                            (reader.LocalName != XmlName))
                     {
                         if (reader.NodeType == System.Xml.XmlNodeType.Element)
                         {
