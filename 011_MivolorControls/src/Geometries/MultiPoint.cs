@@ -44,8 +44,8 @@ namespace Mivolor.Controls.Geometries {
 			get { 
 				return _points; 
 			}
-			// Replacing the points list leaves the base Collection unchanged, so Clone still
-			// copies the old points.
+			// Replacing the points list leaves the base Collection unchanged; Clone follows the
+			// points list.
 			set {
 				_points = value;
 				UpdateBounds();
@@ -156,12 +156,12 @@ namespace Mivolor.Controls.Geometries {
 		#region ICloneable Members
 
 		/// <summary>
-		/// Only points that implement ICloneable are copied from the base Collection.
+		/// Only points that implement ICloneable are copied from the points list.
 		/// </summary>
 		public override object Clone() {
 			List<Point> g = new List<Point>();
 			object o;
-			foreach (IGeometry geom in this.Collection) {
+			foreach (IGeometry geom in _points) {
 				if (geom is ICloneable) {
 					o = ((ICloneable)geom).Clone();
 					g.Add((Point)o);
