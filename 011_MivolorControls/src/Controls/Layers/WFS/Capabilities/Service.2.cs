@@ -72,7 +72,7 @@ namespace Mivolor.Controls.Controls.Layers.WFS.Capabilities
                                 // bottom of the loop then moves past it.
                                 service.Abstract = reader.ReadString();
                             }
-                            else if (reader.Name.EndsWith("AccessContraints"))
+                            else if (reader.Name.EndsWith("AccessConstraints"))
                             {
                                 service.AccessContraints = reader.ReadString();
                             }
