@@ -1,5 +1,7 @@
+using System.Globalization;
 using System.IO;
 using System.Text;
+using System.Threading.Tasks;
 using System.Xml;
 using Mivolor.Controls.Controls.Layers.WFS;
 using Mivolor.Controls.Controls.Layers.WFS.Capabilities;
@@ -39,7 +41,9 @@ namespace Mivolor.Tests
 
             string xml = "<wfs:WFS_Capabilities version='1.1.0' xmlns:wfs='http://www.opengis.net/wfs' " + Ows + ">"
                 + "<ows:ServiceIdentification><ows:Title>Roads</ows:Title><ows:Abstract>Road network</ows:Abstract>"
-                + "<ows:ServiceType>WFS</ows:ServiceType><ows:Fees>none</ows:Fees></ows:ServiceIdentification>"
+                + "<ows:ServiceType>WFS</ows:ServiceType><ows:Fees>none</ows:Fees><ows:AccessConstraints>public</ows:AccessConstraints>"
+                + "<ows:ContactInformation><ows:ContactAddress><ows:City>Madrid</ows:City></ows:ContactAddress></ows:ContactInformation>"
+                + "</ows:ServiceIdentification>"
                 + "<ows:OperationsMetadata>"
                 + "<ows:Operation name='GetCapabilities'><ows:DCP><ows:HTTP>"
                 + "<ows:Get xlink:href='http://example.org/wfs?'/><ows:Post xlink:href='http://example.org/wfs'/>"
@@ -53,10 +57,14 @@ namespace Mivolor.Tests
             using (WfsXmlReader reader = Reader(xml))
             {
                 MoveTo(reader, Service.XmlName);
-                Service service = Service.ReadFrom(reader);
+                // The prefixed contact information is read to its end tag, not past the document.
+                var read = Task.Run(() => Service.ReadFrom(reader));
+                Assert.True(read.Wait(5000));
+                Service service = read.Result;
                 Assert.Equal("Roads", service.Title);
                 Assert.Equal("Road network", service.Abstract);
                 Assert.Equal("none", service.Fees);
+                Assert.Equal("public", service.AccessContraints);
 
                 MoveTo(reader, OperationsMetadata.XmlName);
                 OperationsMetadata metadata = OperationsMetadata.ReadFrom(reader);
@@ -87,18 +95,28 @@ namespace Mivolor.Tests
                 + "<ows:WGS84BoundingBox><ows:LowerCorner>-3.5 40.25</ows:LowerCorner>"
                 + "<ows:UpperCorner>-3.5 40.5</ows:UpperCorner></ows:WGS84BoundingBox>"
                 + "</wfs:FeatureType></wfs:FeatureTypeList>";
-            using (WfsXmlReader reader = Reader(xml))
+            // The numbers are read the same way under a culture with a decimal comma.
+            CultureInfo culture = CultureInfo.CurrentCulture;
+            CultureInfo.CurrentCulture = new CultureInfo("de-DE");
+            try
             {
-                MoveTo(reader, FeatureType.XmlName);
-                FeatureType featureType = FeatureType.ReadFrom(reader);
-                Assert.Equal("topp:roads", featureType.Name);
-                Assert.Equal("Roads", featureType.Title);
-                Assert.Equal(new[] { "EPSG:25830", "EPSG:4326" }, featureType.SRS);
-                // Geographic systems are preferred over other projected ones.
-                Assert.Equal("EPSG:4326", featureType.BEST_SRS);
-                Assert.Equal("text/xml; subtype=gml/3.1.1", featureType.OutputFormats[0].Format);
-                Assert.Equal(-3.5, featureType.LatLonBoundingBox.MinX);
-                Assert.Equal(40.5, featureType.LatLonBoundingBox.MaxY);
+                using (WfsXmlReader reader = Reader(xml))
+                {
+                    MoveTo(reader, FeatureType.XmlName);
+                    FeatureType featureType = FeatureType.ReadFrom(reader);
+                    Assert.Equal("topp:roads", featureType.Name);
+                    Assert.Equal("Roads", featureType.Title);
+                    Assert.Equal(new[] { "EPSG:25830", "EPSG:4326" }, featureType.SRS);
+                    // Geographic systems are preferred over other projected ones.
+                    Assert.Equal("EPSG:4326", featureType.BEST_SRS);
+                    Assert.Equal("text/xml; subtype=gml/3.1.1", featureType.OutputFormats[0].Format);
+                    Assert.Equal(-3.5, featureType.LatLonBoundingBox.MinX);
+                    Assert.Equal(40.5, featureType.LatLonBoundingBox.MaxY);
+                }
+            }
+            finally
+            {
+                CultureInfo.CurrentCulture = culture;
             }
         }
 
