@@ -302,10 +302,11 @@ namespace Mivolor.Controls
 			// 20-pixel zoom-in button, MaximumZoom 20 and z 17, y = 3 * 7 + 20 - 1 = 40.
 			Point p = new Point(5, (Map.MaximumZoom - z) * _backgroundImageBarPart.Height + zoomInHeight-1);
             _zoomInLocation = new Rectangle(0, 0, zoomInWidth, zoomInHeight);
-            _barLocation = new Rectangle(11, zoomInHeight, barPartWidth, barPartHeight);
+            _barLocation = (_lastZoomBarDisplayMode == ZoomBarDisplayMode.Normal) ? new Rectangle(11, zoomInHeight, barPartWidth, barPartHeight) : Rectangle.Empty;
+            _sliderLocation = Rectangle.Empty;
 
             // In Shrink mode the zoom-out button moves up directly under zoom-in and the bar is
-            // not drawn, though the bitmap keeps its full height.
+            // neither drawn nor clicked, though the bitmap keeps its full height.
             if (_lastZoomBarDisplayMode == ZoomBarDisplayMode.Shrink)
                 _zoomOutLocation = new Rectangle(0, zoomInHeight, zoomOutWidth, zoomOutHeight);
             else

@@ -132,6 +132,16 @@ namespace Mivolor.Tests
 
             map.Click(300, 200);
             Assert.Equal(new[] { new Point(300, 200) }, clicks);
+
+            // On a map too short for the bar only the two buttons are left, and the space below
+            // them zooms nothing.
+            var shortMap = new MouseMap { Height = 120, IntelligentZoomBar = false, OrthoZoom = 5 };
+            var shortBar = new ZoomBarSprite(shortMap, 10, 10);
+            shortMap.AddSprite(shortBar);
+            shortMap.ZoomChanged += (s, e) => zooms.Add(e.Zoom);
+            location = shortBar.GetLocation(shortMap.Width, shortMap.Height);
+            shortMap.Click(location.Left + 15, location.Top + 100);
+            Assert.Equal(new[] { 6, 5, 4 }, zooms);
         }
 
         [Fact]
