@@ -296,58 +296,48 @@ namespace Mivolor.Controls
                 // Datos del puntero
                 OSGeo.OGR.Ogr.RegisterAll();
 
-                // This reuses the same data source field as the attribute preparation path, so
-                // calling it while attributes are prepared replaces that reference.
-                _attributesPrepared_ds = OSGeo.OGR.Ogr.Open(_filename, 0);
-                if (_attributesPrepared_ds == null)
+                // A data source of its own, so the one of the attribute preparation path stays.
+                OSGeo.OGR.DataSource metaDs = OSGeo.OGR.Ogr.Open(_filename, 0);
+                if (metaDs == null)
                 {
                     ControlLogger.Notify(EventType.EVENT_TYPE_TRACE_ERROR, "Error opening shapefile " + _filename);
-                    _attributesPrepared_layers.Clear();
-                    _DetectedEncoding = null;
-                    _attributesPrepared_ds = null;
                     MetadataFields = l_MetadataFields;
                     return l_MetadataFields;
                 }
 
-                Driver drv = _attributesPrepared_ds.GetDriver();
+                Driver drv = metaDs.GetDriver();
                 if (drv == null)
                 {
                     ControlLogger.Notify(EventType.EVENT_TYPE_TRACE_ERROR, "Error loading shapefile driver" + _filename);
-                    _attributesPrepared_layers.Clear();
-                    _DetectedEncoding = null;
-                    _attributesPrepared_ds = null;
+                    metaDs.Dispose();
                     MetadataFields = l_MetadataFields;
                     return l_MetadataFields;
                 }
 
                 // Sólo se busca parámetros si hay posiciones
 
-                if (_attributesPrepared_ds.GetLayerCount() > 0)
+                if (metaDs.GetLayerCount() > 0)
                 {
                     // Fields are collected from every layer. A name that appears in several layers
                     // is added once per layer.
-                    for (int iLayer = 0; iLayer < _attributesPrepared_ds.GetLayerCount(); iLayer++)
+                    for (int iLayer = 0; iLayer < metaDs.GetLayerCount(); iLayer++)
                     {
-                        _attributesPrepared_ds.GetLayerByIndex(iLayer).ResetReading();
-                        // GetNextFeature returns null on an empty layer, and the null feature then
-                        // reaches the field-count call below; the catch then returns whatever
-                        // names were gathered so far.
-                        OSGeo.OGR.Feature feat = _attributesPrepared_ds.GetLayerByIndex(iLayer).GetNextFeature();
+                        metaDs.GetLayerByIndex(iLayer).ResetReading();
+                        OSGeo.OGR.Feature feat = metaDs.GetLayerByIndex(iLayer).GetNextFeature();
 
-                        FeatureDefn def = _attributesPrepared_ds.GetLayerByIndex(iLayer).GetLayerDefn();
+                        FeatureDefn def = metaDs.GetLayerByIndex(iLayer).GetLayerDefn();
 
                         // obtenemos los Page-Data-Tags de este feature
                         int iField;
-                        // The loop runs to the field count of the first feature while reading
-                        // names from the layer definition, so both must have the same number of
-                        // fields.
-                        for (iField = 0; iField < feat.GetFieldCount(); iField++)
+                        // The names come from the layer definition, so an empty layer lists them too.
+                        for (iField = 0; iField < def.GetFieldCount(); iField++)
                         {
                             FieldDefn fdef = def.GetFieldDefn(iField);
                             l_MetadataFields.Add(fdef.GetNameRef());
                         }
                     }
                 }
+                metaDs.Dispose();
                 l_MetadataFields.Sort();
                 return l_MetadataFields;
                 

@@ -53,6 +53,11 @@ namespace Mivolor.Tests
             Assert.Null(reader.getAttributes(2));
             reader.FinalizeAttributesRead();
             Assert.Null(reader.DetectedEncoding);
+
+            // A layer with no features still names its fields.
+            string empty = Path.Combine(Path.GetDirectoryName(shp), "empty.shp");
+            TestData.Gdal("ogr2ogr", "-f \"ESRI Shapefile\" -where \"pop < 0\" " + empty + " " + shp);
+            Assert.Equal(new[] { "area", "founded", "name", "pop" }, new StreamVectorFileReader(empty, ProjectionOsr.WGS84LatLon).LoadMetadataFields());
         }
 
         [Fact]
