@@ -53,6 +53,11 @@ namespace Mivolor.Tests
             Assert.Null(reader.getAttributes(2));
             reader.FinalizeAttributesRead();
             Assert.Null(reader.DetectedEncoding);
+
+            // A layer with no features still names its fields.
+            string empty = Path.Combine(Path.GetDirectoryName(shp), "empty.shp");
+            TestData.Gdal("ogr2ogr", "-f \"ESRI Shapefile\" -where \"pop < 0\" " + empty + " " + shp);
+            Assert.Equal(new[] { "area", "founded", "name", "pop" }, new StreamVectorFileReader(empty, ProjectionOsr.WGS84LatLon).LoadMetadataFields());
         }
 
         [Fact]
@@ -111,6 +116,20 @@ namespace Mivolor.Tests
             {
                 listener.Stop();
             }
+        }
+
+        [Fact]
+        public void ReaderKeepsHolesOfMultipolygonPartsAndSkipsFeaturesWithoutGeometry()
+        {
+            string json = Path.Combine(TestData.NewFolder(), "parts.geojson");
+            File.WriteAllText(json, "{\"type\":\"FeatureCollection\",\"features\":["
+                + "{\"type\":\"Feature\",\"properties\":{\"name\":\"b\"},\"geometry\":null},"
+                + "{\"type\":\"Feature\",\"properties\":{\"name\":\"a\"},\"geometry\":{\"type\":\"MultiPolygon\",\"coordinates\":["
+                + "[[[0,0],[10,0],[10,10],[0,10],[0,0]],[[2,2],[2,4],[4,4],[4,2],[2,2]]],[[[20,20],[30,20],[30,30],[20,20]]]]}}]}");
+            var reader = new VectorFileReader(json, ProjectionOsr.WGS84LatLon);
+            reader.Read();
+            var parts = (Controls.Geometries.AbstractGeometryCollection<Controls.Geometries.Polygon>)Assert.Single(reader.Geometries);
+            Assert.Equal(new[] { 1, 0 }, parts.Collection.Select(part => part.NumInteriorRing));
         }
 
         static object GeometryUtils(string method, params object[] args)
