@@ -1409,7 +1409,7 @@ namespace Mivolor.Controls
                                     }
                         
                                     incrementCentroid(coords, ref centroidx,ref centroidy, ref n);
-                                    transformXY(mapMode, prjConv, coords);
+                                    transformXY(prjConv, coords);
                                     LinearRing lr = new LinearRing();
                                     lr.Vertices.Add(new Geometries.Point(coords[0], coords[1]));
                                     for (int j = 1; j < g.GetPointCount(); j++)
@@ -1437,7 +1437,7 @@ namespace Mivolor.Controls
                             }
 
                             incrementCentroid(coords, ref centroidx, ref centroidy, ref n);
-                            transformXY(mapMode, prjConv, coords);
+                            transformXY(prjConv, coords);
                             LinearRing lr = new LinearRing();
                             lr.Vertices.Add(new Geometries.Point(coords[0], coords[1]));
                             for (int j = 1; j < geom.GetPointCount(); j++)
@@ -1476,7 +1476,7 @@ namespace Mivolor.Controls
                                     }
 
                                     incrementCentroid(coords, ref centroidx,  ref centroidy, ref n);
-                                    transformXY(mapMode, prjConv, coords);
+                                    transformXY(prjConv, coords);
                                     var line = new LineString();
                                     line.Vertices.Add(new Geometries.Point(coords[0], coords[1]));
                                     for (int j = 1; j < g.GetPointCount(); j++)
@@ -1519,7 +1519,7 @@ namespace Mivolor.Controls
                         }
 
                         incrementCentroid(coords, ref centroidx, ref centroidy, ref n);
-                        transformXY(mapMode, prjConv, coords);
+                        transformXY(prjConv, coords);
                         var line = new LineString();
                         line.Vertices.Add(new Geometries.Point(coords[0], coords[1]));
                         for (int j = 1; j < geom.GetPointCount(); j++)
@@ -1554,7 +1554,7 @@ namespace Mivolor.Controls
                                     coords[2 * i + 1] = g.GetPointCount() > 0 ? g.GetY(0) : g.GetGeometryRef(0).GetY(0);
                                 }
                             }
-                            transformXY(mapMode, prjConv, coords);
+                            transformXY(prjConv, coords);
                             for (int j = 0; j < coords.Length; j += 2)
                             {
                                 result.Add(new Geometries.Point(coords[j], coords[j + 1]));
@@ -1565,7 +1565,7 @@ namespace Mivolor.Controls
                         {
                             double[] coords = new double[] { geom.GetX(0), geom.GetY(0) };
                             incrementCentroid(coords, ref centroidx, ref centroidy, ref n);
-                            transformXY(mapMode, prjConv, coords);
+                            transformXY(prjConv, coords);
                             result.Add(new Geometries.Point(coords[0], coords[1]));
                         }
                         centroidx = centroidx / n;
@@ -1594,7 +1594,7 @@ namespace Mivolor.Controls
                                 }
 
                                 incrementCentroid(coords, ref centroidx, ref centroidy, ref n);
-                                transformXY(mapMode, prjConv, coords);
+                                transformXY(prjConv, coords);
                                 LinearRing lr = new LinearRing();
                                 lr.Vertices.Add(new Geometries.Point(coords[0], coords[1]));
                                 for (int j = 1; j < ring.GetPointCount(); j++)
@@ -1636,7 +1636,7 @@ namespace Mivolor.Controls
             }
         }
 
-        private void transformXY(MapMode mapMode, ProjectionConverter prjConv, double[] coords)
+        private void transformXY(ProjectionConverter prjConv, double[] coords)
         {
             for (int i = 0; i < coords.Length; i += 2)
             {

@@ -19,7 +19,6 @@ namespace Mivolor.Controls.Vector
     internal class VectorLayerDrawing
     {
         readonly MapMode mapMode;
-        bool isScaled;
         readonly Graphics graphics;
         GraphicsContainer printingScaleFactorGraphicsContainer;
         GraphicsContainer geometriesGraphicsContainer;
