@@ -24,15 +24,15 @@ Public Class ConfigureBaselayers
     ''' </summary>
     Public Sub SetValues(datefilter As String, ByVal p_ListOfLayerSources As List(Of String), ByVal p_ListOfSelectedLayers As List(Of String))
 
-        listOfLayerSources = p_ListOfLayerSources
+        listOfLayerSources = If(p_ListOfLayerSources, New List(Of String))
 
         populateLayerSources(p_ListOfLayerSources)
         populateLayerSelected(p_ListOfSelectedLayers)
         populateSelectYears()
         ParseDateFilterForUI(datefilter)
-        ' With nothing left to choose from, the default layers are forced on and the user cannot
-        ' turn them off.
-        If lstAvailable.Items.Count = 0 Then
+        ' With nothing left to choose from and nothing selected, the default layers are forced on
+        ' and the user cannot turn them off.
+        If lstAvailable.Items.Count = 0 AndAlso lstSelected.Items.Count = 0 Then
             chkUseDefault.Checked = True
             chkUseDefault.Enabled = False
         End If
@@ -173,7 +173,7 @@ Public Class ConfigureBaselayers
         If isEmpty Then
             chkUseDefault.Checked = True
             ChangeEnableDefaultLayers(False)
-            btnOK.Enabled = False
+            btnOK.Enabled = True
         End If
     End Sub
 
@@ -227,7 +227,7 @@ Public Class ConfigureBaselayers
                     found = True
                     Exit For
                 End If
-                index += 1
+                If lstAvailable.Items.Contains(stringValue) Then index += 1
             Next
 
             If Not found Then

@@ -129,6 +129,32 @@ Public Class DialogTests
     End Sub
 
     <Fact>
+    Public Sub ConfigureBaselayersKeepsAWholeSelectionPutsRemovedLayersBackInOrderAndConfirmsTheDefaults()
+        Dim defaults As New ConfigureBaselayers()
+        defaults.SetValues("", New List(Of String) From {"Ortho"}, New List(Of String))
+        Assert.True(Find(Of Button)(defaults, "btnOK").Enabled)
+
+        Dim form As New ConfigureBaselayers()
+        form.SetValues("", New List(Of String) From {"Ortho", "Oblique", "Relief"}, New List(Of String) From {"Relief", "Ortho", "Oblique"})
+        Assert.Equal("Relief,Ortho,Oblique", form.GetSelectedLayerNames())
+        Dim available As String() = Nothing
+        Using New ModalAnswerer(
+            Sub(f)
+                Dim selected As ListBox = Find(Of ListBox)(f, "lstSelected")
+                selected.SelectedItem = "Relief"
+                Click(f, "btnRemove")
+                selected.SelectedItem = "Ortho"
+                Click(f, "btnRemove")
+                available = Find(Of ListBox)(f, "lstAvailable").Items.Cast(Of String)().ToArray()
+                Click(f, "btnOK")
+            End Sub)
+            Assert.Equal(DialogResult.OK, form.ShowDialog())
+        End Using
+        Assert.Equal({"Ortho", "Relief"}, available)
+        Assert.Equal("Oblique", form.GetSelectedLayerNames())
+    End Sub
+
+    <Fact>
     Public Sub ConfigureBaselayersRefusesAStartYearAfterTheEndYear()
         Dim form As New ConfigureBaselayers()
         form.SetValues("2012-2005", New List(Of String) From {"Ortho"}, New List(Of String))
