@@ -37,7 +37,7 @@ Public Class ConfigureOverlaylayers
     ''' </summary>
     Public Sub SetValues(ByVal orientation As Global.Mivolor.Controls.OrientationType, ByVal datefilter As String, ByVal p_ListOfLayerSources As List(Of String), ByVal p_ListOfSelectedLayers As List(Of String))
         Try
-            listOfLayerSources = p_ListOfLayerSources
+            listOfLayerSources = If(p_ListOfLayerSources, New List(Of String))
             InitializeOrientationButtons()
             populateSelectYears()
             populateLayerSources(p_ListOfLayerSources)
