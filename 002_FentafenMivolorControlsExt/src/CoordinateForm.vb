@@ -132,6 +132,7 @@ Friend Class CoordinateForm
             _coordinates.EPSGName = listForm.EPSGName
             _coordinates.EPSGParams = listForm.EPSGParams
         End If
+        listForm.Dispose()
     End Sub
 
 End Class
