@@ -72,9 +72,9 @@ Friend Class Datasource
                 If arr2.Length = 2 Then
                     tmp = arr2(0)
                     If tmp.Contains(":") Then
-                        ' The first item is the user and the second the password; pieces after a
-                        ' second colon are ignored.
-                        Dim arr3() As String = tmp.Split(New String() {":"}, StringSplitOptions.RemoveEmptyEntries)
+                        ' The first item is the user and the second the password; the password is
+                        ' everything after the first colon.
+                        Dim arr3() As String = tmp.Split(New String() {":"}, 2, StringSplitOptions.None)
                         _user = arr3(0)
                         Dim pwd = arr3(1)
                         If encrypted Then
@@ -93,7 +93,7 @@ Friend Class Datasource
                 If arr2.Length = 1 Then
                     tmp = arr2(0)
                     If tmp.Contains(":") Then
-                        Dim arr3() As String = tmp.Split(New String() {":"}, StringSplitOptions.RemoveEmptyEntries)
+                        Dim arr3() As String = tmp.Split(New String() {":"}, 2, StringSplitOptions.None)
                         _user = arr3(0)
                         Dim pwd = arr3(1)
                         If encrypted Then
