@@ -290,12 +290,14 @@ Namespace Autodesk.AutoCAD.Interop.Common
         End Function
 
         ''' <summary>
-        ''' Inserts a reference to a defined block; an unknown block name raises an error.
+        ''' Inserts a reference to a defined block, with an attribute reference holding each attribute
+        ''' definition's default; an unknown block name raises an error.
         ''' </summary>
         Public Function InsertBlock(ByVal InsertionPoint As Object, ByVal Name As String, ByVal Xscale As Double, ByVal Yscale As Double, ByVal ZScale As Double, ByVal Rotation As Double) As AcadBlockReference
             Dim block As AcadBlock = _doc.Blocks.Find(Name)
             If block Is Nothing Then Throw New COMException("Block " & Name & " not found.", &H80020009)
-            Return Append(New AcadBlockReference With {.Name = block.Name, .InsertionPoint = ToPoint(InsertionPoint)})
+            Dim attributes As AcadAttributeReference() = block.OfType(Of AcadAttribute)().Select(Function(a) New AcadAttributeReference With {.TagString = a.TagString, .TextString = a.TextString, .Height = a.Height}).ToArray()
+            Return Append(New AcadBlockReference With {.Name = block.Name, .InsertionPoint = ToPoint(InsertionPoint), .Attributes = attributes})
         End Function
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
@@ -577,12 +579,29 @@ Namespace Autodesk.AutoCAD.Interop.Common
 
         Public Property Name As String
         Public Property InsertionPoint As Double()
+        Friend Attributes As AcadAttributeReference()
+
+        ''' <summary>
+        ''' The attribute references, as an array.
+        ''' </summary>
+        Public Function GetAttributes() As Object
+            Return Attributes
+        End Function
 
         Public Overrides ReadOnly Property ObjectName As String
             Get
                 Return "AcDbBlockReference"
             End Get
         End Property
+    End Class
+
+    ''' <summary>
+    ''' The value of one attribute in an inserted block.
+    ''' </summary>
+    Public Class AcadAttributeReference
+        Public Property TagString As String
+        Public Property TextString As String
+        Public Property Height As Double
     End Class
 
     ''' <summary>

@@ -489,6 +489,11 @@ errorhandler:
                 If Not selectedx = X Or Not selectedy = Y Then
                     selectedx = X
                     selectedy = Y
+                    Try
+                        RefreshMap()
+                    Catch
+                        ' Do nothing
+                    End Try
                 End If
 
                 SetActiveDocument()
@@ -1160,7 +1165,11 @@ errorhandler:
         For i As Integer = 0 To doc.Blocks.Count - 1
             newblock = doc.Blocks.Item(i)
             If newblock.Name = fieldname Then
-                blockfound = False
+                ' A block left without its attribute definition, as a cancelled pick leaves it, is
+                ' given one below.
+                For Each entity As Object In newblock
+                    If TypeOf entity Is AcadInteropCommon.AcadAttribute Then blockfound = True
+                Next
                 Exit For
             End If
         Next i
@@ -1171,11 +1180,15 @@ errorhandler:
         attmode = AcadInteropCommon.AcAttributeMode.acAttributeModeNormal
         prompt = ""
         point = doc.Utility.GetPoint(, "Enter a point for block with attribute: ")
-        If Not (newblock Is Nothing) Then
+        If Not blockfound AndAlso Not (newblock Is Nothing) Then
             attdef = newblock.AddAttribute(height, attmode, prompt, pnt, fieldname, CStr(measure))
         End If
 
         attblock = doc.ModelSpace.InsertBlock(point, fieldname, 1, 1, 1, 0)
+        For Each attref As AcadInteropCommon.AcadAttributeReference In attblock.GetAttributes()
+            attref.TextString = CStr(measure)
+            attref.Height = height
+        Next
 
         Exit Sub
 
@@ -1206,7 +1219,10 @@ errorhandler:
         coll = doc.SelectionSets.Add("Fentafen" & CStr(Date.Now))
         coll.SelectOnScreen()
 
-        If coll.Count = 0 Then Exit Sub
+        If coll.Count = 0 Then
+            coll.Delete()
+            Exit Sub
+        End If
 
         ' Selection set items are numbered from 0.
         For i As Integer = 0 To coll.Count - 1
@@ -1226,6 +1242,7 @@ errorhandler:
         Exit Sub
 
 errorhandler:
+        If Not coll Is Nothing Then coll.Delete()
         If Err.Number <> 0 Then Err.Raise(Err.Number, "ExtrudeEntity", Err.Description)
     End Sub
 
@@ -1432,6 +1449,7 @@ errorhandler:
         ss3.Delete()
         Exit Sub
 errorhandler:
+        If Not ss3 Is Nothing Then ss3.Delete()
         If Err.Number <> 0 Then Err.Raise(Err.Number, "AddFeatures", Err.Description)
     End Sub
 
