@@ -417,6 +417,10 @@ err_:
                 If (selectedx <> X) Or (selectedy <> Y) Then
                     selectedx = X
                     selectedy = Y
+                    Try
+                        RefreshMap()
+                    Catch
+                    End Try
                 End If
                 SetActiveDocument()
 
@@ -1003,7 +1007,7 @@ err_:
         For i = 0 To doc.Blocks.Count - 1
             blk = doc.Blocks.Item(i)
             If blk.Name = Fieldname Then
-                defFound = False
+                defFound = True
                 Exit For
             End If
         Next
@@ -1019,7 +1023,20 @@ err_:
 
         pt = doc.Utility.GetPoint(, "Enter a point for block with attribute: ")
         If Not blk Is Nothing Then
-            attDef = blk.AddAttribute(height, mode, Prompt, insertPt, Fieldname, measure)
+            ' The block's attribute definition takes the new value as its default. A block without
+            ' one, as a cancelled pick leaves it, is given one.
+            defFound = False
+            For i = 0 To blk.Count - 1
+                If TypeOf blk.Item(i) Is Autodesk.AutoCAD.Interop.Common.AcadAttribute Then
+                    attDef = blk.Item(i)
+                    If attDef.TagString = Fieldname Then
+                        attDef.TextString = measure
+                        attDef.Height = height
+                        defFound = True
+                    End If
+                End If
+            Next
+            If Not defFound Then attDef = blk.AddAttribute(height, mode, Prompt, insertPt, Fieldname, measure)
         End If
 
         'insert the block
@@ -1048,7 +1065,10 @@ err_:
         ' The selection set name carries the current time so each call uses a new name.
         selSet = doc.SelectionSets.Add("Fentafen" & DateTime.Now)
         selSet.SelectOnScreen()
-        If selSet.Count = 0 Then Exit Sub
+        If selSet.Count = 0 Then
+            selSet.Delete()
+            Exit Sub
+        End If
         Dim l As Integer
 
         For l = 0 To selSet.Count - 1
@@ -1062,6 +1082,7 @@ err_:
 
         Exit Sub
 err_:
+        If Not selSet Is Nothing Then selSet.Delete()
         If Err.Number <> 0 Then Err.Raise(Err.Number, "ExtrudeEntity", Err.Description)
     End Sub
 
@@ -1320,6 +1341,7 @@ err_:
         Exit Sub
 
 err_:
+        If Not ss Is Nothing Then ss.Delete()
         If Err.Number <> 0 Then Err.Raise(Err.Number, "AddFeatures", Err.Description)
     End Sub
 

@@ -358,6 +358,16 @@ Namespace Autodesk.AutoCAD.Interop.Common
         Public ReadOnly Property Name As String
         Public ReadOnly Property Origin As Double()
 
+        Public ReadOnly Property Count As Integer
+            Get
+                Return _items.Count
+            End Get
+        End Property
+
+        Public Function Item(ByVal Index As Integer) As AcadEntity
+            Return _items(Index)
+        End Function
+
         Public Function AddAttribute(ByVal Height As Double, ByVal Mode As AcAttributeMode, ByVal Prompt As String, ByVal InsertionPoint As Object, ByVal Tag As String, ByVal Value As String) As AcadAttribute
             Dim attribute As New AcadAttribute With {.Height = Height, .Mode = Mode, .PromptString = Prompt, .InsertionPoint = ToPoint(InsertionPoint), .TagString = Tag, .TextString = Value}
             attribute.Attach(_doc, _items)

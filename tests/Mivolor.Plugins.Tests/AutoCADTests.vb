@@ -111,6 +111,7 @@ Public Class AutoCADTests
     Public Sub LinkedDrawingIsRecentredOnTheViewerAndItsZoomOrPanMovesTheViewer(ByVal plugin As String)
         Setting("SynchronizeViews", True)
         Setting("Synchronized3", True)
+        Setting("ShowVisibleExtent", True)
         Host(plugin)
         _drawing.SetVariable("VIEWSIZE", 250.0)
         _viewer.GoToCoord(155000, 463000)
@@ -118,6 +119,7 @@ Public Class AutoCADTests
         Assert.Equal(155000, centre(0), 3)
         Assert.Equal(463000, centre(1), 3)
         Assert.Equal(250.0, _drawing.GetVariable("VIEWSIZE"))
+        Assert.Equal(centre, Entities(Of AcadPoint)("FentafenMivoLorSelectedPoint").Single().Coordinates)
 
         _drawing.SetVariable("VIEWCTR", New Double() {155500, 463200, 0})
         _drawing.HostEndCommand("zoom")
@@ -168,6 +170,11 @@ Public Class AutoCADTests
         Assert.Equal({0.0, 10.0, 0.0}, angular.ExtLine2EndPoint)
         Assert.Equal({5.0, 5.0, 0.0}, angular.TextPosition)
 
+        ' A cancelled pick leaves the block without its attribute definition; the next save adds it.
+        Using answerer As New ModalAnswerer(DialogResult.Yes, "1.5")
+            Raise(_viewer, "HeightMeasured", 1.0, "<Save as attribute>", "Height")
+            Assert.Equal(3, answerer.Answered.Count)
+        End Using
         _drawing.Utility.Picks.Enqueue(New Double() {40, 50, 0})
         Using answerer As New ModalAnswerer(DialogResult.Yes, "1.5")
             Raise(_viewer, "HeightMeasured", 8.75, "<Save as attribute>", "Height")
@@ -179,6 +186,16 @@ Public Class AutoCADTests
         Assert.Equal("Height", attribute.TagString)
         Assert.Equal("8.75", attribute.TextString)
         Assert.Equal(1.5, attribute.Height)
+
+        ' A second save in the same block shows its own value and adds no attribute definition.
+        _drawing.Utility.Picks.Enqueue(New Double() {60, 70, 0})
+        Using answerer As New ModalAnswerer(DialogResult.Yes, "2")
+            Raise(_viewer, "HeightMeasured", 9.5, "<Save as attribute>", "Height")
+        End Using
+        Assert.Single(_drawing.Blocks.Item(0).OfType(Of AcadAttribute)())
+        Dim value As AcadAttributeReference = CType(_drawing.ModelSpace.OfType(Of AcadBlockReference)().Last().GetAttributes(), AcadAttributeReference()).Single()
+        Assert.Equal("9.5", value.TextString)
+        Assert.Equal(2.0, value.Height)
     End Sub
 
     <Theory>
@@ -189,10 +206,13 @@ Public Class AutoCADTests
         Dim square As AcadLWPolyline = _drawing.ModelSpace.AddLightWeightPolyline(New Double() {0, 0, 10, 0, 10, 10, 0, 10})
         square.Closed = True
         Dim region As AcadRegion = CType(_drawing.ModelSpace.AddRegion(New AcadEntity() {square}), AcadRegion())(0)
+        ' Nothing picked at first; the selection set goes, so the next one in the same second can be made.
+        _drawing.Utility.ScreenSelections.Enqueue(New AcadEntity() {})
         _drawing.Utility.ScreenSelections.Enqueue(New AcadEntity() {region, square})
-        Using answerer As New ModalAnswerer(DialogResult.Yes)
+        Using answerer As New ModalAnswerer(DialogResult.Yes, DialogResult.Yes)
             Raise(_viewer, "HeightMeasured", 12.5, "<Save as extrusion (only for heights)>", "<Save as extrusion (only for heights)>")
-            Assert.Single(answerer.Answered)
+            Raise(_viewer, "HeightMeasured", 12.5, "<Save as extrusion (only for heights)>", "<Save as extrusion (only for heights)>")
+            Assert.Equal(2, answerer.Answered.Count)
         End Using
         Assert.Equal(1250.0, _drawing.ModelSpace.OfType(Of Acad3DSolid)().Single().Volume)
         Assert.Equal(0, _drawing.SelectionSets.Count)
