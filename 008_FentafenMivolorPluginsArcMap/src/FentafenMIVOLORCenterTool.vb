@@ -101,6 +101,7 @@ Partial Public Class FentafenMIVOLORCenterTool
             Ext.Logger.LogName = "Plugin_ArGIS_log.txt"
 
             currentDomain = AppDomain.CurrentDomain
+            RemoveHandler currentDomain.UnhandledException, AddressOf MyHandler
             AddHandler currentDomain.UnhandledException, AddressOf MyHandler
 
             ' This setup runs on every click, so GDAL is registered even if the GDAL block in the
