@@ -716,6 +716,7 @@ Partial Public Class FentafenMIVOLORDockableWindow
         Dim pQueryFilter As ISpatialFilter = New ESRI.ArcGIS.Geodatabase.SpatialFilter()
         Dim envelope As IEnvelope = New Envelope()
 
+        envelope.SpatialReference = sr
         ' Assign the coordinates to the envelope.
         envelope.PutCoords(xmin, ymin, xmax, ymax)
         ' Set the envelope as geometry for spatial query.
@@ -892,6 +893,7 @@ Partial Public Class FentafenMIVOLORDockableWindow
                 pFeature = pFeatCursor.NextFeature
             End Try
         End While
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCursor)
         ' Only point and multipoint features set first, so this runs once per layer and only for
         ' those.
         If first Then
@@ -923,6 +925,8 @@ Partial Public Class FentafenMIVOLORDockableWindow
     ''' the editor untouched.
     ''' </summary>
     Friend Shared Sub SaveMeasurement(ByVal measure As Double, ByVal tablename As String, ByVal fieldname As String)
+        Dim sessionStartedHere As Boolean = False
+        Dim operationOpen As Boolean = False
         Try
             ' A table or field name of "<None>" saves nothing.
             If tablename = "<None>" Or fieldname = "<None>" Then Exit Try
@@ -991,10 +995,12 @@ Partial Public Class FentafenMIVOLORDockableWindow
             Dim started As Boolean = (_editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing)
 
             If Not started Then _editor.StartEditing(workspace)
+            sessionStartedHere = Not started
 
             ' Wrapping the stores in one operation makes the whole write a single undoable step
             ' named "Save measurement".
             _editor.StartOperation()
+            operationOpen = True
 
             Dim pFeatCursor As IFeatureCursor = Nothing
             ' A Nothing filter returns every selected feature, so all of them receive the same
@@ -1008,11 +1014,14 @@ Partial Public Class FentafenMIVOLORDockableWindow
             End While
 
             _editor.StopOperation("Save measurement")
+            operationOpen = False
 
             If Not started Then _editor.StopEditing(True)
 
         Catch exc As Exception
-
+            If operationOpen Then _editor.AbortOperation()
+            If sessionStartedHere Then _editor.StopEditing(False)
+            MsgBox(exc.Message, , "FentafenMIVOLOR plug-in")
         End Try
     End Sub
 

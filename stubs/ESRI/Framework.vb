@@ -215,6 +215,7 @@ Namespace ESRI.ArcGIS.Editor
         Sub StartEditing(ByVal workspace As IWorkspace)
         Sub StartOperation()
         Sub StopOperation(ByVal menuText As String)
+        Sub AbortOperation()
         Sub StopEditing(ByVal saveChanges As Boolean)
     End Interface
 
@@ -250,6 +251,12 @@ Namespace ESRI.ArcGIS.Editor
             If Not _inOperation Then Throw New COMException("No operation is open.")
             _inOperation = False
             _workspace.EditLog.Add("StopOperation " & menuText)
+        End Sub
+
+        Public Sub AbortOperation() Implements IEditor.AbortOperation
+            If Not _inOperation Then Throw New COMException("No operation is open.")
+            _inOperation = False
+            _workspace.EditLog.Add("AbortOperation")
         End Sub
 
         Public Sub StopEditing(ByVal saveChanges As Boolean) Implements IEditor.StopEditing

@@ -189,7 +189,7 @@ Public Class ArcMapTests
 
     <Fact>
     Public Sub MeasurementIsStoredInTheSelectedFeaturesInOneEditOperation()
-        Dim layer As FeatureLayer = NewLayer("Parcels", {New Field("Height", esriFieldType.esriFieldTypeDouble), New Field("Label", esriFieldType.esriFieldTypeString), New Field("Built", esriFieldType.esriFieldTypeDate)}, NewPoint(1, 1), NewPoint(2, 2), NewPoint(3, 3))
+        Dim layer As FeatureLayer = NewLayer("Parcels", {New Field("Height", esriFieldType.esriFieldTypeDouble), New Field("Label", esriFieldType.esriFieldTypeString), New Field("Built", esriFieldType.esriFieldTypeDate), New Field("Floors", esriFieldType.esriFieldTypeSmallInteger)}, NewPoint(1, 1), NewPoint(2, 2), NewPoint(3, 3))
         _map.AddLayer(layer)
         Dim selection As SelectionSet = CType(layer.SelectionSet, SelectionSet)
         selection.Add(1)
@@ -219,6 +219,14 @@ Public Class ArcMapTests
         End Using
         Assert.Empty(log)
         Assert.Null(featureClass.GetFeature(1).Value(2))
+
+        ' A value the field cannot hold undoes the operation and the session begun for it, and says why.
+        Using answerer As New ModalAnswerer()
+            Raise(_viewer, "AreaMeasured", 40000.0, "Parcels", "Floors")
+            Assert.StartsWith("FentafenMIVOLOR plug-in|OK|", answerer.Answered.Single())
+        End Using
+        Assert.Equal({"StartEditing", "StartOperation", "AbortOperation", "StopEditing False"}, log)
+        Assert.Equal(ESRI.ArcGIS.Editor.esriEditState.esriStateNotEditing, editor.EditState)
     End Sub
 
 End Class
