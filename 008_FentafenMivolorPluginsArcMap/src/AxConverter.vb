@@ -15,8 +15,8 @@ Public Class AxConverter
         Return AxHost.GetFontFromIFont(font)
     End Function
     Public Shared Function GetPictureFromIPicture(ByVal picture As Object) As System.Drawing.Image
-        ' Likewise a picture that is already a .NET image.
-        If TypeOf picture Is System.Drawing.Image Then Return CType(picture, System.Drawing.Image)
+        ' A picture that is already a .NET image comes back as a copy, a new image as AxHost gives.
+        If TypeOf picture Is System.Drawing.Image Then Return CType(CType(picture, System.Drawing.Image).Clone(), System.Drawing.Image)
         Return AxHost.GetPictureFromIPicture(picture)
     End Function
 End Class

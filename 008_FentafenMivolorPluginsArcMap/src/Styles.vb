@@ -247,6 +247,7 @@ Module Styles
                 ' 70. This is still opacity, so 100 means opaque.
                 uv.AddBitmapSymbolInLayerStyle(layername, 0, False, s, CInt(symbol.XOffset), CInt(symbol.YOffset), -CInt(symbol.Angle), CInt(transparency * 100 / 255), 1)
             End If
+            img.Dispose()
         End If
 
     End Sub
@@ -301,14 +302,14 @@ Module Styles
         Dim lineCap As DashCap = DashCap.Flat
         Select Case symbol.Cap
             Case ESRI.ArcGIS.Display.esriLineCapStyle.esriLCSButt
-                lineCap = DashCap.Triangle
+                lineCap = DashCap.Flat
             Case ESRI.ArcGIS.Display.esriLineCapStyle.esriLCSRound
                 lineCap = DashCap.Round
             Case ESRI.ArcGIS.Display.esriLineCapStyle.esriLCSSquare
                 lineCap = DashCap.Flat
         End Select
 
-        Dim lineDashStyle As DashStyle = DashStyle.Dot
+        Dim lineDashStyle As DashStyle = DashStyle.Solid
 
         Dim lineJoinStyle As LineJoin = LineJoin.Miter
         Select Case symbol.Join
@@ -456,7 +457,8 @@ Module Styles
             Dim img As Image = AxConverter.GetPictureFromIPicture(symbol.Picture)
             Dim s As String = uv.GetNextCacheFile
             ' The image file is written before the texture brush refers to it by path.
-            img.Save(s)
+            If s <> String.Empty Then img.Save(s)
+            img.Dispose()
             Dim symbolOutline As ESRI.ArcGIS.Display.ILineSymbol = symbol.Outline
             If TypeOf symbolOutline Is ESRI.ArcGIS.Display.ISimpleLineSymbol Then
                 AddSimpleLineSymbolInLayerStyle(uv, CType(symbolOutline, ESRI.ArcGIS.Display.ISimpleLineSymbol), layername, transparency)
@@ -474,7 +476,7 @@ Module Styles
             End If
             ' The texture brush gets no transparency, so layer transparency reaches only the
             ' outline pens.
-            uv.AddTextureBrushInLayerStyle(layername, 0, False, s)
+            If s <> String.Empty Then uv.AddTextureBrushInLayerStyle(layername, 0, False, s)
         End If
 
     End Sub
