@@ -397,6 +397,7 @@ Public Class SettingsForm
                 GISProjectionName = pf.EPSGName
                 GISProjectionParams = pf.EPSGParams
             End If
+            pf.Dispose()
         End If
     End Sub
 
