@@ -42,7 +42,7 @@ namespace Mivolor.Controls {
             HatchType primitive = HatchType.Line;
             // This flag is cleared only by DiagonalCross. While it stays true, the group gets
             // Aliased edge mode further down.
-            bool useantialiasing = true;
+            bool usealiasededges = true;
             switch (style) {
                 #region Gdiplus Defined Hatch styles
                 case System.Drawing.Drawing2D.HatchStyle.Horizontal:
@@ -102,7 +102,7 @@ namespace Mivolor.Controls {
                     primitive = HatchType.Line;
                     // The rotated outline does not fall on whole pixels, so this case leaves the
                     // edge mode at its default.
-                    useantialiasing = false;
+                    usealiasededges = false;
                     break;
                 case System.Drawing.Drawing2D.HatchStyle.Percent05:
 
@@ -752,7 +752,7 @@ namespace Mivolor.Controls {
 
             // Children paint in the order they are added, so later entries cover earlier ones.
             DrawingGroup drawinggroup = new DrawingGroup();
-            if (useantialiasing) {
+            if (usealiasededges) {
                 // Aliased edges snap the one-unit strokes to whole device pixels instead of
                 // blending them across neighbours.
                 drawinggroup.SetValue(RenderOptions.EdgeModeProperty, EdgeMode.Aliased);
