@@ -262,7 +262,7 @@ errorhandler:
         UpdateAllBounds()
         RefreshMap()
 
-        Dim byLayer As Boolean
+        Dim discrete As Boolean
 
         ' Remove all layers from all views.
         MivolorViewer1.RemoveLayers(0, True, True, True)
@@ -287,10 +287,10 @@ errorhandler:
 
                     ' If view is discrete, transform  the xy coordinates to screen coordinates 
                     ' and update style properties.
-                    byLayer = MivolorViewer1.GetViewType(i) = "DISCRETE"
+                    discrete = MivolorViewer1.GetViewType(i) = "DISCRETE"
 
                     For Each item As String In layernames.Values()
-                        If byLayer Then
+                        If discrete Then
                             ' Discrete view; transform features.
                             MivolorViewer1.TransformFeatures(item, i, True)
                         Else
@@ -381,7 +381,7 @@ errorhandler:
 
         overlays = accept
 
-        Dim byLayer As Boolean
+        Dim discrete As Boolean
 
         ' Layers are removed from all views whether overlays are being turned on or off. Turning
         ' them off therefore clears the imagery of drawing features.
@@ -405,10 +405,10 @@ errorhandler:
 
                     ' If view is discrete, transform  the xy coordinates to screen coordinates 
                     ' and update style properties.
-                    byLayer = MivolorViewer1.GetViewType(i) = "DISCRETE"
+                    discrete = MivolorViewer1.GetViewType(i) = "DISCRETE"
 
                     For Each item As String In layernames.Values()
-                        If byLayer Then
+                        If discrete Then
                             ' Discrete view; transform features.
                             MivolorViewer1.TransformFeatures(item, i, True)
                         Else
@@ -418,7 +418,7 @@ errorhandler:
                     Next
 
                     ' Repaint view.
-                    If byLayer Then
+                    If discrete Then
                         MivolorViewer1.RedrawViewer(i)
                     Else
                         MivolorViewer1.RepaintViewer(i)
@@ -543,7 +543,7 @@ errorhandler:
 
         On Error GoTo errorhandler
 
-        Dim byLayer As Boolean
+        Dim discrete As Boolean
         ' When overlays are off, this exits before removing anything.
         If Not overlays Then Exit Sub
 
@@ -566,10 +566,10 @@ errorhandler:
 
                 ' If view is discrete, transform  the xy coordinates to screen coordinates 
                 ' and update style properties.
-                byLayer = MivolorViewer1.GetViewType(i) = "DISCRETE"
+                discrete = MivolorViewer1.GetViewType(i) = "DISCRETE"
 
                 For Each item As String In layernames.Values()
-                    If byLayer Then
+                    If discrete Then
                         ' Discrete view; transform features.
                         MivolorViewer1.TransformFeatures(item, i, True)
                     Else
@@ -579,7 +579,7 @@ errorhandler:
                 Next
 
                 ' Repaint view.
-                If byLayer Then
+                If discrete Then
                     MivolorViewer1.RedrawViewer(i)
                 Else
                     MivolorViewer1.RepaintViewer(i)
