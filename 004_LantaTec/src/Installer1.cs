@@ -104,12 +104,12 @@ namespace LantaTec
                     string srcFilename = Path.Combine(targetdir, "FentafenMivolorGeomedia.mdb");
 
                     string commonAppData = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData);
-                    string targetDir = Path.Combine(commonAppData, "Fentafen\\FentafenMIVOLOR plug-in for Geomedia");
+                    string appDataDir = Path.Combine(commonAppData, "Fentafen\\FentafenMIVOLOR plug-in for Geomedia");
 
-                    if (!Directory.Exists(targetDir))
-                        Directory.CreateDirectory(targetDir);
+                    if (!Directory.Exists(appDataDir))
+                        Directory.CreateDirectory(appDataDir);
 
-                    string targetFilename = Path.Combine(targetDir, "FentafenMivolorGeomedia.mdb");
+                    string targetFilename = Path.Combine(appDataDir, "FentafenMivolorGeomedia.mdb");
 
                     // An existing database is never overwritten, so a reinstall keeps the copy
                     // already in common application data. ResourcePath is written either way.
@@ -188,28 +188,28 @@ namespace LantaTec
                             };
             bool isRegistered = false;
 
-            // Despite the variable name, this opens the current user's hive in the 32-bit registry
-            // view, so the button entries are per-user and land in the 32-bit view even from a
-            // 64-bit process. UnregisterButton opens the same view.
-            RegistryKey localMachine = RegistryKey.OpenBaseKey(RegistryHive.CurrentUser, RegistryView.Registry32);
+            // This opens the current user's hive in the 32-bit registry view, so the button entries
+            // are per-user and land in the 32-bit view even from a 64-bit process. UnregisterButton
+            // opens the same view.
+            RegistryKey currentUser = RegistryKey.OpenBaseKey(RegistryHive.CurrentUser, RegistryView.Registry32);
 
-            if (localMachine == null)
+            if (currentUser == null)
                 return;
 
             foreach (string editionItem in arrEdition)
             {
                 // Check Edition, eg: "Software\\Intergraph\\GeoMedia Professional\\06.01"
-                RegistryKey keyEdition = localMachine.OpenSubKey(editionItem, true);
+                RegistryKey keyEdition = currentUser.OpenSubKey(editionItem, true);
 
                 // Only editions whose key already exists get the command. UserCommands is created
                 // under them if it is missing.
                 if (keyEdition != null)
                 {
                     // Check the button "UserCommands"
-                    RegistryKey keyUserCommands = localMachine.OpenSubKey(editionItem + "\\UserCommands", true);
+                    RegistryKey keyUserCommands = currentUser.OpenSubKey(editionItem + "\\UserCommands", true);
 
                     if (keyUserCommands == null)
-                        keyUserCommands = localMachine.CreateSubKey(editionItem + "\\UserCommands");
+                        keyUserCommands = currentUser.CreateSubKey(editionItem + "\\UserCommands");
 
                     // Probing starts at 41001 and moves up to the first free subkey name, so
                     // existing commands are never overwritten. If 41001 and 41002 exist, this
@@ -273,7 +273,7 @@ namespace LantaTec
                 }
             }
 
-            localMachine.Close();
+            currentUser.Close();
 
 
             // This shows only when none of the listed edition keys exist.
@@ -296,15 +296,15 @@ namespace LantaTec
                                   "Software\\Intergraph\\GeoMedia\\13.00",
                             };
 
-            RegistryKey localMachine = RegistryKey.OpenBaseKey(RegistryHive.CurrentUser, RegistryView.Registry32);
+            RegistryKey currentUser = RegistryKey.OpenBaseKey(RegistryHive.CurrentUser, RegistryView.Registry32);
 
-            if (localMachine == null)
+            if (currentUser == null)
                 return;
 
             foreach (string editionItem in arrEdition)
             {
                 // Check subkey UserCommands
-                RegistryKey keyTest = localMachine.OpenSubKey(editionItem + "\\UserCommands", true);
+                RegistryKey keyTest = currentUser.OpenSubKey(editionItem + "\\UserCommands", true);
 
                 if (keyTest != null)
                 {
@@ -354,7 +354,7 @@ namespace LantaTec
                 }
             }
 
-            localMachine.Close();
+            currentUser.Close();
         }
     }
 }
