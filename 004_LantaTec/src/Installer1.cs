@@ -225,18 +225,18 @@ namespace LantaTec
                         {
                             RegistryKey keyAdded = keyUserCommands.CreateSubKey(iSubKey.ToString());
 
-                            keyAdded.SetValue("CommandType", (int)4);
+                            keyAdded.SetValue("CommandType", 4);
                             // Uninstall finds the command by this exact Description text, so it
                             // must stay identical to the string compared in UnregisterButton.
                             keyAdded.SetValue("Description", "FentafenMIVOLOR Viewer");
-                            keyAdded.SetValue("EnableMask", (int)0x00010000);
-                            keyAdded.SetValue("IsModal", (int)0);
+                            keyAdded.SetValue("EnableMask", 0x00010000);
+                            keyAdded.SetValue("IsModal", 0);
                             keyAdded.SetValue("LargeColorBitmapPath", Path.Combine(targetdir, "BLOMURBEX_LC.bmp"));
                             keyAdded.SetValue("LargeMonoBitmapPath", Path.Combine(targetdir, "BLOMURBEX_LM.bmp"));
                             keyAdded.SetValue("SmallColorBitmapPath", Path.Combine(targetdir, "BLOMURBEX_SC.bmp"));
                             keyAdded.SetValue("SmallMonoBitmapPath", Path.Combine(targetdir, "BLOMURBEX_SM.bmp"));
                             // The stored value is 2 | 16 = 18.
-                            keyAdded.SetValue("ListenerMask", (int)(2 | 16));
+                            keyAdded.SetValue("ListenerMask", 2 | 16);
                             keyAdded.SetValue("ProgID", "FentafenMivolorGeomedia.FentafenMivoLor");
                             keyAdded.SetValue("ToolTip", "Open FentafenMIVOLOR Viewer");
 
