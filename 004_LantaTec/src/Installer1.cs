@@ -265,7 +265,7 @@ namespace LantaTec
                     {
                         // Increment existing value
                         int buttonCount = Convert.ToInt32(key);
-                        buttonCount++; //SPR65973
+                        buttonCount++;
                         keyUserCommands.SetValue("NumUserCommands", buttonCount);
                     }
 
@@ -322,7 +322,7 @@ namespace LantaTec
                             tmpKey.Close();
 
                             // Subkeys with no Description are left alone.
-                            if (key != null) //SPR65977
+                            if (key != null)
                             {
                                 string keyValue = Convert.ToString(key);
 
