@@ -338,7 +338,7 @@ namespace Mivolor.Controls
                         else if (dataset.RasterCount == 2)
                         {
                             // 2 band images treat the second band
-                            // as alpha band.  See bug 1384. 
+                            // as alpha band.
                             channelCount = 2;
                             bandMap[3] = band + 1;
                         }
@@ -832,7 +832,7 @@ namespace Mivolor.Controls
                         else if (ds.RasterCount == 2)
                         {
                             // 2 band images treat the second band
-                            // as alpha band.  See bug 1384. 
+                            // as alpha band.
                             nBandCount = 2;
                             // Unlike getBitmapBands, this version maps the second slot to band 1
                             // for two-band images, not to the alpha slot.
