@@ -1493,13 +1493,13 @@ namespace Mivolor.Controls
                         System.Drawing.Color col = img.GetPixel(w, h);
                         if (col.R < 2 && col.G < 2 && col.B < 2)
                         {
-                            System.Drawing.Color size = System.Drawing.Color.FromArgb(0, col);
-                            img.SetPixel(w, h, size);
+                            System.Drawing.Color recoloured = System.Drawing.Color.FromArgb(0, col);
+                            img.SetPixel(w, h, recoloured);
                         }
                         else if(col.A != 255)
                         {
-                            System.Drawing.Color size = System.Drawing.Color.FromArgb(255, col);
-                            img.SetPixel(w, h, size);
+                            System.Drawing.Color recoloured = System.Drawing.Color.FromArgb(255, col);
+                            img.SetPixel(w, h, recoloured);
                         }
                     }
             }
