@@ -674,7 +674,7 @@ namespace Mivolor.Controls
                         // on this instance.
                         if (_attributesPrepared_layers.Count < _HOW_MANY_LAYERS_USE_TO_DETERMINE_ENCODING) _HOW_MANY_LAYERS_USE_TO_DETERMINE_ENCODING = _attributesPrepared_layers.Count;
 
-                        List<byte> dataStringTily = new List<byte>();
+                        List<byte> sampleBytes = new List<byte>();
 
                         for (int iLayer = 0; iLayer < _HOW_MANY_LAYERS_USE_TO_DETERMINE_ENCODING; ++iLayer)
                         {
@@ -705,7 +705,7 @@ namespace Mivolor.Controls
                                             // re-encoded as UTF-8 bytes. This is the same byte
                                             // form that getAttributes decodes with the detected
                                             // encoding.
-                                            dataStringTily.AddRange(System.Text.Encoding.UTF8.GetBytes(orig));
+                                            sampleBytes.AddRange(System.Text.Encoding.UTF8.GetBytes(orig));
                                         }
                                     }
                                     iFeat++;
@@ -717,19 +717,19 @@ namespace Mivolor.Controls
                         // The detector sees the UTF-8 bytes of up to 10 layers times 40 features
                         // of string fields and returns at most 64 candidate encodings. UTF-8 wins
                         // whenever it appears anywhere among the candidates.
-                        Encoding[] allEnc = EncodingTools.DetectInputCodepages(dataStringTily.ToArray(), _HOW_MANY_SUGGESTIONS_OF_ENCODING_SEARCH);
-                        foreach (Encoding eoo in allEnc)
+                        Encoding[] allEnc = EncodingTools.DetectInputCodepages(sampleBytes.ToArray(), _HOW_MANY_SUGGESTIONS_OF_ENCODING_SEARCH);
+                        foreach (Encoding enc in allEnc)
                         {
-                            ControlLogger.Notify(EventType.EVENT_TYPE_TRACE_INFO, "Valid encodings founded: " + eoo.EncodingName + "," + eoo.CodePage + "," + eoo.BodyName);
-                            if (eoo == System.Text.Encoding.UTF8)
+                            ControlLogger.Notify(EventType.EVENT_TYPE_TRACE_INFO, "Valid encodings founded: " + enc.EncodingName + "," + enc.CodePage + "," + enc.BodyName);
+                            if (enc == System.Text.Encoding.UTF8)
                             {
-                                _DetectedEncoding = eoo;
+                                _DetectedEncoding = enc;
                             }
                         }
                         // Used only when UTF-8 was not among the candidates: the single best guess
                         // for the same sample. If that also gives nothing, UTF-8 is the final
                         // default, so _DetectedEncoding is never null after a successful prepare.
-                        if (_DetectedEncoding == null) _DetectedEncoding = EncodingTools.DetectInputCodepage(dataStringTily.ToArray());
+                        if (_DetectedEncoding == null) _DetectedEncoding = EncodingTools.DetectInputCodepage(sampleBytes.ToArray());
                         if (_DetectedEncoding == null) _DetectedEncoding = Encoding.UTF8;
                         ControlLogger.Notify(EventType.EVENT_TYPE_TRACE_INFO, "Determine codification for vector: " + _DetectedEncoding.EncodingName + "," + _DetectedEncoding.CodePage + "," + _DetectedEncoding.BodyName);
                         return 0;
