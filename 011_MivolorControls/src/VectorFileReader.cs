@@ -52,7 +52,7 @@ namespace Mivolor.Controls
             // Eight random letters keep concurrent in-memory loads from writing to the same temp
             // file. Next has an exclusive upper bound, so the letters run from the lowercase a
             // constant up to one before the z constant.
-            for (int i = 0; i < 8; ++i) asciChars += Convert.ToChar(random.Next((int)ConstantsAscii.ASCII_LOWERCASE_A, (int)ConstantsAscii.ASCII_LOWERCASE_Z));
+            for (int i = 0; i < 8; ++i) asciChars += Convert.ToChar(random.Next(ConstantsAscii.ASCII_LOWERCASE_A, ConstantsAscii.ASCII_LOWERCASE_Z));
             // The name starts with tempFileSuffix, so deleteTempFiles finds and removes it later.
             _filename = aux_file.Replace(".gml", "_" + asciChars + ".gml");
             _projection = projection;
