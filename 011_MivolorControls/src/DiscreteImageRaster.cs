@@ -223,11 +223,11 @@ namespace Mivolor.Controls
         {
             int d1 = 3;
             int d2 = 20;
-            Pen forme_r = new Pen(color, 3);
-            gr.DrawLine(forme_r, center.X - d1, center.Y, center.X - d2, center.Y);
-            gr.DrawLine(forme_r, center.X + d1 + 1, center.Y, center.X + d2, center.Y);
-            gr.DrawLine(forme_r, center.X, center.Y - d1, center.X, center.Y - d2);
-            gr.DrawLine(forme_r, center.X, center.Y + d1 + 1, center.X, center.Y + d2);                                                
+            Pen pen = new Pen(color, 3);
+            gr.DrawLine(pen, center.X - d1, center.Y, center.X - d2, center.Y);
+            gr.DrawLine(pen, center.X + d1 + 1, center.Y, center.X + d2, center.Y);
+            gr.DrawLine(pen, center.X, center.Y - d1, center.X, center.Y - d2);
+            gr.DrawLine(pen, center.X, center.Y + d1 + 1, center.X, center.Y + d2);                                                
         }
 
         public BitmapSource PreviewBitmap { get { return this._PreviewBitmapSource; } }
