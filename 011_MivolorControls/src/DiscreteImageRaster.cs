@@ -101,8 +101,8 @@ namespace Mivolor.Controls
                 }
                 else
                 {
-                    imageWidth = (int)(Math.Ceiling((double)BDiscreteImage.ImageCols));
-                    imageHeight = (int)(Math.Ceiling((double)BDiscreteImage.ImageRows));
+                    imageWidth = BDiscreteImage.ImageCols;
+                    imageHeight = BDiscreteImage.ImageRows;
                 }
 
                 // Tiles are 256 pixels square; a 600 by 300 image needs 3 by 2 tiles.
