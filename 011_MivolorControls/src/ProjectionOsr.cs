@@ -424,10 +424,10 @@ namespace Mivolor.Controls
         // Zones are 6 degrees wide and start at -180. For example, -3.2 / 6 + 31 = 30.47, which
         // floors to 30. Longitudes in [-180, 180) give zones 1 to 60.
         int huso = Convert.ToInt32(Math.Floor((longitude / 6) + 31));
-        int nothern = latitude >= 0 ? 600 : 700; //600 north, 700 south
+        int hemisphereOffset = latitude >= 0 ? 600 : 700; //600 north, 700 south
         // WGS 84 UTM codes are 32600 + zone in the north and 32700 + zone in the south, so zone 30
         // north is 32630.
-        return new ProjectionOsr(DefType.EPSG, "" + (32000 + nothern + huso));
+        return new ProjectionOsr(DefType.EPSG, "" + (32000 + hemisphereOffset + huso));
       }
     }
 
@@ -455,8 +455,8 @@ namespace Mivolor.Controls
     {
       lock (typeof(ProjectionOsr))
       {
-        int nothern = northern ? 600 : 700; //600 north, 700 south
-        return new ProjectionOsr(DefType.EPSG, "" + (32000 + nothern + huso));
+        int hemisphereOffset = northern ? 600 : 700; //600 north, 700 south
+        return new ProjectionOsr(DefType.EPSG, "" + (32000 + hemisphereOffset + huso));
       }
     }
 
