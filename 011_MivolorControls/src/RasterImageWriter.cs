@@ -185,23 +185,23 @@ namespace Mivolor.Controls
                             new Exception("Dataset not initializated!!");
                     }
 
-                    OSGeo.OSR.SpatialReference srcwkt = new OSGeo.OSR.SpatialReference("");
-                    srcwkt.ImportFromProj4(_srcProjection.Proj4);
+                    OSGeo.OSR.SpatialReference src_srs = new OSGeo.OSR.SpatialReference("");
+                    src_srs.ImportFromProj4(_srcProjection.Proj4);
                     string src_wkt;
-                    srcwkt.ExportToWkt(out src_wkt);
+                    src_srs.ExportToWkt(out src_wkt);
 
                     string dst_wkt;
 
-                    OSGeo.OSR.SpatialReference dstwkt = new OSGeo.OSR.SpatialReference("");
+                    OSGeo.OSR.SpatialReference dst_srs = new OSGeo.OSR.SpatialReference("");
                     if (_tgtProjection.EPSG != 0)
                     {
-                        dstwkt.ImportFromEPSG(_tgtProjection.EPSG);
-                        dstwkt.ExportToWkt(out dst_wkt);
+                        dst_srs.ImportFromEPSG(_tgtProjection.EPSG);
+                        dst_srs.ExportToWkt(out dst_wkt);
                     }
                     else
                     {
-                        dstwkt.ImportFromProj4(_tgtProjection.Proj4);
-                        dstwkt.ExportToWkt(out dst_wkt);
+                        dst_srs.ImportFromProj4(_tgtProjection.Proj4);
+                        dst_srs.ExportToWkt(out dst_wkt);
                     }
 
                     // The result of this call is discarded, so it has no effect on the copy.
@@ -979,19 +979,19 @@ namespace Mivolor.Controls
             ProjectionOsr _tgtProjection
             )
         {
-            OSGeo.OSR.SpatialReference dstwkt = new OSGeo.OSR.SpatialReference("");
+            OSGeo.OSR.SpatialReference dst_srs = new OSGeo.OSR.SpatialReference("");
             string dst_wkt = string.Empty;
 
             // An EPSG code takes precedence. The Proj4 string is used only when EPSG is 0.
             if (_tgtProjection.EPSG != 0)
             {
-                dstwkt.ImportFromEPSG(_tgtProjection.EPSG);
-                dstwkt.ExportToWkt(out dst_wkt);
+                dst_srs.ImportFromEPSG(_tgtProjection.EPSG);
+                dst_srs.ExportToWkt(out dst_wkt);
             }
             else
             {
-                dstwkt.ImportFromProj4(_tgtProjection.Proj4);
-                dstwkt.ExportToWkt(out dst_wkt);
+                dst_srs.ImportFromProj4(_tgtProjection.Proj4);
+                dst_srs.ExportToWkt(out dst_wkt);
             }
 
             // The .prj path is built by replacing the extension text, so a name containing that
