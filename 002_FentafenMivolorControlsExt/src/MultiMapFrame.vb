@@ -33,7 +33,7 @@ Partial Public Class MultiMapFrame
     ''' </summary>
     Private Const deg2rad As Double = 0.0174532925199433
 
-    Private _c As Coordinates
+    Private _lastCoord As Coordinates
     Private _tableinfos As List(Of String)
     ''' <summary>
     ''' Every MapFrame the control owns. It is kept apart from the list of currently active
@@ -262,8 +262,8 @@ Partial Public Class MultiMapFrame
     ''' back where it already is.
     ''' </summary>
     Public Function IsNearToLastCoord(ByVal x As Double, ByVal y As Double, ByVal distance As Double) As Boolean
-        If _c Is Nothing Then Return False
-        Return Math.Sqrt((x - _c.X) * (x - _c.X) + (y - _c.Y) * (y - _c.Y)) <= distance
+        If _lastCoord Is Nothing Then Return False
+        Return Math.Sqrt((x - _lastCoord.X) * (x - _lastCoord.X) + (y - _lastCoord.Y) * (y - _lastCoord.Y)) <= distance
     End Function
 
     Public Function GetVisibleULx(ByVal viewIndex As Integer) As Double
@@ -666,12 +666,12 @@ Partial Public Class MultiMapFrame
     End Sub
 
     Private Sub SetLastCoord(ByVal x As Double, ByVal y As Double)
-        _c = New Coordinates()
-        _c.X = x
-        _c.Y = y
-        _c.EPSG = UserSettings.GISProjectionEPSG
-        _c.EPSGName = UserSettings.GISProjectionName
-        _c.EPSGParams = UserSettings.GISProjectionParams
+        _lastCoord = New Coordinates()
+        _lastCoord.X = x
+        _lastCoord.Y = y
+        _lastCoord.EPSG = UserSettings.GISProjectionEPSG
+        _lastCoord.EPSGName = UserSettings.GISProjectionName
+        _lastCoord.EPSGParams = UserSettings.GISProjectionParams
     End Sub
 
     ''' <summary>
@@ -768,7 +768,7 @@ Partial Public Class MultiMapFrame
     Private Sub SetLayout(ByVal layoutType As Layout)
         ' The views of the layout show the place that the viewer showed last, taken before the
         ' views' own ExtentChanged, as they switch modes, moves it.
-        Dim place As Coordinates = If(_c, New Coordinates() With {.X = UserSettings.LastX, .Y = UserSettings.LastY})
+        Dim place As Coordinates = If(_lastCoord, New Coordinates() With {.X = UserSettings.LastX, .Y = UserSettings.LastY})
         _allowSplitterMovedEvent = False
         Try
             SplitContainer1.Panel1Collapsed = False
