@@ -376,8 +376,8 @@ Public Class SettingsForm
     Private Sub btnSelectProjection_Click(sender As System.Object, e As System.EventArgs) Handles btnSelectProjection.Click
         Dim epsgMsg As String = Translator.OptionsForm4
         Dim executingAssembly As String = System.Reflection.Assembly.GetExecutingAssembly().Location
-        Dim mySharpMapFileInfo As New FileInfo(executingAssembly)
-        Dim myProjectionPath As String = mySharpMapFileInfo.DirectoryName
+        Dim assemblyFileInfo As New FileInfo(executingAssembly)
+        Dim myProjectionPath As String = assemblyFileInfo.DirectoryName
         myProjectionPath = Path.Combine(myProjectionPath, "epsg")
         'Test if the projection file exists
         If Not File.Exists(myProjectionPath) Then
