@@ -190,7 +190,7 @@ namespace Mivolor.Controls.Vector
 				if (_points.Count > 0)
 				{
 					// Create points vector layer
-					string pointsLyrName = Enum.GetName(typeof(GEOMETRY_TYPE), 0).ToString().ToLower();
+					string pointsLyrName = Enum.GetName(typeof(GEOMETRY_TYPE), GEOMETRY_TYPE.POINT).ToLower();
 					OSGeo.OGR.Layer memoryLayer = memoryDS.CreateLayer(pointsLyrName, srs, wkbGeometryType.wkbMultiPoint, null);					
 					
 					if (memoryLayer == null)
@@ -208,7 +208,7 @@ namespace Mivolor.Controls.Vector
 				if (_lines.Count > 0)
 				{
 					// Create lines vector layer
-					string polLyrName = Enum.GetName(typeof(GEOMETRY_TYPE), 1).ToString().ToLower();
+					string polLyrName = Enum.GetName(typeof(GEOMETRY_TYPE), GEOMETRY_TYPE.LINE).ToLower();
 					OSGeo.OGR.Layer memoryLayer = memoryDS.CreateLayer(polLyrName, srs, wkbGeometryType.wkbMultiLineString, null);
 
 					if (memoryLayer == null)
@@ -226,7 +226,7 @@ namespace Mivolor.Controls.Vector
 				if (_polygons.Count > 0)
 				{
 					// Create polygons vector layer
-					string polLyrName = Enum.GetName(typeof(GEOMETRY_TYPE), 2).ToString().ToLower();
+					string polLyrName = Enum.GetName(typeof(GEOMETRY_TYPE), GEOMETRY_TYPE.POLYGON).ToLower();
 					OSGeo.OGR.Layer memoryLayer = memoryDS.CreateLayer(polLyrName, srs, wkbGeometryType.wkbMultiPolygon, null);
 
 					if (memoryLayer == null)
@@ -366,7 +366,7 @@ namespace Mivolor.Controls.Vector
 					if (_points.Count > 0)
 					{
 						// Create points vector layer
-						string pointsLyrName = Enum.GetName(typeof(GEOMETRY_TYPE), 0).ToString().ToLower();
+						string pointsLyrName = Enum.GetName(typeof(GEOMETRY_TYPE), GEOMETRY_TYPE.POINT).ToLower();
 						OSGeo.OGR.Layer dxfmapLayer = dataSource.CreateLayer(pointsLyrName, srs, wkbGeometryType.wkbMultiPoint, null);
 
 						if (dxfmapLayer == null)
@@ -384,7 +384,7 @@ namespace Mivolor.Controls.Vector
 					if (_lines.Count > 0)
 					{
 						// Create lines vector layer
-						string polLyrName = Enum.GetName(typeof(GEOMETRY_TYPE), 1).ToString().ToLower();
+						string polLyrName = Enum.GetName(typeof(GEOMETRY_TYPE), GEOMETRY_TYPE.LINE).ToLower();
 						OSGeo.OGR.Layer dxfmapLayer = dataSource.CreateLayer(polLyrName, srs, wkbGeometryType.wkbMultiLineString, null);
 
 						if (dxfmapLayer == null)
@@ -402,7 +402,7 @@ namespace Mivolor.Controls.Vector
 					if (_polygons.Count > 0)
 					{
 						// Create polygons vector layer
-						string polLyrName = Enum.GetName(typeof(GEOMETRY_TYPE), 2).ToString().ToLower();
+						string polLyrName = Enum.GetName(typeof(GEOMETRY_TYPE), GEOMETRY_TYPE.POLYGON).ToLower();
 						OSGeo.OGR.Layer dxfmapLayer = dataSource.CreateLayer(polLyrName, srs, wkbGeometryType.wkbMultiPolygon, null);
 
 						if (dxfmapLayer == null)

@@ -190,7 +190,7 @@ namespace Mivolor.Controls.Controls.Layers.Vector
 
                 if (_points.Count > 0)
                 {
-                    string _name = System.Enum.GetName(typeof(GEOMETRY_TYPE), GEOMETRY_TYPE.POINT).ToString().ToLower();
+                    string _name = System.Enum.GetName(typeof(GEOMETRY_TYPE), GEOMETRY_TYPE.POINT).ToLower();
                     OSGeo.OGR.Layer dataLayer = dataSource.CreateLayer(_name, sr, OSGeo.OGR.wkbGeometryType.wkbMultiPoint, null);
                     if (dataLayer == null)
                     {
@@ -203,7 +203,7 @@ namespace Mivolor.Controls.Controls.Layers.Vector
                 }
                 if (_lines.Count > 0)
                 {
-                    string _name = System.Enum.GetName(typeof(GEOMETRY_TYPE), GEOMETRY_TYPE.LINE).ToString().ToLower();
+                    string _name = System.Enum.GetName(typeof(GEOMETRY_TYPE), GEOMETRY_TYPE.LINE).ToLower();
                     OSGeo.OGR.Layer dataLayer = dataSource.CreateLayer(_name, sr, OSGeo.OGR.wkbGeometryType.wkbMultiLineString, null);
                     if (dataLayer == null)
                     {
@@ -215,7 +215,7 @@ namespace Mivolor.Controls.Controls.Layers.Vector
                 }
                 if (_polygons.Count > 0)
                 {
-                    string _name = System.Enum.GetName(typeof(GEOMETRY_TYPE), GEOMETRY_TYPE.POLYGON).ToString().ToLower();
+                    string _name = System.Enum.GetName(typeof(GEOMETRY_TYPE), GEOMETRY_TYPE.POLYGON).ToLower();
                     OSGeo.OGR.Layer dataLayer = dataSource.CreateLayer(_name, sr, OSGeo.OGR.wkbGeometryType.wkbMultiPolygon, null);
                     if (dataLayer == null)
                     {
@@ -352,7 +352,7 @@ namespace Mivolor.Controls.Controls.Layers.Vector
 					//generate layer with point features.
 					if (_points.Count > 0)
 					{
-						string _name = System.Enum.GetName(typeof(GEOMETRY_TYPE), GEOMETRY_TYPE.POINT).ToString().ToLower();
+						string _name = System.Enum.GetName(typeof(GEOMETRY_TYPE), GEOMETRY_TYPE.POINT).ToLower();
 						OSGeo.OGR.Layer dataLayer = dataSource.CreateLayer(_name, sr, OSGeo.OGR.wkbGeometryType.wkbMultiPoint, null);
 						if (dataLayer == null)
 						{
@@ -367,7 +367,7 @@ namespace Mivolor.Controls.Controls.Layers.Vector
 					//generate layer with line features.
 					if (_lines.Count > 0)
 					{
-						string _name = System.Enum.GetName(typeof(GEOMETRY_TYPE), GEOMETRY_TYPE.LINE).ToString().ToLower();
+						string _name = System.Enum.GetName(typeof(GEOMETRY_TYPE), GEOMETRY_TYPE.LINE).ToLower();
 						OSGeo.OGR.Layer dataLayer = dataSource.CreateLayer(_name, sr, OSGeo.OGR.wkbGeometryType.wkbMultiLineString, null);
 						if (dataLayer == null)
 						{
@@ -381,7 +381,7 @@ namespace Mivolor.Controls.Controls.Layers.Vector
 					//generate layer with polygon features.
 					if (_polygons.Count > 0)
 					{
-						string _name = System.Enum.GetName(typeof(GEOMETRY_TYPE), GEOMETRY_TYPE.POLYGON).ToString().ToLower();
+						string _name = System.Enum.GetName(typeof(GEOMETRY_TYPE), GEOMETRY_TYPE.POLYGON).ToLower();
 						OSGeo.OGR.Layer dataLayer = dataSource.CreateLayer(_name, sr, OSGeo.OGR.wkbGeometryType.wkbMultiPolygon, null);
 						if (dataLayer == null)
 						{
