@@ -367,54 +367,54 @@ namespace Mivolor.Controls.Vector
 					{
 						// Create points vector layer
 						string pointsLyrName = Enum.GetName(typeof(GEOMETRY_TYPE), GEOMETRY_TYPE.POINT).ToLower();
-						OSGeo.OGR.Layer dxfmapLayer = dataSource.CreateLayer(pointsLyrName, srs, wkbGeometryType.wkbMultiPoint, null);
+						OSGeo.OGR.Layer dataLayer = dataSource.CreateLayer(pointsLyrName, srs, wkbGeometryType.wkbMultiPoint, null);
 
-						if (dxfmapLayer == null)
+						if (dataLayer == null)
 						{
 							ControlLogger.Notify(EventType.EVENT_TYPE_TRACE_ERROR, "Error generating vector layer " + _filename);
 							return;
 						}
 
 						//Write geometry and attributes to points vector layer
-						writeVectorGeomAndAtts(dxfmapLayer, _points, prjConv);
+						writeVectorGeomAndAtts(dataLayer, _points, prjConv);
 
-						dxfmapLayer.Dispose();
+						dataLayer.Dispose();
 					}
 
 					if (_lines.Count > 0)
 					{
 						// Create lines vector layer
 						string polLyrName = Enum.GetName(typeof(GEOMETRY_TYPE), GEOMETRY_TYPE.LINE).ToLower();
-						OSGeo.OGR.Layer dxfmapLayer = dataSource.CreateLayer(polLyrName, srs, wkbGeometryType.wkbMultiLineString, null);
+						OSGeo.OGR.Layer dataLayer = dataSource.CreateLayer(polLyrName, srs, wkbGeometryType.wkbMultiLineString, null);
 
-						if (dxfmapLayer == null)
+						if (dataLayer == null)
 						{
 							ControlLogger.Notify(EventType.EVENT_TYPE_TRACE_ERROR, "Error generating vector layer " + _filename);
 							return;
 						}
 
 						//Write geometry and attributes to lines vector layer
-						writeVectorGeomAndAtts(dxfmapLayer, _lines, prjConv);
+						writeVectorGeomAndAtts(dataLayer, _lines, prjConv);
 
-						dxfmapLayer.Dispose();
+						dataLayer.Dispose();
 					}
 
 					if (_polygons.Count > 0)
 					{
 						// Create polygons vector layer
 						string polLyrName = Enum.GetName(typeof(GEOMETRY_TYPE), GEOMETRY_TYPE.POLYGON).ToLower();
-						OSGeo.OGR.Layer dxfmapLayer = dataSource.CreateLayer(polLyrName, srs, wkbGeometryType.wkbMultiPolygon, null);
+						OSGeo.OGR.Layer dataLayer = dataSource.CreateLayer(polLyrName, srs, wkbGeometryType.wkbMultiPolygon, null);
 
-						if (dxfmapLayer == null)
+						if (dataLayer == null)
 						{
 							ControlLogger.Notify(EventType.EVENT_TYPE_TRACE_ERROR, "Error generating vector layer " + _filename);
 							return;
 						}
 
 						//Write geometry and attributes to area vector layer
-						writeVectorGeomAndAtts(dxfmapLayer, _polygons, prjConv);
+						writeVectorGeomAndAtts(dataLayer, _polygons, prjConv);
 						
-						dxfmapLayer.Dispose();
+						dataLayer.Dispose();
 					}
 				}
 
