@@ -37,7 +37,7 @@ namespace Mivolor.Controls.Vector
             // Outer container holds the printing scale; Release ends it, which also discards the
             // inner geometry container if still open.
             printingScaleFactorGraphicsContainer = g.BeginContainer();
-            if (mapMode.DPI != 96)
+            if (mapMode.DPI != MapMode.SCREEN_DPI)
                 g.ScaleTransform(mapMode.PrintingScaleFactor, mapMode.PrintingScaleFactor);
             // In Discrete view, or Mosaic below OrthoZoom 18, geometries are drawn through a
             // scene-to-screen transform on the Graphics. Otherwise points are converted to screen
