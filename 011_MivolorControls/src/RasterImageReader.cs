@@ -10,6 +10,7 @@ using OSGeo.OSR;
 
 using DotSpatial.Topology;
 using Mivolor.Controls.Projections;
+using Mivolor.Utils;
 using System.Drawing;
 using System.Drawing.Imaging;
 using Driver = OSGeo.GDAL.Driver;
@@ -1058,9 +1059,9 @@ namespace Mivolor.Controls
                         string uname = string.Empty;
                         Random rnd = new Random();
                         // Eight random lowercase letters make the temporary name unique.
-                        // rnd.Next(97, 122) excludes 122, so the letters run from 'a' to 'y'.
+                        // Next excludes the z code, so the letters run from 'a' to 'y'.
                         for (int i = 0; i < 8; i++)
-                            uname += Convert.ToChar(rnd.Next(97, 122));
+                            uname += Convert.ToChar(rnd.Next(ConstantsAscii.ASCII_LOWERCASE_A, ConstantsAscii.ASCII_LOWERCASE_Z));
                         tiff_temp_name += ("_" + uname);
 
                         Driver mem = Gdal.GetDriverByName("MEM");
@@ -1123,7 +1124,7 @@ namespace Mivolor.Controls
                     string uname = string.Empty;
                     Random rnd = new Random();
                     for (int i = 0; i < 8; i++)
-                        uname += Convert.ToChar(rnd.Next(97, 122));
+                        uname += Convert.ToChar(rnd.Next(ConstantsAscii.ASCII_LOWERCASE_A, ConstantsAscii.ASCII_LOWERCASE_Z));
                     tiff_temp_name += ("_" + uname);
 
                     bool transparentInfo = false;

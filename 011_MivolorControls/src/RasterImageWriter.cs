@@ -11,6 +11,7 @@ using System.Windows.Media;
 using System.Windows.Media.Imaging;
 using Mivolor.Controls.Controls.Layers.Raster;
 using Mivolor.Controls.Projections;
+using Mivolor.Utils;
 
 namespace Mivolor.Controls
 {
@@ -100,12 +101,12 @@ namespace Mivolor.Controls
         
                     Random tmp_rnd = new Random();
                     // Eight random lowercase letters make the temporary file name unique.
-                    // Next(97,122) excludes 122, so the range is a to y.
+                    // Next excludes the z code, so the range is a to y.
                     for(int i = 0; i < 8; i++)
                     {
                         tmp_string +=
                             Convert.ToChar(
-                                tmp_rnd.Next(97, 122));
+                                tmp_rnd.Next(ConstantsAscii.ASCII_LOWERCASE_A, ConstantsAscii.ASCII_LOWERCASE_Z));
                     }
 
                     string file_extension = 

@@ -12,6 +12,7 @@ using Mivolor.Controls.Vector;
 using href.Utils;
 using System.Collections.ObjectModel;
 using Mivolor.Controls.Geometries;
+using Mivolor.Utils;
 
 namespace Mivolor.Controls
 {
@@ -185,13 +186,13 @@ namespace Mivolor.Controls
         public StreamVectorFileReader(Byte[] bts, ProjectionOsr projection)
         {
             // Builds an 8-letter random suffix so that several readers created from bytes get
-            // separate files. Next(97, 122) excludes the upper bound, so each letter is 'a'
+            // separate files. Next excludes the upper bound, so each letter is 'a'
             // through 'y'.
             String sufijo = string.Empty;
             Random rnd = new Random();
             for (int i = 0; i < 8; i++) 
             {
-                sufijo += Convert.ToChar(rnd.Next(97, 122));
+                sufijo += Convert.ToChar(rnd.Next(ConstantsAscii.ASCII_LOWERCASE_A, ConstantsAscii.ASCII_LOWERCASE_Z));
             }
             // For example, "BDKInTemp.gml" in the temp folder becomes "BDKInTemp_kqmzabte.gml".
             _filename = aux_file.Replace(".gml", "_" + sufijo + ".gml");
