@@ -128,7 +128,7 @@ Public Class ConfigureBaselayers
             Dim counter As Integer = 0
             For Each item In p_ComboBox.Items
                 Dim itemString As String = CType(item, String)
-                If itemString.ToString.Equals(p_Value.ToString) Then
+                If itemString.Equals(p_Value.ToString) Then
                     index = counter
                     Exit For
                 End If
