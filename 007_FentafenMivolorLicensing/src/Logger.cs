@@ -82,9 +82,9 @@ namespace Fentafen.Mivolor.Licensing
                     foreach (PropertyData data in videocard.Properties)
                     {
                         if (data.Value != null)
-                            sb.Append(data.Name.ToString() + ": " + data.Value.ToString() + ", ");
+                            sb.Append(data.Name + ": " + data.Value.ToString() + ", ");
                         else
-                            sb.Append(data.Name.ToString() + ": NULL, ");
+                            sb.Append(data.Name + ": NULL, ");
                     }
                 }
                 #endregion
