@@ -599,7 +599,7 @@ namespace Mivolor.Controls
         public void InsertVertex(int x, int y)
         {
             MapMode mapMode = this.Map.MapMode;
-            int patternEndIndex = -1;
+            int vertexIndex = -1;
             System.Drawing.Point mapPoint = new System.Drawing.Point(x, y);
 
             List<Feature> features = _layer.SelectGeometries(mapMode, x, y);
@@ -610,22 +610,22 @@ namespace Mivolor.Controls
                 if (feature.Geometry is Mivolor.Controls.Geometries.LineString || feature.Geometry is AbstractGeometryCollection<Mivolor.Controls.Geometries.LineString>)
                 {
                     Mivolor.Controls.Geometries.LineString lineString = GetLineString(feature);
-                    patternEndIndex = lineString.FindLastIndexOfLineSegment(mapMode, x, y);
-                    if (patternEndIndex >= 0)
+                    vertexIndex = lineString.FindLastIndexOfLineSegment(mapMode, x, y);
+                    if (vertexIndex >= 0)
                     {
                         // Insert puts the new vertex before the vertex at the returned index and
                         // shifts that vertex and later ones up by one. For example, a returned 3
                         // puts the new vertex at 3 and the old vertex 3 at 4.
-                        lineString.Vertices.Insert(patternEndIndex, mapMode.TransformFromScreenToPixelPointAndWorldPoint(mapPoint));
+                        lineString.Vertices.Insert(vertexIndex, mapMode.TransformFromScreenToPixelPointAndWorldPoint(mapPoint));
                     }
                 }
                 else if (feature.Geometry is Mivolor.Controls.Geometries.Polygon || feature.Geometry is AbstractGeometryCollection<Mivolor.Controls.Geometries.Polygon>)
                 {
                     Mivolor.Controls.Geometries.Polygon polygon = GetPolygon(feature);
-                    patternEndIndex = polygon.FindLastIndexOfLineSegment(mapMode, x, y);
-                    if (patternEndIndex >= 0)
+                    vertexIndex = polygon.FindLastIndexOfLineSegment(mapMode, x, y);
+                    if (vertexIndex >= 0)
                     {
-                        polygon.ExteriorRing.Vertices.Insert(patternEndIndex, mapMode.TransformFromScreenToPixelPointAndWorldPoint(mapPoint));
+                        polygon.ExteriorRing.Vertices.Insert(vertexIndex, mapMode.TransformFromScreenToPixelPointAndWorldPoint(mapPoint));
                     }
                 }
 
@@ -634,11 +634,11 @@ namespace Mivolor.Controls
                 _newVertexState = true;
                 _isMouseDown = true;
                 _selectedFeatureToDrag = feature;
-                _indexOfSelectedVertex = patternEndIndex;
+                _indexOfSelectedVertex = vertexIndex;
                 HighlightFeatureBorder(feature);
                 // Moves the vertex at the held index to the insertion point again, which also
                 // recomputes the centroid.
-                if (patternEndIndex >= 0)
+                if (vertexIndex >= 0)
                 {
                     UpdateLineAndPolygonGeometry(mapPoint);
                 }
