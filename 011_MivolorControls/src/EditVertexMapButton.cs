@@ -458,7 +458,7 @@ namespace Mivolor.Controls
         /// <returns>true if allowed, false otherwise.</returns>
         private bool IsValid(MouseButton button)
         {
-            bool allowdEdit = true;
+            bool allowEdit = true;
             // InvalidDrawingEvent is raised only for a disabled layer. A released tool, a missing
             // map or a read-only layer is refused silently.
             if (!_pressed || _map == null || _layer == null || !_layer.Enabled || !_layer.Editable)
@@ -471,18 +471,18 @@ namespace Mivolor.Controls
                     }
                 }                    
 
-                allowdEdit = false;
+                allowEdit = false;
             }
 
             // Except after InsertVertex() method, only the left button on the map will invoke this.
-            if (allowdEdit && !_newVertexState)
+            if (allowEdit && !_newVertexState)
             {  
                 if (button != MouseButton.Left)
                 {
-                    allowdEdit = false;
+                    allowEdit = false;
                 }
             }
-            return allowdEdit;
+            return allowEdit;
         }
 
 
