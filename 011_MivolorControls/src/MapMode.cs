@@ -707,12 +707,10 @@ namespace Mivolor.Controls
             // Scaling happens about the view centre, matching the transform stack of
             // TransformGraphicsFromSceneToScreen. E.g. Width 200, Scale 2 and scene x 150 give 100
             // + 50 × 2 = 200. TransformFromScreenToScene undoes this.
-            double destX = (double)(centerX + (transformedPoint.X - centerX) * this.Scale);
-            double destY = (double)(centerY + (transformedPoint.Y - centerY) * this.Scale);
+            double destX = centerX + (transformedPoint.X - centerX) * this.Scale;
+            double destY = centerY + (transformedPoint.Y - centerY) * this.Scale;
 
-            XY p = new XY(destX, destY);
-
-            return p;
+            return new XY(destX, destY);
         }
 
         // optimized version of method TransformFromPixelPointToScreen
