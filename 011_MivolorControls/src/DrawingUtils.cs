@@ -399,9 +399,7 @@ namespace Mivolor.Controls
             double width = image.Width;
             double height = image.Height;
             //уголок в радианах
-            double rang = angle * Math.PI / 180;
-
-            double angle_rad = rang;
+            double angle_rad = angle * Math.PI / 180;
             // Normalises only negative angles; values of 2π or more are not reduced and end up in
             // the last quadrant branch.
             while(angle_rad<0)
