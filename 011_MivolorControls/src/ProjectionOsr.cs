@@ -411,8 +411,7 @@ namespace Mivolor.Controls
             // zone 30N". If the WKT has no quote, Substring throws.
             int a = wkt.IndexOf("\"") + 1;
             int b = wkt.IndexOf("\"", a);
-            string nombre = wkt.Substring(a, b - a);
-            return nombre ;
+            return wkt.Substring(a, b - a);
         }
     /// <summary>
     /// Returns a UTM projection given coordinates London -3.2000 => huso30
