@@ -695,11 +695,8 @@ namespace Mivolor.Controls
                                     {
                                         FieldDefn fdef = layerDef.GetFieldDefn(iField);
 
-                                        Mivolor.Controls.Vector.Parameter param = new Mivolor.Controls.Vector.Parameter(fdef.GetNameRef());
-
                                         if (fdef.GetFieldType() == OSGeo.OGR.FieldType.OFTString)
                                         {
-                                            param.TYPE = Mivolor.Controls.Vector.ParameterType.STRINGTYPE;
                                             string orig = feat.GetFieldAsString(iField);
                                             // Only string fields feed the sample, and they are
                                             // re-encoded as UTF-8 bytes. This is the same byte
