@@ -190,8 +190,7 @@ Public Class MapFrame
     End Function
 
     Private Function GetCenter() As Double()
-        Dim corners() As Double = WorldPoints(New Point(_map.Width \ 2, _map.Height \ 2))
-        Return corners
+        Return WorldPoints(New Point(_map.Width \ 2, _map.Height \ 2))
     End Function
 
     ''' <summary>
