@@ -370,11 +370,11 @@ namespace Mivolor.Controls
                             // Keeps this visible tile's pending request alive.
                             tilesDwnldHistory.RemoveAll(TileID => TileID.Equals(tileID));
                             Bitmap bitmap;
-                            bool tmpdwl;
+                            bool found;
                             lock (data)
                             {
-                                tmpdwl = data.LoadedTiles.TryGetValue(tileID, out bitmap);
-                                if (tmpdwl)
+                                found = data.LoadedTiles.TryGetValue(tileID, out bitmap);
+                                if (found)
                                 {
                                     // Drawing happens under the draw-cycle lock, with a recheck,
                                     // so nothing is drawn into a superseded cycle. The break
@@ -391,7 +391,7 @@ namespace Mivolor.Controls
                                 }
                             }
                             //Set and log new tiles to download
-                            if (!tmpdwl)
+                            if (!found)
                             {
                                 // The scaled placeholder is only built for Ortho and North. The
                                 // placeholder is stored, but the tile still falls through to be
@@ -431,9 +431,9 @@ namespace Mivolor.Controls
                                     List<TileID> tableList = data.RequestedTiles;
                                     // Prevents queuing a second download for a tile that is
                                     // already pending.
-                                    tmpdwl = !(tableList.FindIndex(TileID => TileID.Equals(tileID)) == -1);
+                                    found = !(tableList.FindIndex(TileID => TileID.Equals(tileID)) == -1);
                                     //If not put to the list of tiles to be downloaded
-                                    if (!tmpdwl)
+                                    if (!found)
                                     {
                                         data.RequestedTiles.Add(tileID);
                                         tilesToDwnld.Add(tileID);
