@@ -48,18 +48,18 @@ namespace Mivolor.Controls
             reader.prepareImage(path);
 
 
-             double res = reader.XResolution;
+             double xRes = reader.XResolution;
              double xRot = reader.XRotation;
              double yRot = reader.YRotation;
-             double res2 = reader.YResolution;
+             double yRes = reader.YResolution;
 
              double top = reader.YUpperLeftCorner;
              double left = reader.XUpperLeftCorner;
 
              // Extent comes from the geotransform: a 1000 pixel high raster at top 500 with
              // YResolution -0.5 gives bottom 0. Rotation terms are read but not applied.
-             double bottom = top + (reader.YRasterSize * res2);
-             double right = left + (reader.XRasterSize * res);
+             double bottom = top + (reader.YRasterSize * yRes);
+             double right = left + (reader.XRasterSize * xRes);
 
             _bounds = new Bounds(left, bottom, right, top);
         }
