@@ -1000,11 +1000,11 @@ errorhandler:
         End If
 
         ' Nothing is saved unless the user answers Yes.
-        Dim aanwezig As DialogResult = MessageBox.Show("Saving measuring " & measure & " using method " & tablename & " and sub-option " & fieldname, "FentafenMIVOLOR", MessageBoxButtons.YesNo)
+        Dim answer As DialogResult = MessageBox.Show("Saving measuring " & measure & " using method " & tablename & " and sub-option " & fieldname, "FentafenMIVOLOR", MessageBoxButtons.YesNo)
 
         Dim input As String = ""
 
-        If aanwezig = DialogResult.Yes Then
+        If answer = DialogResult.Yes Then
 
             ' Set the default text to 0 for extruded entities.
             input = 0
