@@ -470,7 +470,7 @@ errorhandler:
     Private Sub buvEvents_ExtentChanged(ByVal ULx As Double, ByVal ULy As Double, ByVal URx As Double, ByVal URy As Double, ByVal LRx As Double, ByVal LRy As Double, ByVal LLx As Double, ByVal LLy As Double, ByVal X As Double, ByVal Y As Double, ByVal viewIndex As Integer) Handles MivolorViewer1.ExtentChanged
 
         Dim point(2) As Double
-        Dim scale As Double
+        Dim height As Double
 
         Try
             UpdateAllBounds()
@@ -503,8 +503,8 @@ errorhandler:
                     point(2) = 0
                     ' Reading VIEWSIZE keeps the current zoom height, so the drawing is only
                     ' recentred, not rezoomed.
-                    scale = doc.GetVariable("VIEWSIZE")
-                    doc.Application.ZoomCenter(point, scale)
+                    height = doc.GetVariable("VIEWSIZE")
+                    doc.Application.ZoomCenter(point, height)
                 End If
             End If
 
