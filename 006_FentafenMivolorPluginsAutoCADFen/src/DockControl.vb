@@ -403,6 +403,13 @@ err_:
 
         Try
             UpdateAllBounds()
+            ' The drawing follows the viewer only when the viewer centers the map and this view is
+            ' synchronized. The selected point then moves to the centre before the redraw.
+            Dim follow As Boolean = (MivolorViewer1.CenterMapAtView) AndAlso (MivolorViewer1.IsViewSynchronized(viewIndex))
+            If follow Then
+                selectedx = X
+                selectedy = Y
+            End If
             Try
                 RefreshMap()
             Catch
@@ -411,17 +418,7 @@ err_:
 
             ReDim ulPoint(2)
 
-            ' The drawing follows the viewer only when the viewer centers the map and this view is
-            ' synchronized.
-            If (MivolorViewer1.CenterMapAtView) AndAlso (MivolorViewer1.IsViewSynchronized(viewIndex)) Then
-                If (selectedx <> X) Or (selectedy <> Y) Then
-                    selectedx = X
-                    selectedy = Y
-                    Try
-                        RefreshMap()
-                    Catch
-                    End Try
-                End If
+            If follow Then
                 SetActiveDocument()
 
                 If doc IsNot Nothing Then

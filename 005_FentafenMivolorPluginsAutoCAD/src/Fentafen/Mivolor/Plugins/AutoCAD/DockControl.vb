@@ -474,6 +474,13 @@ errorhandler:
 
         Try
             UpdateAllBounds()
+            ' The selected point follows the centre of the synchronized view. It is stored before
+            ' the redraw, so the point is drawn where it now is.
+            Dim follow As Boolean = MivolorViewer1.CenterMapAtView AndAlso MivolorViewer1.IsViewSynchronized(viewIndex)
+            If follow Then
+                selectedx = X
+                selectedy = Y
+            End If
             ' A failure while drawing the extents is ignored, so recentering the drawing and
             ' refreshing the overlays still run.
             Try
@@ -484,18 +491,7 @@ errorhandler:
 
             ' Center on current selected point if necessary.
 
-            If MivolorViewer1.CenterMapAtView AndAlso MivolorViewer1.IsViewSynchronized(viewIndex) Then
-                ' The selected point follows the centre of the synchronized view.
-                If Not selectedx = X Or Not selectedy = Y Then
-                    selectedx = X
-                    selectedy = Y
-                    Try
-                        RefreshMap()
-                    Catch
-                        ' Do nothing
-                    End Try
-                End If
-
+            If follow Then
                 SetActiveDocument()
                 If doc IsNot Nothing Then
                     point(0) = X
