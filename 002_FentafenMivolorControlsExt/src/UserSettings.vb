@@ -1,5 +1,6 @@
 Imports Microsoft.Win32
 Imports System.Collections.Specialized
+Imports Fentafen.Mivolor.Licensing
 
 ''' <summary>
 ''' All state is Shared, so one set of values serves the whole process. Every property reads
@@ -323,15 +324,17 @@ Friend Class UserSettings
     End Property
     ''' <summary>
     ''' The proxy settings possibly include athorization which means that there is also a password to setup.
-    ''' On read, a string is taken from the registry and converted to avlid value that complies to the setting.
-    ''' On write, the value is again stored in the registry.
+    ''' On read, a string is taken from the registry and decrypted with this machine's GUID, as Datasource does.
+    ''' On write, the value is encrypted with that key and stored in the registry.
     ''' </summary>
     Public Shared Property ProxyPassword() As String
         Get
-            Return GetStringSetting("ProxyPassword", m_ProxyPassword)
+            Dim pwd As String = GetStringSetting("ProxyPassword", m_ProxyPassword)
+            If pwd = String.Empty Then Return pwd
+            Return New Crypto(License.GetMachineGUID().ToString).Decrypt(pwd)
         End Get
         Set(ByVal value As String)
-            SetStringSetting("ProxyPassword", m_ProxyPassword, value)
+            SetStringSetting("ProxyPassword", m_ProxyPassword, New Crypto(License.GetMachineGUID().ToString).Encrypt(value))
         End Set
     End Property
 

@@ -22,6 +22,8 @@ Public Class SettingsTests
                 Click(f, "btnAddDatasource")
                 Find(Of ListBox)(f, "lbxDatasources").SelectedIndex = 1
                 Click(f, "btnPriorityUp")
+                Find(Of RadioButton)(f, "rdoProxyPrivate").Checked = True
+                Find(Of TextBox)(f, "txtProxyPassword").Text = "pr0xy"
                 Click(f, "btnSave")
             End Sub)
             Assert.Equal(DialogResult.OK, form.ShowDialog())
@@ -31,6 +33,7 @@ Public Class SettingsTests
         Dim stored As String()
         Using key As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\FentafenMIVOLOR\Plugins")
             stored = key.GetValue("Datasources").ToString().Split(","c)
+            Assert.NotEqual("pr0xy", key.GetValue("ProxyPassword"))
         End Using
         Assert.Equal(2, stored.Length)
         Assert.Equal("blomlib:" & library, stored(0))
@@ -39,6 +42,7 @@ Public Class SettingsTests
         Dim account As New Datasource(stored(1), True)
         Assert.Equal("ann", account.User)
         Assert.Equal("s3cret", account.Password)
+        Assert.Equal("pr0xy", UserSettings.ProxyPassword)
     End Sub
 
     <Fact>
