@@ -292,8 +292,8 @@ namespace Mivolor.Controls.Controls.Layers.Vector
                         existingDs.Dispose();
                     }
                     // This runs even when opening or deleting the data source failed. It removes
-                    // every file in the folder that shares the base name, whatever its extension,
-                    // such as the .shp, .dbf and .shx files.
+                    // the files in the folder that the format writes under the base name, such as
+                    // the .shp, .dbf and .shx files.
                     deleteFiles(_filename);
                 }
 
@@ -851,11 +851,17 @@ namespace Mivolor.Controls.Controls.Layers.Vector
 			string shortname = Path.GetFileNameWithoutExtension(filename);
 			string path = Path.GetDirectoryName(filename);
 
-			// Only the top folder is searched. The pattern is the base name followed by any
-			// extension.
+			// Only the top folder is searched. Of the files with the base name, only the file itself,
+			// its .prj and the companion files that its format writes are removed.
+			List<string> companions = new List<string> { Path.GetExtension(filename).ToLower(), ".prj" };
+			if (_format == OUTPUT_FORMAT.SHP) companions.AddRange(new[] { ".shp", ".dbf", ".shx", ".shp.xml", ".sbn", ".sbx", ".fbn", ".fbx" });
+			else if (_format == OUTPUT_FORMAT.MAPINFO) companions.AddRange(new[] { ".mid", ".mif" });
+			else if (_format == OUTPUT_FORMAT.GML) companions.AddRange(new[] { ".xsd", ".gml" });
 			string[] files = Directory.GetFiles(path, shortname + ".*", System.IO.SearchOption.TopDirectoryOnly);
 			foreach (string s in files)
 			{
+                if (!companions.Contains(Path.GetFileName(s).Substring(shortname.Length).ToLower()))
+                    continue;
                 try
                 {
 				    FileInfo fi = new FileInfo(s);
