@@ -75,12 +75,12 @@ namespace Mivolor.Controls
                             this._projection.ExportToProj4(out this._proj4);
                             this._projectionSystem = this._projection.GetAttrValue("PROJECTION", 0)?.Replace("_", " ");
 
-                            // A nonzero result from Validate is treated as failure; the object is
-                            // left with a null projection and its other fields partly set.
+                            // A nonzero result from Validate is treated as failure and thrown to
+                            // the caller.
                             if (Convert.ToBoolean(this._projection.Validate()))
                             {
                                 this._projection = null;
-                                return;
+                                throw new Exception("invalid projection");
                             }
                             this._humanName = getHumanName(this._projection);
                             break;
@@ -92,7 +92,7 @@ namespace Mivolor.Controls
                             if (Convert.ToBoolean(this._projection.Validate()))
                             {
                                 this._projection = null;
-                                return;
+                                throw new Exception("invalid projection");
                             }
 
                             this._proj4 = prj;
@@ -100,8 +100,8 @@ namespace Mivolor.Controls
                             this._humanName = getHumanName(this._projection);
                             break;
                         case DefType.EPSG:
-                            // A non-numeric code throws here and is only logged, leaving the
-                            // object without a projection.
+                            // A non-numeric code throws here; it is logged and thrown on to the
+                            // caller.
                             int epsg = int.Parse(prj);
                             this._projection = new SpatialReference("");
                             this._projection.ImportFromEPSG(epsg);
@@ -111,7 +111,7 @@ namespace Mivolor.Controls
                             if (Convert.ToBoolean(this._projection.Validate()))
                             {
                                 this._projection = null;
-                                return;
+                                throw new Exception("invalid projection");
                             }
                             this._epsg = epsg;
                             this._projection.ExportToProj4(out this._proj4);
@@ -128,6 +128,7 @@ namespace Mivolor.Controls
                 catch (Exception error)
                 {
                     ControlLogger.Notify(EventType.EVENT_TYPE_TRACE_ERROR, "ERROR projection osr - prj/proj4 [" + prj + "] " + error.Message);
+                    throw;
                 }
             }
         }

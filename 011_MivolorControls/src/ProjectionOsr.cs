@@ -95,12 +95,11 @@ namespace Mivolor.Controls
                             _projectionSystem = projectionName != null ? projectionName.Replace("_", " ") : null;
 
                             // Validate returns an OGR error code, and any nonzero result is taken
-                            // as failure. _projection is then set to null, and the fields already
-                            // assigned keep their values.
+                            // as failure, which is thrown to the caller like any other.
                             if (Convert.ToBoolean(_projection.Validate()))
                             {
                                 _projection = null;
-                                return;
+                                throw new Exception("invalid projection");
                             }
                             _humanName = getHumanName(_projection);
                             break;
@@ -113,7 +112,7 @@ namespace Mivolor.Controls
                             if (Convert.ToBoolean(_projection.Validate()))
                             {
                                 _projection = null;
-                                return;
+                                throw new Exception("invalid projection");
                             }
                             // A PROJ.4 definition carries no EPSG code, so EPSG is always -1 here
                             // and Name reads "EPSG:-1".
@@ -125,7 +124,7 @@ namespace Mivolor.Controls
                         case DefType.EPSG:
 
                             // A non-numeric code throws here. Like every failure in this
-                            // constructor, it is logged and swallowed, which leaves _epsg at 0.
+                            // constructor, it is logged and thrown on to the caller.
                             int epsgvalue = Int32.Parse(prj);
                             _projection = new OSGeo.OSR.SpatialReference("");
                             _projection.ImportFromEPSG(epsgvalue);
@@ -134,7 +133,7 @@ namespace Mivolor.Controls
                             if (Convert.ToBoolean(_projection.Validate()))
                             {
                                 _projection = null;
-                                return;
+                                throw new Exception("invalid projection");
                             }
                             _epsg = epsgvalue;
                             _projection.ExportToProj4(out _proj4);
@@ -147,9 +146,9 @@ namespace Mivolor.Controls
                 }
                 catch (Exception e)
                 {
-                    // Exceptions are not rethrown, so callers get an instance whose fields reflect
-                    // how far construction got.
+                    // The failure is rethrown, so no caller gets an instance without a projection.
                     ControlLogger.Notify(EventType.EVENT_TYPE_TRACE_ERROR, "ERROR projection osr - prj/proj4 [" + prj + "] " + e.Message);
+                    throw;
                 }
 
 

@@ -110,9 +110,7 @@ namespace Mivolor.Tests
             Trace.Listeners.Add(log);
             try
             {
-                var projection = new ProjectionOsr(ProjectionOsr.DefType.PROJ4, "+proj=nowhere +ellps=WGS84");
-                Assert.Null(projection.Proj4);
-                Assert.Equal(0, projection.EPSG);
+                Assert.ThrowsAny<Exception>(() => new ProjectionOsr(ProjectionOsr.DefType.PROJ4, "+proj=nowhere +ellps=WGS84"));
                 Assert.Contains(log.Lines, l => l.Contains("ERROR projection osr - prj/proj4 [+proj=nowhere +ellps=WGS84]") && l.Contains("nknown projection"));
             }
             finally

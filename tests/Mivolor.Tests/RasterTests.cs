@@ -66,6 +66,12 @@ namespace Mivolor.Tests
             Assert.Equal(32, reader.YRasterSize);
             // The file's EPSG 3857 is taken as the program's spherical Mercator, 3785.
             Assert.Equal(3785, reader.Projection.EPSG);
+            // An image with no projection and no .prj beside it leaves Projection null.
+            string plain = Path.Combine(Path.GetDirectoryName(tif), "plain.tif");
+            TestData.Gdal("gdal_translate", "-q -of GTiff " + Path.ChangeExtension(tif, ".png") + " " + plain);
+            var unprojected = new RasterImageReader();
+            unprojected.readImageProperties(plain);
+            Assert.Null(unprojected.Projection);
 
             Bitmap bmp = reader.readImage(tif, ProjectionOsr.SphericalMercator);
             Assert.Equal(new Size(64, 32), bmp.Size);
