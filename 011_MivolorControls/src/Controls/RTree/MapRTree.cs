@@ -22,14 +22,15 @@ namespace Mivolor.Controls.Controls.RTree
 
         public void Add(Feature item, Bounds bounds)
         {
-            // The R-tree takes the bounds' Top, Left, Bottom and Right in that order, with both
-            // remaining coordinates set to zero.
-            Mivolor.Controls.RTree.Rectangle rect =
-                new Mivolor.Controls.RTree.Rectangle(bounds.Top, bounds.Left, bounds.Bottom, bounds.Right, 0, 0);
-            _features.Add(rect, item);
-
+            // A feature without bounds is not indexed.
             if (bounds != null)
             {
+                // The R-tree takes the bounds' Top, Left, Bottom and Right in that order, with both
+                // remaining coordinates set to zero.
+                Mivolor.Controls.RTree.Rectangle rect =
+                    new Mivolor.Controls.RTree.Rectangle(bounds.Top, bounds.Left, bounds.Bottom, bounds.Right, 0, 0);
+                _features.Add(rect, item);
+
                 if (this._layerBounds == null)
                 {
                     // The first added bounds are copied, so later expansion does not change the
@@ -46,7 +47,8 @@ namespace Mivolor.Controls.Controls.RTree
         public void Delete(Feature iItem)
         {
             // Removal uses the feature's current Bounds, which must match the rectangle the
-            // feature was added with.
+            // feature was added with. A feature without bounds was never indexed.
+            if (iItem.Bounds == null) return;
             Mivolor.Controls.RTree.Rectangle rect = new Mivolor.Controls.RTree.Rectangle(iItem.Bounds.Top, iItem.Bounds.Left, iItem.Bounds.Bottom, iItem.Bounds.Right, 0, 0);
             // The overall layer bounds are not reduced here; only Clear resets them.
             _features.Delete(rect, iItem);

@@ -20,13 +20,14 @@ namespace Mivolor.Controls.Controls.RTree
         /// </summary>
         public void Add(Feature item, Bounds bounds)
         {
-            // The rectangle arguments are ordered Top, Left, Bottom, Right; Delete and the query
-            // build theirs the same way so they match.
-            Mivolor.Controls.RTree.Rectangle aRect = new Mivolor.Controls.RTree.Rectangle(bounds.Top, bounds.Left, bounds.Bottom, bounds.Right, 0.0, 0.0);
-            _features.Add(aRect, item);
-
+            // A feature without bounds is not indexed.
             if (bounds != null)
             {
+                // The rectangle arguments are ordered Top, Left, Bottom, Right; Delete and the query
+                // build theirs the same way so they match.
+                Mivolor.Controls.RTree.Rectangle aRect = new Mivolor.Controls.RTree.Rectangle(bounds.Top, bounds.Left, bounds.Bottom, bounds.Right, 0.0, 0.0);
+                _features.Add(aRect, item);
+
                 if (_layerBounds == null)
                 {
                     _layerBounds = new Bounds(bounds);
@@ -44,6 +45,8 @@ namespace Mivolor.Controls.Controls.RTree
         /// </summary>
         public void Delete(Feature iItem)
         {
+            // A feature without bounds was never indexed.
+            if (iItem.Bounds == null) return;
             Mivolor.Controls.RTree.Rectangle aRect = new Mivolor.Controls.RTree.Rectangle(iItem.Bounds.Top, iItem.Bounds.Left, iItem.Bounds.Bottom, iItem.Bounds.Right, 0.0, 0.0);
             _features.Delete(aRect, iItem);
         }
