@@ -416,9 +416,8 @@ namespace Mivolor.Controls
 
         protected void DeleteFeatures()
         {
-            // Nothing is deleted unless a line is currently being drawn, even when earlier
-            // sketches or copies exist.
-            if (_map == null || _layer == null || _currentFeature == null)
+            // Runs whether or not a line is currently being drawn.
+            if (_map == null || _layer == null)
                 return;
 
             if (_allFeatures.Count > 0)

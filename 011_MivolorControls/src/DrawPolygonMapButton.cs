@@ -483,12 +483,11 @@ namespace Mivolor.Controls
         }
 
         /// <summary>
-        /// Returns early when no polygon is in progress, even if earlier features exist in
-        /// _allFeatures.
+        /// Removes every feature in _allFeatures, whether or not a polygon is in progress.
         /// </summary>
         protected void DeleteFeatures()
         {
-            if (_map == null || _layer == null || _currentFeature == null)
+            if (_map == null || _layer == null)
             {
                 return;
             }

@@ -352,11 +352,11 @@ namespace Fentafen.Mivolor.Controls {
         #endregion
 
         /// <summary>
-        /// Runs only while a line is open. It then deletes every feature this tool added, finished
-        /// lines and copies alike.
+        /// Deletes every feature this tool added, finished lines and copies alike, whether or not
+        /// a line is open.
         /// </summary>
         protected void DeleteFeatures() {
-            if (_map == null || _layer == null || _currentFeature == null) {
+            if (_map == null || _layer == null) {
                 return;
             }
 
