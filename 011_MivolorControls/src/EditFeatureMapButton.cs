@@ -181,72 +181,104 @@ namespace Mivolor.Controls
         private void UpdatePointGeometry(System.Drawing.Point location)
         {
             // A point is not shifted by an offset; it is replaced by the transformed cursor
-            // position, so it snaps to the cursor.
+            // position, so it snaps to the cursor. A collection of points is shifted by the
+            // offset instead, so that none of its points is lost.
+            if (_selectedFeatureToDrag.Geometry is AbstractGeometryCollection<Point>)
+            {
+                var pointCurrent = _map.MapMode.TransformFromScreenToPixelPointAndWorldPoint(location);
+                var pointPrevious = _map.MapMode.TransformFromScreenToPixelPointAndWorldPoint(_lastMouseLocation);
+                foreach (Point pt in (_selectedFeatureToDrag.Geometry as AbstractGeometryCollection<Point>).Collection)
+                {
+                    pt.X -= pointPrevious.X - pointCurrent.X;
+                    pt.Y -= pointPrevious.Y - pointCurrent.Y;
+                    pt.ObliqueX -= pointPrevious.ObliqueX - pointCurrent.ObliqueX;
+                    pt.ObliqueY -= pointPrevious.ObliqueY - pointCurrent.ObliqueY;
+                }
+                _lastMouseLocation = location;
+                _selectedFeatureToDrag.Geometry.UpdateBounds();
+                _selectedFeatureToDrag.Geometry.UpdateCentroid(true, true);
+                _layer.UpdateBounds();
+                return;
+            }
             _selectedFeatureToDrag.Geometry = _map.MapMode.TransformFromScreenToPixelPointAndWorldPoint(location);
         }
 
         private void UpdatePolygonGeometry(System.Drawing.Point location)
         {
-            Polygon polygon;
+            List<Polygon> polygons;
             if (_selectedFeatureToDrag.Geometry is AbstractGeometryCollection<Polygon>)
             {
-                // For a collection of polygons, only the first member is read and shifted.
-                polygon = (_selectedFeatureToDrag.Geometry as AbstractGeometryCollection<Polygon>)[0];
+                // For a collection of polygons, every member is read and shifted.
+                polygons = new List<Polygon>((_selectedFeatureToDrag.Geometry as AbstractGeometryCollection<Polygon>).Collection);
             }
             else
             {
-                polygon = _selectedFeatureToDrag.Geometry as Polygon;
+                polygons = new List<Polygon> { _selectedFeatureToDrag.Geometry as Polygon };
             }
             var mapMode = _map.MapMode;
             var pointCurrent = mapMode.TransformFromScreenToPixelPointAndWorldPoint(location);
             var pointPrevious = mapMode.TransformFromScreenToPixelPointAndWorldPoint(_lastMouseLocation);
-            foreach (Point pt in polygon.ExteriorRing.Vertices)
+            foreach (Polygon polygon in polygons)
             {
-                // Each vertex moves by the world offset between the previous and current mouse
-                // positions, so repeated move events add up to the full drag. For example, a
-                // previous X of 10 and a current X of 13 give pt.X -= -3, moving the vertex by +3.
-                pt.X -= pointPrevious.X - pointCurrent.X;
-                pt.Y -= pointPrevious.Y - pointCurrent.Y;
-                pt.ObliqueX -= pointPrevious.ObliqueX - pointCurrent.ObliqueX;
-                pt.ObliqueY -= pointPrevious.ObliqueY - pointCurrent.ObliqueY;
+                // The holes move with the exterior ring.
+                foreach (LinearRing ring in new List<LinearRing>(polygon.InteriorRings) { polygon.ExteriorRing })
+                {
+                    foreach (Point pt in ring.Vertices)
+                    {
+                        // Each vertex moves by the world offset between the previous and current mouse
+                        // positions, so repeated move events add up to the full drag. For example, a
+                        // previous X of 10 and a current X of 13 give pt.X -= -3, moving the vertex by +3.
+                        pt.X -= pointPrevious.X - pointCurrent.X;
+                        pt.Y -= pointPrevious.Y - pointCurrent.Y;
+                        pt.ObliqueX -= pointPrevious.ObliqueX - pointCurrent.ObliqueX;
+                        pt.ObliqueY -= pointPrevious.ObliqueY - pointCurrent.ObliqueY;
+                    }
+                    // Ring bounds and centroid are refreshed before the polygon's own, then the
+                    // feature's and the layer's, so each level is rebuilt from already-updated parts.
+                    ring.UpdateBounds();
+                    ring.UpdateCentroid(true, true);
+                }
+                polygon.UpdateBounds();
+                polygon.UpdateCentroid(true, true);
             }
             // The next move event measures its offset from this position, so this must be stored
             // after the vertices are shifted.
             _lastMouseLocation = location;
-            // Ring bounds and centroid are refreshed before the polygon's own, then the layer's,
-            // so each level is rebuilt from already-updated parts.
-            polygon.ExteriorRing.UpdateBounds();
-            polygon.ExteriorRing.UpdateCentroid(true, true);
-            polygon.UpdateBounds();
-            polygon.UpdateCentroid(true, true);
+            _selectedFeatureToDrag.Geometry.UpdateBounds();
+            _selectedFeatureToDrag.Geometry.UpdateCentroid(true, true);
             _layer.UpdateBounds();
         }
 
         private void UpdateLineStringGeometry(System.Drawing.Point location)
         {
-            LineString line;
+            List<LineString> lines;
             if (_selectedFeatureToDrag.Geometry is AbstractGeometryCollection<LineString>)
             {
-                // For a collection of lines, only the first member is read and shifted.
-                line = (_selectedFeatureToDrag.Geometry as AbstractGeometryCollection<LineString>)[0];
+                // For a collection of lines, every member is read and shifted.
+                lines = new List<LineString>((_selectedFeatureToDrag.Geometry as AbstractGeometryCollection<LineString>).Collection);
             }
             else
             {
-                line = _selectedFeatureToDrag.Geometry as LineString;
+                lines = new List<LineString> { _selectedFeatureToDrag.Geometry as LineString };
             }
             var mapMode = _map.MapMode;
             var pointCurrent = mapMode.TransformFromScreenToPixelPointAndWorldPoint(location);
             var pointPrevious = mapMode.TransformFromScreenToPixelPointAndWorldPoint(_lastMouseLocation);
-            foreach (Point pt in line.Vertices)
+            foreach (LineString line in lines)
             {
-                pt.X -= pointPrevious.X - pointCurrent.X;
-                pt.Y -= pointPrevious.Y - pointCurrent.Y;
-                pt.ObliqueX -= pointPrevious.ObliqueX - pointCurrent.ObliqueX;
-                pt.ObliqueY -= pointPrevious.ObliqueY - pointCurrent.ObliqueY;
+                foreach (Point pt in line.Vertices)
+                {
+                    pt.X -= pointPrevious.X - pointCurrent.X;
+                    pt.Y -= pointPrevious.Y - pointCurrent.Y;
+                    pt.ObliqueX -= pointPrevious.ObliqueX - pointCurrent.ObliqueX;
+                    pt.ObliqueY -= pointPrevious.ObliqueY - pointCurrent.ObliqueY;
+                }
+                line.UpdateBounds();
+                line.UpdateCentroid(true, true);
             }
             _lastMouseLocation = location;
-            line.UpdateBounds();
-            line.UpdateCentroid(true, true);
+            _selectedFeatureToDrag.Geometry.UpdateBounds();
+            _selectedFeatureToDrag.Geometry.UpdateCentroid(true, true);
             _layer.UpdateBounds();
         }
 

@@ -249,6 +249,25 @@ namespace Fentafen.Mivolor.Controls
         /// <param name="location"></param>
         private void UpdatePointGeometry(System.Drawing.Point location)
         {
+            if (_selectedFeatureToDrag.Geometry is MultiPoint)
+            {
+                // A MultiPoint is shifted by the drag delta, as lines are, so none of its points
+                // is lost.
+                List<Point> points = (_selectedFeatureToDrag.Geometry as MultiPoint).Points;
+                Point location1 = location.TransformPoint(_map, points[points.Count - 1]);
+                Point location2 = _lastMouseLocation.TransformPoint(_map, points[points.Count - 1]);
+                foreach (Point point in points)
+                {
+                    point.X -= location2.X - location1.X;
+                    point.Y -= location2.Y - location1.Y;
+                    point.ObliqueX -= location2.ObliqueX - location1.ObliqueX;
+                    point.ObliqueY -= location2.ObliqueY - location1.ObliqueY;
+                }
+                _lastMouseLocation = location;
+                _selectedFeatureToDrag.Geometry.UpdateBounds();
+                _layer.UpdateBounds();
+                return;
+            }
             // The whole geometry is replaced by a new point from TransformPoint, with the current
             // point as the reference.
             Point newLocation = location.TransformPoint(_map, _selectedFeatureToDrag.Geometry as Point);
@@ -261,16 +280,17 @@ namespace Fentafen.Mivolor.Controls
         /// <param name="location"></param>
         private void UpdatePolygonGeometry(System.Drawing.Point location)
         {
-            Polygon polygon;
+            List<Polygon> polygons;
             if (_selectedFeatureToDrag.Geometry is MultiPolygon)
             {
-                // Only the member at index 0 of a MultiPolygon is moved.
-                polygon = (_selectedFeatureToDrag.Geometry as MultiPolygon)[0];
+                // Every member of a MultiPolygon is moved.
+                polygons = (_selectedFeatureToDrag.Geometry as MultiPolygon).Polygons;
             }
             else
             {
-                polygon = _selectedFeatureToDrag.Geometry as Polygon;
+                polygons = new List<Polygon> { _selectedFeatureToDrag.Geometry as Polygon };
             }
+            Polygon polygon = polygons[0];
 
             // Both mouse positions use the same reference vertex, so their difference is the drag
             // delta in map units. Example: the last position maps to (100, 50) and the current one
@@ -280,7 +300,10 @@ namespace Fentafen.Mivolor.Controls
             Point location2 = _lastMouseLocation.TransformPoint(_map, polygon.ExteriorRing.Vertices[polygon.ExteriorRing.Vertices.Count - 1]);
             // Assigning through the foreach variable compiles only because Point is a class, so
             // the vertices are shifted in place.
-            foreach (Point point in polygon.ExteriorRing.Vertices)
+            // The holes move with the exterior ring.
+            foreach (Polygon member in polygons)
+            foreach (LinearRing ring in new List<LinearRing>(member.InteriorRings) { member.ExteriorRing })
+            foreach (Point point in ring.Vertices)
             {
                 point.X -= location2.X - location1.X;
                 point.Y -= location2.Y - location1.Y;
@@ -293,10 +316,14 @@ namespace Fentafen.Mivolor.Controls
             // Updating it before the transforms would make the delta zero.
             _lastMouseLocation = location;
 
-            // Bounds are refreshed from the inside out: ring, then polygon, then layer. That way
-            // each cached extent covers the moved vertices.
-            polygon.ExteriorRing.UpdateBounds();
-            polygon.UpdateBounds();
+            // Bounds are refreshed from the inside out: ring, then polygon, then feature, then
+            // layer. That way each cached extent covers the moved vertices.
+            foreach (Polygon member in polygons)
+            {
+                member.ExteriorRing.UpdateBounds();
+                member.UpdateBounds();
+            }
+            _selectedFeatureToDrag.Geometry.UpdateBounds();
             _layer.UpdateBounds();
         }
 
@@ -306,21 +333,23 @@ namespace Fentafen.Mivolor.Controls
         /// <param name="location"></param>
         private void UpdateLineStringGeometry(System.Drawing.Point location)
         {
-            LineString lineString;
+            List<LineString> lineStrings;
             if (_selectedFeatureToDrag.Geometry is MultiLineString)
             {
-                // Only the member at index 0 of a MultiLineString is moved.
-                lineString = (_selectedFeatureToDrag.Geometry as MultiLineString)[0];
+                // Every member of a MultiLineString is moved.
+                lineStrings = (_selectedFeatureToDrag.Geometry as MultiLineString).LineStrings;
             }
             else
             {
-                lineString = _selectedFeatureToDrag.Geometry as LineString;
+                lineStrings = new List<LineString> { _selectedFeatureToDrag.Geometry as LineString };
             }
+            LineString lineString = lineStrings[0];
 
             // Same delta method as for polygons, using the last vertex as the reference.
             Point location1 = location.TransformPoint(_map, lineString.Vertices[lineString.Vertices.Count - 1]);
             Point location2 = _lastMouseLocation.TransformPoint(_map, lineString.Vertices[lineString.Vertices.Count - 1]);
-            foreach (Point point in lineString.Vertices)
+            foreach (LineString member in lineStrings)
+            foreach (Point point in member.Vertices)
             {
                 point.X -= location2.X - location1.X;
                 point.Y -= location2.Y - location1.Y;
@@ -330,7 +359,8 @@ namespace Fentafen.Mivolor.Controls
             }
             _lastMouseLocation = location;
 
-            lineString.UpdateBounds();
+            lineStrings.ForEach(member => member.UpdateBounds());
+            _selectedFeatureToDrag.Geometry.UpdateBounds();
             _layer.UpdateBounds();
         }
 
