@@ -1,6 +1,7 @@
 using System;
 using System.Drawing;
 using System.Collections.Generic;
+using System.Linq;
 using System.Collections.ObjectModel;
 using System.Windows.Forms;
 using System.Windows.Controls;
@@ -275,9 +276,22 @@ namespace Mivolor.Controls
         /// </summary>
         private void UpdatePointGeometry(System.Drawing.Point location)
         {
-            // The geometry is replaced by the single point under the cursor, for point collections
-            // as well.
-            _selectedFeatureToDrag.Geometry = _map.MapMode.TransformFromScreenToPixelPointAndWorldPoint(location);
+            // A point is replaced by the point under the cursor. In a point collection only the
+            // member nearest the cursor moves there, and the others stay.
+            Mivolor.Controls.Geometries.Point pointInPixel = _map.MapMode.TransformFromScreenToPixelPointAndWorldPoint(location);
+            AbstractGeometryCollection<Mivolor.Controls.Geometries.Point> points = _selectedFeatureToDrag.Geometry as AbstractGeometryCollection<Mivolor.Controls.Geometries.Point>;
+            if (points == null)
+            {
+                _selectedFeatureToDrag.Geometry = pointInPixel;
+                return;
+            }
+            Mivolor.Controls.Geometries.Point nearest = points.Collection.OrderBy(p => (p.X - pointInPixel.X) * (p.X - pointInPixel.X) + (p.Y - pointInPixel.Y) * (p.Y - pointInPixel.Y)).First();
+            nearest.X = pointInPixel.X;
+            nearest.Y = pointInPixel.Y;
+            nearest.ObliqueX = pointInPixel.ObliqueX;
+            nearest.ObliqueY = pointInPixel.ObliqueY;
+            points.UpdateBounds();
+            points.UpdateCentroid(true, true);
         }
 
         /// <summary>
@@ -716,14 +730,22 @@ namespace Mivolor.Controls
                 if (indexOfSelectedVertex >= 0)
                 {
                     vertices.RemoveAt(indexOfSelectedVertex);
-                    // Below the minimum the shape is no longer a line or polygon, so the feature
-                    // is deleted from the layer. For example, removing one of 3 ring corners
-                    // leaves 2, which is under 3.
+                    // Below the minimum the shape is no longer a line or polygon, so it is
+                    // dropped: the edited (last) member of a collection that has others, else the
+                    // whole feature. For example, removing one of 3 ring corners leaves 2, which
+                    // is under 3.
                     if (vertices.Count < minVertexCount)
                     {
                         vertices.Clear();
-                        // In this case, we decide to remove whole feature. Because its geometry is not reasonable as LineString or Polygon.
-                        _layer.DeleteFeature(feature);
+                        AbstractGeometryCollection<Mivolor.Controls.Geometries.Polygon> polygons = feature.Geometry as AbstractGeometryCollection<Mivolor.Controls.Geometries.Polygon>;
+                        AbstractGeometryCollection<Mivolor.Controls.Geometries.LineString> lineStrings = feature.Geometry as AbstractGeometryCollection<Mivolor.Controls.Geometries.LineString>;
+                        if (polygons != null && polygons.Collection.Count > 1)
+                            feature.Geometry = new AbstractGeometryCollection<Mivolor.Controls.Geometries.Polygon>(polygons.Collection.Take(polygons.Collection.Count - 1).ToList(), polygons.FID);
+                        else if (lineStrings != null && lineStrings.Collection.Count > 1)
+                            feature.Geometry = new AbstractGeometryCollection<Mivolor.Controls.Geometries.LineString>(lineStrings.Collection.Take(lineStrings.Collection.Count - 1).ToList(), lineStrings.FID);
+                        else
+                            // In this case, we decide to remove whole feature. Because its geometry is not reasonable as LineString or Polygon.
+                            _layer.DeleteFeature(feature);
                     }
                 }
                 // Centroid and layer bounds are refreshed even when no vertex was hit.

@@ -755,7 +755,7 @@ namespace Fentafen.Mivolor.Controls
                     vCount = 3;
                     // The closing copy is removed first so the count covers distinct corners only.
                     // A closed triangle stores 4 vertices, keeps 3, and losing one leaves 2, so
-                    // the feature is deleted.
+                    // the polygon is deleted.
                     if (vertices[0].Equals(vertices[vertices.Count - 1]))
                     {
                         vertices.RemoveAt(vertices.Count - 1);
@@ -773,9 +773,16 @@ namespace Fentafen.Mivolor.Controls
                     vertices.RemoveAt(index); // remove selected vertice
                     // For example, a 2-vertex line drops to 1 vertex here and is removed.
                     if (vertices.Count < vCount)
-                    {   // remove feature
+                    {   // remove the edited (last) member of a multi geometry that has others, else the feature
                         vertices.Clear();
-                        this._layer.DeleteFeature(feature);
+                        MultiPolygon multiPolygon = feature.Geometry as MultiPolygon;
+                        MultiLineString multiLineString = feature.Geometry as MultiLineString;
+                        if (multiPolygon != null && multiPolygon.Polygons.Count > 1)
+                            multiPolygon.Polygons = multiPolygon.Polygons.GetRange(0, multiPolygon.Polygons.Count - 1);
+                        else if (multiLineString != null && multiLineString.LineStrings.Count > 1)
+                            multiLineString.LineStrings = multiLineString.LineStrings.GetRange(0, multiLineString.LineStrings.Count - 1);
+                        else
+                            this._layer.DeleteFeature(feature);
                     }
                 }
                 // Bounds are recomputed because removing a vertex or a feature can shrink the
