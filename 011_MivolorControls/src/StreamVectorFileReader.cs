@@ -86,10 +86,9 @@ namespace Mivolor.Controls
             get { return _projection; }
             set
             {
-                // The event fires only when the new projection differs from the current one. This
-                // dereferences the current value, so it needs a projection already set by a
-                // constructor.
-                if (!_projection.Equals(value))
+                // The event fires only when the new projection differs from the current one, or
+                // when none was set by the constructor.
+                if (_projection == null || !_projection.Equals(value))
                 {
                     _projection = value;
                     OnProjectionChanged(new ProjectionEventArgs(value));
@@ -566,12 +565,9 @@ namespace Mivolor.Controls
                                 param.TYPE = ParameterType.STRINGTYPE;
                                 String _string = feat.GetFieldAsString(iField);
                                 
-                                // The string from OGR is turned back into its UTF-8 bytes, and
-                                // those bytes are decoded with the detected encoding. The result
-                                // is the same text when UTF-8 was detected; with any other
-                                // encoding the same bytes become different characters.
-                                byte[] encodedDataAsBytes = System.Text.Encoding.UTF8.GetBytes(_string);
-                                param.VALUE = _DetectedEncoding.GetString(encodedDataAsBytes);
+                                // OGR hands the text over already decoded, so it is kept as it
+                                // is; the detected encoding is only reported (DetectedEncoding).
+                                param.VALUE = _string;
                                
                                 
                             }

@@ -630,14 +630,10 @@ namespace Mivolor.Controls
                                         if (ct == FieldType.OFTString)
                                         {
                                             string dvalue = feat.GetFieldAsString(field);
-                                            byte[] bvalue = Encoding.UTF8.GetBytes(dvalue);
-                                            // OGR hands back the text as a .NET string. Taking its
-                                            // UTF-8 bytes and decoding them with the detected
-                                            // encoding re-reads the stored bytes in the code page
-                                            // the file actually uses. The same UTF-8 conversion is
-                                            // used when sampling for detection, so both sides must
-                                            // change together.
-                                            _value = _DetectedEncoding.GetString(bvalue);
+                                            // OGR hands back the text already decoded as a .NET
+                                            // string, so it is kept as it is; re-decoding its UTF-8
+                                            // bytes with another detected encoding would garble it.
+                                            _value = dvalue;
                                         }
                                         else if (ct == FieldType.OFTInteger)
                                         {

@@ -640,11 +640,9 @@ namespace Mivolor.Controls
                                         if (gdalColType == FieldType.OFTString)
                                         {
                                             String stringToEncodeAndConvert = feature.GetFieldAsString(indiceCampo);
-                                            byte[] byteToEncodeAndConvert = Encoding.UTF8.GetBytes(stringToEncodeAndConvert);
-                                            // The bytes are re-decoded with the detected encoding.
-                                            // When UTF-8 was detected, this gives the same text
-                                            // back.
-                                            loadedString = _DetectedEncoding.GetString(byteToEncodeAndConvert);
+                                            // OGR hands back the text already decoded, so it is
+                                            // kept as it is.
+                                            loadedString = stringToEncodeAndConvert;
                                         }
                                         else if (gdalColType == FieldType.OFTInteger)
                                         {

@@ -793,12 +793,9 @@ namespace Mivolor.Controls
                             {
                                 param.TYPE = Mivolor.Controls.Vector.ParameterType.STRINGTYPE;
                                 string orig = feat.GetFieldAsString(iField);
-                                // The value is turned back into its UTF-8 bytes and read again
-                                // with the detected encoding. For a UTF-8 detection this round
-                                // trip leaves the text unchanged. For any other encoding, each
-                                // UTF-8 byte is decoded as that code page's character.
-                                byte[] byteOrig = System.Text.Encoding.UTF8.GetBytes(orig);
-                                param.VALUE = this._DetectedEncoding.GetString(byteOrig);
+                                // OGR hands the text over already decoded, so it is kept as it
+                                // is; the detected encoding is only reported.
+                                param.VALUE = orig;
                             }
                             else if (result == OSGeo.OGR.FieldType.OFTInteger)
                             {

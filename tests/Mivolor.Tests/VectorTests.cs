@@ -54,6 +54,20 @@ namespace Mivolor.Tests
             reader.FinalizeAttributesRead();
             Assert.Null(reader.DetectedEncoding);
 
+            // The encoding is judged on the first 40 features; plain ASCII there leaves later
+            // UTF-8 text as OGR read it.
+            string late = Path.Combine(Path.GetDirectoryName(shp), "late.geojson");
+            File.WriteAllText(late, "{\"type\":\"FeatureCollection\",\"features\":[" + string.Join(",", Enumerable.Range(0, 41).Select(i =>
+                "{\"type\":\"Feature\",\"properties\":{\"name\":\"" + (i < 40 ? "Town" : "Málaga") + "\"},\"geometry\":{\"type\":\"Point\",\"coordinates\":[" + i + ",0]}}")) + "]}", new UTF8Encoding(false));
+            var lateReader = new StreamVectorFileReader(late, ProjectionOsr.WGS84LatLon);
+            Assert.Equal("Málaga", lateReader.getAttributes(40)[0].VALUE);
+            lateReader.FinalizeAttributesRead();
+            Assert.Equal("Málaga", new VectorFileReader(late, ProjectionOsr.WGS84LatLon).getAttributes(40)[0].VALUE);
+            // A reader made without a projection takes one.
+            var bare = new StreamVectorFileReader();
+            bare.Projection = ProjectionOsr.WGS84LatLon;
+            Assert.Same(ProjectionOsr.WGS84LatLon, bare.Projection);
+
             // A layer with no features still names its fields.
             string empty = Path.Combine(Path.GetDirectoryName(shp), "empty.shp");
             TestData.Gdal("ogr2ogr", "-f \"ESRI Shapefile\" -where \"pop < 0\" " + empty + " " + shp);
