@@ -185,15 +185,10 @@ namespace Mivolor.Controls
             // offset instead, so that none of its points is lost.
             if (_selectedFeatureToDrag.Geometry is AbstractGeometryCollection<Point>)
             {
-                var pointCurrent = _map.MapMode.TransformFromScreenToPixelPointAndWorldPoint(location);
-                var pointPrevious = _map.MapMode.TransformFromScreenToPixelPointAndWorldPoint(_lastMouseLocation);
-                foreach (Point pt in (_selectedFeatureToDrag.Geometry as AbstractGeometryCollection<Point>).Collection)
-                {
-                    pt.X -= pointPrevious.X - pointCurrent.X;
-                    pt.Y -= pointPrevious.Y - pointCurrent.Y;
-                    pt.ObliqueX -= pointPrevious.ObliqueX - pointCurrent.ObliqueX;
-                    pt.ObliqueY -= pointPrevious.ObliqueY - pointCurrent.ObliqueY;
-                }
+                var mapMode = _map.MapMode;
+                Shift((_selectedFeatureToDrag.Geometry as AbstractGeometryCollection<Point>).Collection,
+                    mapMode.TransformFromScreenToPixelPointAndWorldPoint(_lastMouseLocation),
+                    mapMode.TransformFromScreenToPixelPointAndWorldPoint(location));
                 _lastMouseLocation = location;
                 _selectedFeatureToDrag.Geometry.UpdateBounds();
                 _selectedFeatureToDrag.Geometry.UpdateCentroid(true, true);
@@ -205,11 +200,11 @@ namespace Mivolor.Controls
 
         private void UpdatePolygonGeometry(System.Drawing.Point location)
         {
-            List<Polygon> polygons;
+            IList<Polygon> polygons;
             if (_selectedFeatureToDrag.Geometry is AbstractGeometryCollection<Polygon>)
             {
                 // For a collection of polygons, every member is read and shifted.
-                polygons = new List<Polygon>((_selectedFeatureToDrag.Geometry as AbstractGeometryCollection<Polygon>).Collection);
+                polygons = (_selectedFeatureToDrag.Geometry as AbstractGeometryCollection<Polygon>).Collection;
             }
             else
             {
@@ -223,39 +218,32 @@ namespace Mivolor.Controls
                 // The holes move with the exterior ring.
                 foreach (LinearRing ring in new List<LinearRing>(polygon.InteriorRings) { polygon.ExteriorRing })
                 {
-                    foreach (Point pt in ring.Vertices)
-                    {
-                        // Each vertex moves by the world offset between the previous and current mouse
-                        // positions, so repeated move events add up to the full drag. For example, a
-                        // previous X of 10 and a current X of 13 give pt.X -= -3, moving the vertex by +3.
-                        pt.X -= pointPrevious.X - pointCurrent.X;
-                        pt.Y -= pointPrevious.Y - pointCurrent.Y;
-                        pt.ObliqueX -= pointPrevious.ObliqueX - pointCurrent.ObliqueX;
-                        pt.ObliqueY -= pointPrevious.ObliqueY - pointCurrent.ObliqueY;
-                    }
+                    Shift(ring.Vertices, pointPrevious, pointCurrent);
                     // Ring bounds and centroid are refreshed before the polygon's own, then the
                     // feature's and the layer's, so each level is rebuilt from already-updated parts.
                     ring.UpdateBounds();
                     ring.UpdateCentroid(true, true);
                 }
-                polygon.UpdateBounds();
                 polygon.UpdateCentroid(true, true);
             }
             // The next move event measures its offset from this position, so this must be stored
             // after the vertices are shifted.
             _lastMouseLocation = location;
+            // The feature's bounds are rebuilt, a collection's from each member's, which it
+            // refreshes first; a collection's centroid is read from its members' centroids.
             _selectedFeatureToDrag.Geometry.UpdateBounds();
-            _selectedFeatureToDrag.Geometry.UpdateCentroid(true, true);
+            if (_selectedFeatureToDrag.Geometry is AbstractGeometryCollection<Polygon>)
+                _selectedFeatureToDrag.Geometry.UpdateCentroid(true, true);
             _layer.UpdateBounds();
         }
 
         private void UpdateLineStringGeometry(System.Drawing.Point location)
         {
-            List<LineString> lines;
+            IList<LineString> lines;
             if (_selectedFeatureToDrag.Geometry is AbstractGeometryCollection<LineString>)
             {
                 // For a collection of lines, every member is read and shifted.
-                lines = new List<LineString>((_selectedFeatureToDrag.Geometry as AbstractGeometryCollection<LineString>).Collection);
+                lines = (_selectedFeatureToDrag.Geometry as AbstractGeometryCollection<LineString>).Collection;
             }
             else
             {
@@ -266,20 +254,32 @@ namespace Mivolor.Controls
             var pointPrevious = mapMode.TransformFromScreenToPixelPointAndWorldPoint(_lastMouseLocation);
             foreach (LineString line in lines)
             {
-                foreach (Point pt in line.Vertices)
-                {
-                    pt.X -= pointPrevious.X - pointCurrent.X;
-                    pt.Y -= pointPrevious.Y - pointCurrent.Y;
-                    pt.ObliqueX -= pointPrevious.ObliqueX - pointCurrent.ObliqueX;
-                    pt.ObliqueY -= pointPrevious.ObliqueY - pointCurrent.ObliqueY;
-                }
-                line.UpdateBounds();
+                Shift(line.Vertices, pointPrevious, pointCurrent);
                 line.UpdateCentroid(true, true);
             }
             _lastMouseLocation = location;
+            // The feature's bounds are rebuilt, a collection's from each member's, which it
+            // refreshes first; a collection's centroid is read from its members' centroids.
             _selectedFeatureToDrag.Geometry.UpdateBounds();
-            _selectedFeatureToDrag.Geometry.UpdateCentroid(true, true);
+            if (_selectedFeatureToDrag.Geometry is AbstractGeometryCollection<LineString>)
+                _selectedFeatureToDrag.Geometry.UpdateCentroid(true, true);
             _layer.UpdateBounds();
+        }
+
+        /// <summary>
+        /// Each vertex moves by the world offset between the previous and current mouse positions,
+        /// so repeated move events add up to the full drag. For example, a previous X of 10 and a
+        /// current X of 13 give pt.X -= -3, moving the vertex by +3.
+        /// </summary>
+        private static void Shift(IEnumerable<Point> vertices, Point pointPrevious, Point pointCurrent)
+        {
+            foreach (Point pt in vertices)
+            {
+                pt.X -= pointPrevious.X - pointCurrent.X;
+                pt.Y -= pointPrevious.Y - pointCurrent.Y;
+                pt.ObliqueX -= pointPrevious.ObliqueX - pointCurrent.ObliqueX;
+                pt.ObliqueY -= pointPrevious.ObliqueY - pointCurrent.ObliqueY;
+            }
         }
 
         private void RestoreBorderColor()

@@ -256,13 +256,7 @@ namespace Fentafen.Mivolor.Controls
                 List<Point> points = (_selectedFeatureToDrag.Geometry as MultiPoint).Points;
                 Point location1 = location.TransformPoint(_map, points[points.Count - 1]);
                 Point location2 = _lastMouseLocation.TransformPoint(_map, points[points.Count - 1]);
-                foreach (Point point in points)
-                {
-                    point.X -= location2.X - location1.X;
-                    point.Y -= location2.Y - location1.Y;
-                    point.ObliqueX -= location2.ObliqueX - location1.ObliqueX;
-                    point.ObliqueY -= location2.ObliqueY - location1.ObliqueY;
-                }
+                Shift(points, location1, location2);
                 _lastMouseLocation = location;
                 _selectedFeatureToDrag.Geometry.UpdateBounds();
                 _layer.UpdateBounds();
@@ -298,31 +292,19 @@ namespace Fentafen.Mivolor.Controls
             // -= 2.
             Point location1 = location.TransformPoint(_map, polygon.ExteriorRing.Vertices[polygon.ExteriorRing.Vertices.Count - 1]);
             Point location2 = _lastMouseLocation.TransformPoint(_map, polygon.ExteriorRing.Vertices[polygon.ExteriorRing.Vertices.Count - 1]);
-            // Assigning through the foreach variable compiles only because Point is a class, so
-            // the vertices are shifted in place.
-            // The holes move with the exterior ring.
+            // The holes move with the exterior ring. Bounds are refreshed from the inside out: ring,
+            // then feature (a MultiPolygon refreshes each polygon's first), then layer. That way
+            // each cached extent covers the moved vertices.
             foreach (Polygon member in polygons)
             foreach (LinearRing ring in new List<LinearRing>(member.InteriorRings) { member.ExteriorRing })
-            foreach (Point point in ring.Vertices)
             {
-                point.X -= location2.X - location1.X;
-                point.Y -= location2.Y - location1.Y;
-
-                // Oblique coordinates get the same delta, so both coordinate sets stay in step.
-                point.ObliqueX -= location2.ObliqueX - location1.ObliqueX;
-                point.ObliqueY -= location2.ObliqueY - location1.ObliqueY;
+                Shift(ring.Vertices, location1, location2);
+                ring.UpdateBounds();
             }
             // Updated only after the shift, so the next move applies only the new distance.
             // Updating it before the transforms would make the delta zero.
             _lastMouseLocation = location;
 
-            // Bounds are refreshed from the inside out: ring, then polygon, then feature, then
-            // layer. That way each cached extent covers the moved vertices.
-            foreach (Polygon member in polygons)
-            {
-                member.ExteriorRing.UpdateBounds();
-                member.UpdateBounds();
-            }
             _selectedFeatureToDrag.Geometry.UpdateBounds();
             _layer.UpdateBounds();
         }
@@ -349,19 +331,30 @@ namespace Fentafen.Mivolor.Controls
             Point location1 = location.TransformPoint(_map, lineString.Vertices[lineString.Vertices.Count - 1]);
             Point location2 = _lastMouseLocation.TransformPoint(_map, lineString.Vertices[lineString.Vertices.Count - 1]);
             foreach (LineString member in lineStrings)
-            foreach (Point point in member.Vertices)
             {
-                point.X -= location2.X - location1.X;
-                point.Y -= location2.Y - location1.Y;
-
-                point.ObliqueX -= location2.ObliqueX - location1.ObliqueX;
-                point.ObliqueY -= location2.ObliqueY - location1.ObliqueY;
+                Shift(member.Vertices, location1, location2);
             }
             _lastMouseLocation = location;
 
-            lineStrings.ForEach(member => member.UpdateBounds());
+            // A MultiLineString refreshes each line's bounds before its own.
             _selectedFeatureToDrag.Geometry.UpdateBounds();
             _layer.UpdateBounds();
+        }
+
+        /// <summary>
+        /// Shifts each vertex by the drag delta, location2 - location1. Assigning through the
+        /// foreach variable works only because Point is a class, so the vertices are shifted in
+        /// place. Oblique coordinates get the same delta, so both coordinate sets stay in step.
+        /// </summary>
+        private static void Shift(IEnumerable<Point> vertices, Point location1, Point location2)
+        {
+            foreach (Point point in vertices)
+            {
+                point.X -= location2.X - location1.X;
+                point.Y -= location2.Y - location1.Y;
+                point.ObliqueX -= location2.ObliqueX - location1.ObliqueX;
+                point.ObliqueY -= location2.ObliqueY - location1.ObliqueY;
+            }
         }
 
         /// <summary>
